@@ -104,6 +104,7 @@ Partial Public Class CLEDBEMRP
                 strNomeFileLista = Mid(strControlli, nPosSlash)
             End If
 
+            strNomeFileLista = strNomeFileLista.Replace("\"c, Path.DirectorySeparatorChar)
             ' A missing file is not an exception. It is sent as a remote event and written to the
             ' log, and the function returns False before any reader is opened.
             If Not File.Exists(oApp.AscDir & strNomeFileLista) Then
