@@ -11,4 +11,10 @@ Public Class CLELBMENU
         ocldBase = New CLD__BASE
         Return ocldBase.Init(App)
     End Function
+
+    ''' <summary>A date moved by a number of intervals ("d": calendar days).</summary>
+    Public Overridable Function DateAddEx(ByVal strDitta As String, ByVal strInterval As String, ByVal dNumero As Double,
+                                          ByVal dtData As Date, Optional ByVal nPar1 As Integer = 0, Optional ByVal nPar2 As Integer = 0) As Date
+        Return DateAdd(strInterval, dNumero, dtData)
+    End Function
 End Class
