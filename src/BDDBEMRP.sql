@@ -303,6 +303,13 @@ CREATE TABLE ZZFABSEC (
   ttn_descr1 TEXT, ttn_totgg INTEGER DEFAULT 0       -- 1 = reorder-point row
 );
 
+-- Net requirements of orders and commitments (a job and a document) after the netting (CreaNetFabSecOrdImp2_1; prefix picked).
+CREATE TABLE MRP_ORDIMP (
+  codditt TEXT, moi_progrfs INTEGER, moi_codart TEXT, moi_fase INTEGER, moi_codmaga INTEGER, moi_datcons TEXT, moi_commeca INTEGER,
+  moi_tipork TEXT, moi_anno INTEGER, moi_serie TEXT, moi_numord INTEGER, moi_riga INTEGER, moi_ump TEXT, moi_quant NUMERIC,
+  moi_liv INTEGER, moi_fascialiv INTEGER
+);
+
 -- Time-phased availability: InsertZZDispSca args 2-37 in order, then the generated/updated columns.
 -- ttd_tipo: A stock, $ open supplier order, B supplier order, C production order, D transfer (receipt),
 -- E/F/G supplier/production/transfer proposal, S/T demand (level 0/deeper), U/L transfer out/in,
