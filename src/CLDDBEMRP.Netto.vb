@@ -77,6 +77,24 @@ Partial Public Class CLDDBEMRP
     End Function
 
     ''' <summary>
+    ''' The transit and work-centre warehouses of a routing phase (CICLI) of a bill of materials:
+    ''' valid at the date unless bNoFiltroDataVal, of the job or of any job with bUsaFiltroCommessa
+    ''' (the job's own phase first, then the one of any job).
+    ''' </summary>
+    Public Overridable Function LeggiMagcentFromCicli(ByVal strDitta As String, ByVal strCoddb As String, ByVal nFase As Integer,
+                                                      ByRef dttTemp As DataTable, ByVal bNoFiltroDataVal As Boolean, ByVal dtData As Date,
+                                                      ByVal bUsaFiltroCommessa As Boolean, ByVal lCommessa As Integer) As Boolean
+        Dim strSQL As String = "SELECT dd_magtran, dd_magcent FROM CICLI WHERE codditt = @ditta AND dd_coddb = @coddb AND dd_fase = @fase"
+        If Not bNoFiltroDataVal Then
+            strSQL &= " AND COALESCE(dd_datini, '') <= @data AND (COALESCE(dd_datfin, '') = '' OR dd_datfin >= @data)"
+        End If
+        If bUsaFiltroCommessa Then strSQL &= " AND COALESCE(dd_commeca, 0) IN (0, @commessa)"
+        Riempi(dttTemp, strSQL & " ORDER BY COALESCE(dd_commeca, 0) = @commessa DESC, COALESCE(dd_commeca, 0)", "@ditta", strDitta, "@coddb", strCoddb, "@fase", nFase,
+               "@data", dtData, "@commessa", lCommessa)
+        Return True
+    End Function
+
+    ''' <summary>
     ''' One requirement takes its production warehouse (ttn_codmaga, and ttn_ultmaga when it differs
     ''' from the demand's warehouse), the warehouse it is netted in (the transit warehouse or its own),
     ''' the article's types and unit, and its effective date as order date.
