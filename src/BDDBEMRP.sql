@@ -144,12 +144,13 @@ CREATE TABLE TABVALU (
   codditt TEXT, tb_codvalu INTEGER, tb_desvalu TEXT, tb_decimp INTEGER
 );
 
--- Exchange rates per currency and date (name picked).
+-- Exchange rates per currency and date (name picked), common to the companies (CercaCambioDiOggi gets none):
+-- units of the currency for one unit of the company's currency.
 CREATE TABLE CAMBI (
-  codditt TEXT, cb_codvalu INTEGER, cb_data TEXT, cb_cambio NUMERIC
+  cb_codvalu INTEGER, cb_data TEXT, cb_cambio NUMERIC
 );
 
--- Price lists (name picked); 0 / '' in a key column = any.
+-- Price lists (name picked); 0 / '' in a key column = any, but lc_codvalu is the currency of the price (0 company's).
 CREATE TABLE LISTINI (
   codditt TEXT, lc_listino INTEGER, lc_codart TEXT, lc_conto INTEGER, lc_codvalu INTEGER, lc_unmis TEXT,
   lc_fase INTEGER, lc_codlavo INTEGER, lc_datini TEXT, lc_datfin TEXT, lc_daquant NUMERIC,

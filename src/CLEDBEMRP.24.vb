@@ -73,7 +73,7 @@ Partial Public Class CLEDBEMRP
         Dim Dtrow() As DataRow = Nothing
         Dim strConcov As String
         Dim nContropartita As Integer
-        Dim oCondCommReturn As NTSCondCommerciali
+        Dim oCondCommReturn As SOLNONEXCondCommerciali
         Dim nRrfence As Integer
         Dim dFcorrlt As Decimal
         Dim nContaLoop As Integer
@@ -303,8 +303,8 @@ Partial Public Class CLEDBEMRP
                 dColli = CLN__STD.NTSCDec(ActRowInpOrig("ol_colli"))
                 ' When SistemaUnmisColli returns True, quantities are recalculated for the unit it
                 ' sets. A conversion message is only shown and does not stop the row. After a
-                ' successful conversion, unit and packages are read again from the row. If
-                ' ConvQuantUM returns False, they keep the values left by these calls.
+                ' failed conversion, unit and packages are read again from the row. If
+                ' ConvQuantUM returns True, they keep the values left by these calls.
                 If SistemaUnmisColli(bGestionePrezzi, CLN__STD.NTSCStr(ActRowInpOrig("ol_tipork")), bInterna, _
                                      CLN__STD.NTSCStr(ActRowInpOrig("ol_codart")), CLN__STD.NTSCStr(ActRowInpOrig("ol_unmis")), _
                                      strUnmis) = True Then
@@ -327,7 +327,7 @@ Partial Public Class CLEDBEMRP
                                             , "." _
                                             , -1 _
                                             , "." _
-                                            , ".")) = True Then
+                                            , ".")) = False Then
                         If strErroreConvQuantUM <> "" Then
                             ThrowRemoteEvent(New NTSEventArgs("", strErroreConvQuantUM))
                         End If
@@ -342,7 +342,7 @@ Partial Public Class CLEDBEMRP
                 ' Calcolo dei prezzi
                 '-----------------------------------------------------------------------------------------------------------------
 
-                oCondCommReturn = IstanziaNTSCondCommerciali()
+                oCondCommReturn = IstanziaSOLNONEXCondCommerciali()
                 oCondCommReturn.bCalcolaPrezzo = True
                 With oCondCommReturn.Input
 
