@@ -10,6 +10,8 @@ CREATE TABLE TABINSTID (tii_tabella TEXT PRIMARY KEY, tii_ultimo INTEGER);
 -- Activity log.
 CREATE TABLE ACTLOG (codditt TEXT, al_data TEXT, al_programma TEXT, al_programma2 TEXT, al_rif1 TEXT, al_rif2 TEXT,
   al_tipo TEXT, al_stato TEXT, al_testo TEXT);
+-- Alerts of the programs (CLELBMENU.Verifica_Genera_Alert): company, program, alert type, message.
+CREATE TABLE ALERT (codditt TEXT, alr_programma TEXT, alr_tipo INTEGER, alr_messaggio TEXT);
 -- Company data: date of the last closing of progressive totals.
 CREATE TABLE TABANAZ (codditt TEXT, tb_dtulap TEXT);
 -- Cost parameters: price list of loaded materials.
@@ -20,10 +22,10 @@ CREATE TABLE TABSTAG (codditt TEXT, tb_codstag INTEGER, tb_desstag TEXT);
 CREATE TABLE TABVARI (codditt TEXT, tb_codvari TEXT, tb_desvari TEXT);
 -- Values of the variants.
 CREATE TABLE TABVALV (codditt TEXT, tb_codvari TEXT, tb_valvari TEXT, tb_desvalv TEXT);
--- BDDBEMRP.core.sql: master, document and work tables of the batch MRP run (SQLite).
+-- Below: the master, document and work tables of the batch MRP run.
 -- Dates are TEXT yyyy-MM-dd. Work tables (ZZ*/TT*) are scoped by codditt and, for TT*, instid.
--- Settings, instance ids, activity log and the simple lookup tables (REGISTRO, IMPOSTAZIONI, TABINSTID,
--- ACTLOG, TABANAZ, TABPEAC, TABSTAG, TABVARI, TABVALV, ALERT) live in another file.
+-- Settings, instance ids, activity log, alerts and the simple lookup tables (REGISTRO, IMPOSTAZIONI, TABINSTID,
+-- ACTLOG, ALERT, TABANAZ, TABPEAC, TABSTAG, TABVARI, TABVALV) are at the top of this file.
 
 -- ===================== Master tables =====================
 

@@ -54,6 +54,52 @@ Public Class CLEDBTRDB
         Return True
     End Function
 
+    ''' <summary>Months of the grouping periods M, B, T, R, U and A.</summary>
+    Private Shared ReadOnly aMesiRagg() As Integer = {1, 2, 3, 4, 6, 12}
+
+    ''' <summary>
+    ''' A date moved onto its grouping period (strPerRagg): G blocks of nGgRagg days counted from Monday
+    ''' 1/1/1900, S weeks from Monday, D thirds (1-10, 11-20, 21-end) and Q halves (1-15, 16-end) of
+    ''' the month, M months, B, T, R and U blocks of 2, 3, 4 and 6 months, A years. The demand side
+    ''' (nCarscar -1) and, without bRaggShift, the supply side (1) get the first day of the period; with
+    ''' bRaggShift the supply side gets the last day. No code, an unknown code or G with nGgRagg up to 1
+    ''' leaves the date as it is. There is no company calendar, so bEsclFestivi moves nothing.
+    ''' </summary>
+    Public Overridable Function RaggDate(ByVal bRaggShift As Boolean, ByVal dtIn As Date, ByVal strPerRagg As String, ByVal nGgRagg As Integer,
+                                         ByVal bEsclFestivi As Boolean, ByVal strCodart As String, ByVal nFase As Integer, ByVal nMagaz As Integer,
+                                         ByVal nCarscar As Integer) As Date
+        Dim dtInizio As Date
+        Dim dtFine As Date
+        Dim nMesi As Integer
+        Dim nGiorni As Integer
+        Dim nUltima As Integer
+        Select Case strPerRagg
+            Case "G"
+                If nGgRagg <= 1 Then Return dtIn
+                nGiorni = CInt(Math.Floor((dtIn.Date - #1/1/1900#).TotalDays / nGgRagg)) * nGgRagg
+                dtInizio = #1/1/1900#.AddDays(nGiorni)
+                dtFine = dtInizio.AddDays(nGgRagg - 1)
+            Case "S"
+                dtInizio = dtIn.Date.AddDays(-((CInt(dtIn.DayOfWeek) + 6) Mod 7))
+                dtFine = dtInizio.AddDays(6)
+            Case "D", "Q"
+                ' The last part of the month (21 for D, 16 for Q) runs to the month's last day.
+                nGiorni = IIf(strPerRagg = "D", 10, 15)
+                nUltima = IIf(strPerRagg = "D", 2, 1)
+                dtInizio = New Date(dtIn.Year, dtIn.Month, Math.Min((dtIn.Day - 1) \ nGiorni, nUltima) * nGiorni + 1)
+                dtFine = dtInizio.AddDays(nGiorni - 1)
+                If dtInizio.Day = nUltima * nGiorni + 1 Then dtFine = New Date(dtIn.Year, dtIn.Month, Date.DaysInMonth(dtIn.Year, dtIn.Month))
+            Case "M", "B", "T", "R", "U", "A"
+                nMesi = aMesiRagg("MBTRUA".IndexOf(strPerRagg))
+                dtInizio = New Date(dtIn.Year, ((dtIn.Month - 1) \ nMesi) * nMesi + 1, 1)
+                dtFine = dtInizio.AddMonths(nMesi).AddDays(-1)
+            Case Else
+                Return dtIn
+        End Select
+        If nCarscar = 1 And bRaggShift Then Return dtFine
+        Return dtInizio
+    End Function
+
     Public Overridable Sub ThrowRemoteEvent(ByVal e As NTSEventArgs)
         RaiseEvent RemoteEvent(Me, e)
     End Sub
