@@ -31,6 +31,7 @@ CREATE TABLE TABVALV (codditt TEXT, tb_codvari TEXT, tb_valvari TEXT, tb_desvalv
 CREATE TABLE ARTICO (
   codditt TEXT, ar_codart TEXT, ar_descr TEXT, ar_desint TEXT, ar_note TEXT,
   ar_unmis TEXT, ar_unmis2 TEXT, ar_confez2 TEXT, ar_um4 TEXT, ar_umdapra TEXT, ar_umpdapra TEXT,
+  ar_conver NUMERIC, ar_qtacon2 NUMERIC, ar_conv4 NUMERIC,     -- ar_unmis held by one ar_unmis2 / ar_confez2 / ar_um4
   ar_tipoart TEXT,                                   -- P finished, S semi-finished, M raw material, F phantom
   ar_inven TEXT DEFAULT 'S',                         -- S = inventory article (bIncludiArtNoInventario)
   ar_tipoopz TEXT, ar_gesvar TEXT, ar_codvar1 TEXT, ar_codmod TEXT, ar_valvar1 TEXT, ar_valvar2 TEXT,
@@ -316,7 +317,7 @@ CREATE TABLE ZZDISPSCA (
   ttd_subcommeca TEXT, ttd_codclie INTEGER, ttd_progrfs INTEGER, ttd_progrfs2 INTEGER,
   ttd_tipo TEXT, ttd_descr TEXT, ttd_note TEXT,
   ttd_misura1 NUMERIC, ttd_misura2 NUMERIC, ttd_misura3 NUMERIC,
-  ttd_datordmax TEXT,                                -- arg 30 (date handed over as text; '' = none)
+  ttd_datordmax TEXT,                                -- arg 30 (date handed over as text; NULL = none)
   ttd_commecaord INTEGER, ttd_riserva INTEGER, ttd_conto INTEGER, ttd_taskid INTEGER,
   ttd_faseterz INTEGER, ttd_tctaglia TEXT, ttd_tcindtagl INTEGER,
   ttd_quantass NUMERIC DEFAULT 0,                    -- quantity already assigned
@@ -334,7 +335,7 @@ CREATE TABLE ZZASSDISP (
   tta_dsprogrol INTEGER, tta_dstprogrol INTEGER, tta_dsdatcons TEXT,
   tta_fataskid INTEGER, tta_flag1 TEXT, tta_flag2 TEXT,   -- args 27-28, always 'N'
   tta_commecaord INTEGER,
-  tta_tiporiga INTEGER,                              -- 3 demand (FA) row, 0 supply (DS) row
+  tta_tiporiga INTEGER,                              -- 3 demand (FA) row, 0 supply (DS) row, 1 assignment (both sides)
   tta_faimpl TEXT, tta_tctaglia TEXT, tta_tcindtagl INTEGER
 );
 
