@@ -27,7 +27,7 @@ Partial Public Class CLEDBEMRP
             ' Each step raises the progress label and writes the same text to the log. The "n di
             ' 27" numbering is fixed in the texts, so adding or moving a step means renumbering
             ' them.
-            RaiseEvent ThrowRemoteEvent("AGGLABEL_:", Me.oApp.Tr(Me, 130365916078125672, "Passo 4 di 12: creazione domanda indipendente (1 di 27: cancellazione temporaneo)..."))
+            ThrowRemoteEvent(New NTSEventArgs("AGGLABEL_:", Me.oApp.Tr(Me, 130365916078125672, "Passo 4 di 12: creazione domanda indipendente (1 di 27: cancellazione temporaneo)...")))
             Me.LogWrite(Now & Me.oApp.Tr(Me, 130365916172500068, " Passo 4 di 12: creazione domanda indipendente (1 di 27: cancellazione temporaneo)..."), False)
             '
             'CANCELLO I DATI TEMPORANEI
@@ -39,7 +39,7 @@ Partial Public Class CLEDBEMRP
             ' nChkDomande(0) and nChkDomande(4) are tested separately, so both customer order
             ' steps can run in the same call.
             If nChkDomande(0) = 1 Then
-                RaiseEvent ThrowRemoteEvent("AGGLABEL_:", Me.oApp.Tr(Me, 130365916314686658, "Passo 4 di 12: creazione domanda indipendente (2 di 27: riporto impegni clienti)..."))
+                ThrowRemoteEvent(New NTSEventArgs("AGGLABEL_:", Me.oApp.Tr(Me, 130365916314686658, "Passo 4 di 12: creazione domanda indipendente (2 di 27: riporto impegni clienti)...")))
                 Me.LogWrite(Now & Me.oApp.Tr(Me, 130365916412029785, " Passo 4 di 12: creazione domanda indipendente (2 di 27: riporto impegni clienti)..."), False)
                 '
                 'riporto impegni clienti (ordini chiusi e aperti)
@@ -50,7 +50,7 @@ Partial Public Class CLEDBEMRP
             End If
 
             If nChkDomande(4) = 1 Then
-                RaiseEvent ThrowRemoteEvent("AGGLABEL_:", Me.oApp.Tr(Me, 130365916547341419, "Passo 4 di 12: creazione domanda indipendente (3 di 27: riporto impegni clienti aperti)..."))
+                ThrowRemoteEvent(New NTSEventArgs("AGGLABEL_:", Me.oApp.Tr(Me, 130365916547341419, "Passo 4 di 12: creazione domanda indipendente (3 di 27: riporto impegni clienti aperti)...")))
                 Me.LogWrite(Now & Me.oApp.Tr(Me, 130365916682809302, " Passo 4 di 12: creazione domanda indipendente (3 di 27: riporto impegni clienti aperti)..."), False)
                 '
                 'riporto impegni clienti solo aperti
@@ -61,7 +61,7 @@ Partial Public Class CLEDBEMRP
             End If
 
             If nChkDomande(1) = 1 Then
-                RaiseEvent ThrowRemoteEvent("AGGLABEL_:", Me.oApp.Tr(Me, 130365916823120904, "Passo 4 di 12: creazione domanda indipendente (4 di 27: riporto liste di produzione)..."))
+                ThrowRemoteEvent(New NTSEventArgs("AGGLABEL_:", Me.oApp.Tr(Me, 130365916823120904, "Passo 4 di 12: creazione domanda indipendente (4 di 27: riporto liste di produzione)...")))
                 Me.LogWrite(Now & Me.oApp.Tr(Me, 130365916943745132, " Passo 4 di 12: creazione domanda indipendente (4 di 27: riporto liste di produzione)..."), False)
                 '
                 'riporto liste di produzione
@@ -72,7 +72,7 @@ Partial Public Class CLEDBEMRP
             End If
 
             If nChkDomande(5) = 1 Then
-                RaiseEvent ThrowRemoteEvent("AGGLABEL_:", Me.oApp.Tr(Me, 130365917233899525, "Passo 4 di 12: creazione domanda indipendente (5 di 27: riporto approvvig. interni Project M. fase 1 di 3)..."))
+                ThrowRemoteEvent(New NTSEventArgs("AGGLABEL_:", Me.oApp.Tr(Me, 130365917233899525, "Passo 4 di 12: creazione domanda indipendente (5 di 27: riporto approvvig. interni Project M. fase 1 di 3)...")))
                 Me.LogWrite(Now & Me.oApp.Tr(Me, 130365917358898725, " Passo 4 di 12: creazione domanda indipendente (5 di 27: riporto approvvig. interni Project M. 1)..."), False)
                 '
                 'Approvvig. interni Project Manager fase 1 di 3
@@ -81,14 +81,14 @@ Partial Public Class CLEDBEMRP
                     Return False
                 End If
 
-                RaiseEvent ThrowRemoteEvent("AGGLABEL_:", Me.oApp.Tr(Me, 130365917504679042, "Passo 4 di 12: creazione domanda indipendente (6 di 27: riporto approvvig. interni Project M. fase 2 di 3)..."))
+                ThrowRemoteEvent(New NTSEventArgs("AGGLABEL_:", Me.oApp.Tr(Me, 130365917504679042, "Passo 4 di 12: creazione domanda indipendente (6 di 27: riporto approvvig. interni Project M. fase 2 di 3)...")))
                 Me.LogWrite(Now & Me.oApp.Tr(Me, 130365917953269921, " Passo 4 di 12: creazione domanda indipendente (6 di 27: riporto approvvig. interni Project M. 2)..."), False)
                 'Approvvig. interni Project Manager fase 2
                 If oCldEmrp.CreaDomind8_6(strDittaCorrente, nMagazInternoTransitoSL, bIncludiArtNoInventario, strDatelab, lCommecain, lCommecafi, nckSoloTaskRilasciati, bSoloTaskDiPrevConfermati, nNumDom) = False Then
                     Return False
                 End If
 
-                RaiseEvent ThrowRemoteEvent("AGGLABEL_:", Me.oApp.Tr(Me, 130365918166237308, "Passo 4 di 12: creazione domanda indipendente (7 di 27: riporto approvvig. interni Project M. fase 3 di 3)..."))
+                ThrowRemoteEvent(New NTSEventArgs("AGGLABEL_:", Me.oApp.Tr(Me, 130365918166237308, "Passo 4 di 12: creazione domanda indipendente (7 di 27: riporto approvvig. interni Project M. fase 3 di 3)...")))
                 Me.LogWrite(Now & Me.oApp.Tr(Me, 130365918308736396, " Passo 4 di 12: creazione domanda indipendente (7 di 27: riporto approvvig. interni Project M. 3)..."), False)
                 'Approvvig. interni -> appr. I.C. (fase 3 di 3)
                 If oCldEmrp.CreaDomind8_7(strDittaCorrente, nMagazInternoTransitoSL) = False Then
@@ -100,7 +100,7 @@ Partial Public Class CLEDBEMRP
             End If
 
             If nChkDomande(6) = 1 Then
-                RaiseEvent ThrowRemoteEvent("AGGLABEL_:", Me.oApp.Tr(Me, 130365918463266657, "Passo 4 di 12: creazione domanda indipendente (8 di 27: riporto impegni di commessa)..."))
+                ThrowRemoteEvent(New NTSEventArgs("AGGLABEL_:", Me.oApp.Tr(Me, 130365918463266657, "Passo 4 di 12: creazione domanda indipendente (8 di 27: riporto impegni di commessa)...")))
                 Me.LogWrite(Now & Me.oApp.Tr(Me, 130365918591859584, " Passo 4 di 12: creazione domanda indipendente (8 di 27: riporto impegni di commessa)..."), False)
                 'riporto impegni di commessa
                 If oCldEmrp.CreaDomind8_8(strDittaCorrente, nchkPrenotfabb, bIncludiArtNoInventario, lCommecain, lCommecafi, nNumDom) = False Then
@@ -111,7 +111,7 @@ Partial Public Class CLEDBEMRP
             ' The source must be enabled in nChkConsidera, and at least one of the two nChkOrdslpf
             ' flags must be set. The whole flag array is then passed on.
             If nChkConsidera(2) = 1 And (nChkOrdslpf(0) = 1 Or nChkOrdslpf(1) = 1) Then
-                RaiseEvent ThrowRemoteEvent("AGGLABEL_:", Me.oApp.Tr(Me, 130365918728108712, "Passo 4 di 12: creazione domanda indipendente (9 di 27: riporto impegni di produzione)..."))
+                ThrowRemoteEvent(New NTSEventArgs("AGGLABEL_:", Me.oApp.Tr(Me, 130365918728108712, "Passo 4 di 12: creazione domanda indipendente (9 di 27: riporto impegni di produzione)...")))
                 Me.LogWrite(Now & Me.oApp.Tr(Me, 130365918840451743, " Passo 4 di 12: creazione domanda indipendente (9 di 27: riporto impegni di produzione)..."), False)
                 'riporto impegni di produzione
                 If oCldEmrp.CreaDomind8_9(strDittaCorrente, bTCP, lCommecain, lCommecafi, nchkPrenotDisp, bOPSel, strSQLWHEREIP, nChkOrdslpf, bFiltroCommessaSuFabSec, nNumDom) = False Then
@@ -120,7 +120,7 @@ Partial Public Class CLEDBEMRP
 
                 ' The phase-link step runs only when the production commitments above were carried
                 ' over, inside the same condition.
-                RaiseEvent ThrowRemoteEvent("AGGLABEL_:", Me.oApp.Tr(Me, 130365918979200855, "Passo 4 di 12: creazione domanda indipendente (10 di 27: riporto impegni di produzione, legami sulle fasi)..."))
+                ThrowRemoteEvent(New NTSEventArgs("AGGLABEL_:", Me.oApp.Tr(Me, 130365918979200855, "Passo 4 di 12: creazione domanda indipendente (10 di 27: riporto impegni di produzione, legami sulle fasi)...")))
                 Me.LogWrite(Now & Me.oApp.Tr(Me, 130365919130762385, " Passo 4 di 12: creazione domanda indipendente (10 di 27: riporto impegni di produzione, legami sulle fasi)..."), False)
                 'riporto impegni di produzione (legami sulle fasi)
                 If oCldEmrp.CreaDomind8_10(strDittaCorrente) = False Then
@@ -131,7 +131,7 @@ Partial Public Class CLEDBEMRP
             ' Same pattern as the production commitments: nChkConsidera(6) must be set, plus at
             ' least one nChkImptra flag.
             If nChkConsidera(6) = 1 And (nChkImptra(0) = 1 Or nChkImptra(1) = 1) Then
-                RaiseEvent ThrowRemoteEvent("AGGLABEL_:", Me.oApp.Tr(Me, 130365919303105032, "Passo 4 di 12: creazione domanda indipendente (11 di 27: riporto impegni di trasferimento - scarichi)..."))
+                ThrowRemoteEvent(New NTSEventArgs("AGGLABEL_:", Me.oApp.Tr(Me, 130365919303105032, "Passo 4 di 12: creazione domanda indipendente (11 di 27: riporto impegni di trasferimento - scarichi)...")))
                 Me.LogWrite(Now & Me.oApp.Tr(Me, 130365919397635677, " Passo 4 di 12: creazione domanda indipendente (11 di 27: riporto impegni di trasferimento - scarichi)..."), False)
                 'riporto impegni di trasferimento (scarichi)
                 If oCldEmrp.CreaDomind8_11(strDittaCorrente, bTCP, lCommecain, lCommecafi, nchkPrenotDisp, bFiltroCommessaSuFabSec, nChkImptra, nNumDom) = False Then
@@ -142,13 +142,13 @@ Partial Public Class CLEDBEMRP
             ' Same pattern: nChkConsidera(4) must be set, plus at least one nChkPropslpf flag.
             ' Step 13 runs only together with step 12.
             If nChkConsidera(4) = 1 And (nChkPropslpf(0) = 1 Or nChkPropslpf(1) = 1) Then
-                RaiseEvent ThrowRemoteEvent("AGGLABEL_:", Me.oApp.Tr(Me, 130365919535447295, "Passo 4 di 12: creazione domanda indipendente (12 di 27: riporto proposte impegni di produzione) ..."))
+                ThrowRemoteEvent(New NTSEventArgs("AGGLABEL_:", Me.oApp.Tr(Me, 130365919535447295, "Passo 4 di 12: creazione domanda indipendente (12 di 27: riporto proposte impegni di produzione) ...")))
                 Me.LogWrite(Now & Me.oApp.Tr(Me, 130365919649977812, " Passo 4 di 12: creazione domanda indipendente (12 di 27: riporto proposte impegni di produzione) ..."), False)
                 'riporto proposte impegni di produzione
                 If oCldEmrp.CreaDomind8_12(strDittaCorrente, bTCP, lCommecain, lCommecafi, nChkPropslpf, bFiltroCommessaSuFabSec, nNumDom) = False Then
                     Return False
                 End If
-                RaiseEvent ThrowRemoteEvent("AGGLABEL_:", Me.oApp.Tr(Me, 130365919840445343, "Passo 4 di 12: creazione domanda indipendente (13 di 27: riporto proposte impegni di produzione, legami sulle fasi)..."))
+                ThrowRemoteEvent(New NTSEventArgs("AGGLABEL_:", Me.oApp.Tr(Me, 130365919840445343, "Passo 4 di 12: creazione domanda indipendente (13 di 27: riporto proposte impegni di produzione, legami sulle fasi)...")))
                 Me.LogWrite(Now & Me.oApp.Tr(Me, 130365919937632221, " Passo 4 di 12: creazione domanda indipendente (13 di 27: riporto proposte impegni di produzione, legami sulle fasi)..."), False)
                 'riporto proposte impegni di produzione (legami sulle fasi)
                 If oCldEmrp.CreaDomind8_13(strDittaCorrente) = False Then
@@ -158,7 +158,7 @@ Partial Public Class CLEDBEMRP
 
             ' Same pattern: nChkConsidera(7) must be set, plus at least one nChkProptra flag.
             If nChkConsidera(7) = 1 And (nChkProptra(0) = 1 Or nChkProptra(1) = 1) Then
-                RaiseEvent ThrowRemoteEvent("AGGLABEL_:", Me.oApp.Tr(Me, 130365920121068547, "Passo 4 di 12: creazione domanda indipendente (14 di 27: riporto proposte impegni di trasferimento - scarichi)..."))
+                ThrowRemoteEvent(New NTSEventArgs("AGGLABEL_:", Me.oApp.Tr(Me, 130365920121068547, "Passo 4 di 12: creazione domanda indipendente (14 di 27: riporto proposte impegni di trasferimento - scarichi)...")))
                 Me.LogWrite(Now & Me.oApp.Tr(Me, 130365920208099240, " Passo 4 di 12: creazione domanda indipendente (14 di 27: riporto proposte impegni di trasferimento - scarichi)..."), False)
                 'riporto proposte impegni di trasferimento (scarichi)
                 If oCldEmrp.CreaDomind8_14(strDittaCorrente, bTCP, lCommecain, lCommecafi, bFiltroCommessaSuFabSec, nChkProptra, nNumDom) = False Then
@@ -202,7 +202,7 @@ Partial Public Class CLEDBEMRP
                     ' into "1", "3", "", which becomes "1,3," and then "1,3".
                     If strMagazLam <> "" Then strMagazLam = Left(strMagazLam, Len(strMagazLam) - 1)
                 End If
-                RaiseEvent ThrowRemoteEvent("AGGLABEL_:", Me.oApp.Tr(Me, 130365920351223324, "Passo 4 di 12: creazione domanda indipendente (15 di 27: riporto fabbisogni impliciti)..."))
+                ThrowRemoteEvent(New NTSEventArgs("AGGLABEL_:", Me.oApp.Tr(Me, 130365920351223324, "Passo 4 di 12: creazione domanda indipendente (15 di 27: riporto fabbisogni impliciti)...")))
                 Me.LogWrite(Now & Me.oApp.Tr(Me, 130365920430597816, " Passo 4 di 12: creazione domanda indipendente (15 di 27: riporto fabbisogni impliciti)..."), False)
                 strErr = ""
                 ' strErr is cleared before the call and logged whether the step succeeds or fails.
@@ -218,7 +218,7 @@ Partial Public Class CLEDBEMRP
                 ' The step for articles without movements runs only when option 0 or option 2 of
                 ' boptTipofabimp is chosen.
                 If boptTipofabimp(0) = True Or boptTipofabimp(2) = True Then
-                    RaiseEvent ThrowRemoteEvent("AGGLABEL_:", Me.oApp.Tr(Me, 130365992163107475, "Passo 4 di 12: creazione domanda indipendente (16 di 27: riporto fabbisogni impliciti per articoli non movimentati)..."))
+                    ThrowRemoteEvent(New NTSEventArgs("AGGLABEL_:", Me.oApp.Tr(Me, 130365992163107475, "Passo 4 di 12: creazione domanda indipendente (16 di 27: riporto fabbisogni impliciti per articoli non movimentati)...")))
                     Me.LogWrite(Now & Me.oApp.Tr(Me, 130365992279512980, " Passo 4 di 12: creazione domanda indipendente (16 di 27: riporto fabbisogni impliciti per articoli non movimentati)..."), False)
                     strErr = ""
                     If oCldEmrp.CreaDomind8_16(strDittaCorrente, bTCP, bIncludiArtNoInventario, bEscludiArtmaga, boptTipofabimp, strMagazLam, nchkPrenotDisp, strDatelab, bNuovaGestROP, lCommessaPredef, nNumDom, strErr) = False Then
@@ -231,7 +231,7 @@ Partial Public Class CLEDBEMRP
             End If
 
             'gestione stato di avanzamento
-            RaiseEvent ThrowRemoteEvent("AGGLABEL_:", Me.oApp.Tr(Me, 130365992781853515, "Passo 4 di 12: creazione domanda indipendente (17 di 27: eliminazione fabbisogni dai magazzini da non considerare)..."))
+            ThrowRemoteEvent(New NTSEventArgs("AGGLABEL_:", Me.oApp.Tr(Me, 130365992781853515, "Passo 4 di 12: creazione domanda indipendente (17 di 27: eliminazione fabbisogni dai magazzini da non considerare)...")))
             Me.LogWrite(Now & Me.oApp.Tr(Me, 130365992879196642, " Passo 4 di 12: creazione domanda indipendente (17 di 27: eliminazione fabbisogni dai magazzini da non considerare)..."), False)
             ' Runs after every source step, so the warehouse exclusion applies to rows from all
             ' the sources above.
@@ -239,7 +239,7 @@ Partial Public Class CLEDBEMRP
                 Return False
             End If
 
-            RaiseEvent ThrowRemoteEvent("AGGLABEL_:", Me.oApp.Tr(Me, 130365993009039561, "Passo 4 di 12: creazione domanda indipendente (18 di 27: eliminazione fabbisogni con q.tà zero)..."))
+            ThrowRemoteEvent(New NTSEventArgs("AGGLABEL_:", Me.oApp.Tr(Me, 130365993009039561, "Passo 4 di 12: creazione domanda indipendente (18 di 27: eliminazione fabbisogni con q.tà zero)...")))
             Me.LogWrite(Now & Me.oApp.Tr(Me, 130365993103570206, " Passo 4 di 12: creazione domanda indipendente (18 di 27: eliminazione fabbisogni con q.tà zero)..."), False)
             'eliminazione fabbisogni con q.tà zero
             If oCldEmrp.CreaDomind8_18(strDittaCorrente, bNuovaGestROP, nNumDom) = False Then
@@ -247,14 +247,14 @@ Partial Public Class CLEDBEMRP
             End If
             '
             If nNumDom = 0 Then
-                RaiseEvent ThrowRemoteEvent("AGGLABEL_:", Me.oApp.Tr(Me, 130365993256381728, "Nessuna domanda indipendente da elaborare."))
+                ThrowRemoteEvent(New NTSEventArgs("AGGLABEL_:", Me.oApp.Tr(Me, 130365993256381728, "Nessuna domanda indipendente da elaborare.")))
                 Me.LogWrite(Me.oApp.Tr(Me, 130365993368724759, "Nessuna domanda indipendente da elaborare."), True)
                 Return False
             End If
 
             If bConsMagAss Then
                 'Allineamento magazzini assimilati
-                RaiseEvent ThrowRemoteEvent("AGGLABEL_:", Me.oApp.Tr(Me, 130365993504817638, "Passo 4 di 12: creazione domanda indipendente (19 di 27: allineamento magazzini assimilati)..."))
+                ThrowRemoteEvent(New NTSEventArgs("AGGLABEL_:", Me.oApp.Tr(Me, 130365993504817638, "Passo 4 di 12: creazione domanda indipendente (19 di 27: allineamento magazzini assimilati)...")))
                 Me.LogWrite(Now & Me.oApp.Tr(Me, 130365993616848171, " Passo 4 di 12: creazione domanda indipendente (19 di 27: allineamento magazzini assimilati)..."), False)
                 ' Only when similar warehouses are considered (bConsMagAss). It runs before the
                 ' date and bill of materials updates.
@@ -264,7 +264,7 @@ Partial Public Class CLEDBEMRP
             End If
 
             'gestione stato di avanzamento
-            RaiseEvent ThrowRemoteEvent("AGGLABEL_:", Me.oApp.Tr(Me, 130365993753097299, "Passo 4 di 12: creazione domanda indipendente (20 di 27: aggiornamento date consegna domande)..."))
+            ThrowRemoteEvent(New NTSEventArgs("AGGLABEL_:", Me.oApp.Tr(Me, 130365993753097299, "Passo 4 di 12: creazione domanda indipendente (20 di 27: aggiornamento date consegna domande)...")))
             Me.LogWrite(Now & Me.oApp.Tr(Me, 130365993906221319, " Passo 4 di 12: creazione domanda indipendente (20 di 27: aggiornamento date consegna domande)..."), False)
 
             'Gestione modifiche date di inizio periodo, data fine periodo, spostamento date consegna
@@ -273,7 +273,7 @@ Partial Public Class CLEDBEMRP
             End If
 
             'gestione stato di avanzamento
-            RaiseEvent ThrowRemoteEvent("AGGLABEL_:", Me.oApp.Tr(Me, 130365994053407877, "Passo 4 di 12: creazione domanda indipendente (21 di 27: aggiornamento codici distinta base)..."))
+            ThrowRemoteEvent(New NTSEventArgs("AGGLABEL_:", Me.oApp.Tr(Me, 130365994053407877, "Passo 4 di 12: creazione domanda indipendente (21 di 27: aggiornamento codici distinta base)...")))
             Me.LogWrite(Now & Me.oApp.Tr(Me, 130365994146376032, " Passo 4 di 12: creazione domanda indipendente (21 di 27: aggiornamento codici distinta base)..."), False)
 
             'aggiorna codici distinta base
@@ -282,7 +282,7 @@ Partial Public Class CLEDBEMRP
             End If
 
             'gestione stato di avanzamento
-            RaiseEvent ThrowRemoteEvent("AGGLABEL_:", Me.oApp.Tr(Me, 130365994330437354, "Passo 4 di 12: creazione domanda indipendente (22 di 27: allineamento articoli gestiti a commessa/fasi)..."))
+            ThrowRemoteEvent(New NTSEventArgs("AGGLABEL_:", Me.oApp.Tr(Me, 130365994330437354, "Passo 4 di 12: creazione domanda indipendente (22 di 27: allineamento articoli gestiti a commessa/fasi)...")))
             Me.LogWrite(Now & Me.oApp.Tr(Me, 130365994425436746, " Passo 4 di 12: creazione domanda indipendente (22 di 27: allineamento articoli gestiti a commessa/fasi)..."), False)
 
             'aggiorna attuale commessa/fase per articoli gestiti a commessa/fasi
@@ -291,7 +291,7 @@ Partial Public Class CLEDBEMRP
             End If
 
             'gestione stato di avanzamento
-            RaiseEvent ThrowRemoteEvent("AGGLABEL_:", Me.oApp.Tr(Me, 130365994575123288, "Passo 4 di 12: creazione domanda indipendente (23 di 27: controllo su articoli fittizi a commessa/fase)..."))
+            ThrowRemoteEvent(New NTSEventArgs("AGGLABEL_:", Me.oApp.Tr(Me, 130365994575123288, "Passo 4 di 12: creazione domanda indipendente (23 di 27: controllo su articoli fittizi a commessa/fase)...")))
             Me.LogWrite(Now & Me.oApp.Tr(Me, 130365994681685106, " Passo 4 di 12: creazione domanda indipendente (23 di 27: controllo su articoli fittizi a commessa/fase)..."), False)
 
             'controllo su articoli fittizi sulla commessa/fase (direttamente in bei)
@@ -308,7 +308,7 @@ Partial Public Class CLEDBEMRP
             ' Runs only when the default job option is on and a default job code greater than zero
             ' is set.
             If bConsideraCommessaPredef And lCommessaPredef > 0 Then
-                RaiseEvent ThrowRemoteEvent("AGGLABEL_:", Me.oApp.Tr(Me, 130365994864340187, "Passo 4 di 12: creazione domanda indipendente (24 di 27: controllo su commessa/commessa predefinita)..."))
+                ThrowRemoteEvent(New NTSEventArgs("AGGLABEL_:", Me.oApp.Tr(Me, 130365994864340187, "Passo 4 di 12: creazione domanda indipendente (24 di 27: controllo su commessa/commessa predefinita)...")))
                 Me.LogWrite(Now & Me.oApp.Tr(Me, 130365994960433322, " Passo 4 di 12: creazione domanda indipendente (24 di 27: controllo su commessa/commessa predefinita)..."), False)
                 'gestione stato di avanzamento
                 'controllo differenza tra commessa e commessa predefinita, se configurata (direttamente in bei)
@@ -322,7 +322,7 @@ Partial Public Class CLEDBEMRP
             End If
 
             If bAnticipaDatConsSuICDiFpFence Then
-                RaiseEvent ThrowRemoteEvent("AGGLABEL_:", Me.oApp.Tr(Me, 130365995145275889, "Passo 4 di 12: creazione domanda indipendente (25 di 27: anticipo date di consegna I.C. di FpFence)..."))
+                ThrowRemoteEvent(New NTSEventArgs("AGGLABEL_:", Me.oApp.Tr(Me, 130365995145275889, "Passo 4 di 12: creazione domanda indipendente (25 di 27: anticipo date di consegna I.C. di FpFence)...")))
                 Me.LogWrite(Now & Me.oApp.Tr(Me, 130365995227775361, " Passo 4 di 12: creazione domanda indipendente (25 di 27: anticipo date di consegna I.C. di FpFence)..."), False)
                 'Anticipo delle consegne sui fabbisogni I.C. di articoli fittizi FpFence
                 '
@@ -354,7 +354,7 @@ Partial Public Class CLEDBEMRP
                 Dim row As DataRow
                 Dim nRow As Integer
 
-                RaiseEvent ThrowRemoteEvent("AGGLABEL_:", Me.oApp.Tr(Me, 130365995347774593, "Passo 4 di 12: creazione domanda indipendente (26 di 27: normalizzazione date di consegna per raggruppamenti)..."))
+                ThrowRemoteEvent(New NTSEventArgs("AGGLABEL_:", Me.oApp.Tr(Me, 130365995347774593, "Passo 4 di 12: creazione domanda indipendente (26 di 27: normalizzazione date di consegna per raggruppamenti)...")))
                 Me.LogWrite(Now & Me.oApp.Tr(Me, 130365995429805318, " Passo 4 di 12: creazione domanda indipendente (26 di 27: normalizzazione date di consegna per raggruppamenti)..."), False)
                 'Ciclo sulle domande indipendenti
                 If oCldEmrp.CreaDomind8_26(strDittaCorrente, tmpTbDieproofNC) = False Then Return False
@@ -386,7 +386,7 @@ Partial Public Class CLEDBEMRP
                 tmpTbDieproofNC.Dispose()
 
 
-                RaiseEvent ThrowRemoteEvent("AGGLABEL_:", Me.oApp.Tr(Me, 130365995579491860, "Passo 4 di 12: creazione domanda indipendente (27 di 27: normalizzazione date di consegna per raggruppamenti: articoli a fasi)..."))
+                ThrowRemoteEvent(New NTSEventArgs("AGGLABEL_:", Me.oApp.Tr(Me, 130365995579491860, "Passo 4 di 12: creazione domanda indipendente (27 di 27: normalizzazione date di consegna per raggruppamenti: articoli a fasi)...")))
                 Me.LogWrite(Now & Me.oApp.Tr(Me, 130365995709803526, " Passo 4 di 12: creazione domanda indipendente (27 di 27: normalizzazione date di consegna per raggruppamenti: articoli a fasi)..."), False)
                 'Ciclo sulle domande indipendenti articoli a fasi 
                 If oCldEmrp.CreaDomind8_27(strDittaCorrente, tmpTbDieproofNC) = False Then Return False
@@ -428,7 +428,7 @@ Partial Public Class CLEDBEMRP
             Else
                 ' On this path the function ends without a Return, so it yields the Boolean
                 ' default, False.
-                RaiseEvent ThrowRemoteEvent("", CLN__STD.GestError(Err, Me, "", Me.oApp.InfoError, "", False))
+                ThrowRemoteEvent(New NTSEventArgs("", CLN__STD.GestError(Err, Me, "", Me.oApp.InfoError, "", False)))
             End If
 
 

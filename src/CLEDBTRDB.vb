@@ -58,6 +58,34 @@ Public Class CLEDBTRDB
         RaiseEvent RemoteEvent(Me, e)
     End Sub
 
+    ''' <summary>
+    ''' A date moved to the first day of its grouping period: G blocks of nGgRagg days, S week
+    ''' (Monday), M month, A year, D/Q tenths/halves of the month, B/T/R/U blocks of 2/3/4/6 months;
+    ''' no period, or another code, leaves it as it is.
+    ''' </summary>
+    Public Overridable Function RaggDate(ByVal bRaggShift As Boolean, ByVal dtIn As Date, ByVal strPerRagg As String, ByVal nGgRagg As Integer,
+                                         ByVal bEsclFestivi As Boolean, ByVal strCodart As String, ByVal nFase As Integer,
+                                         ByVal nMagaz As Integer, ByVal nCarscar As Integer) As Date
+        Select Case Trim(strPerRagg)
+            Case "G"
+                If nGgRagg > 1 Then Return dtIn.AddDays(-(CInt((dtIn - #1/1/1900#).TotalDays) Mod nGgRagg))
+            Case "S"
+                Return dtIn.AddDays(-((CInt(dtIn.DayOfWeek) + 6) Mod 7))
+            Case "M"
+                Return New Date(dtIn.Year, dtIn.Month, 1)
+            Case "A"
+                Return New Date(dtIn.Year, 1, 1)
+            Case "D"
+                Return New Date(dtIn.Year, dtIn.Month, Math.Min((dtIn.Day - 1) \ 10, 2) * 10 + 1)
+            Case "Q"
+                Return New Date(dtIn.Year, dtIn.Month, IIf(dtIn.Day <= 15, 1, 16))
+            Case "B", "T", "R", "U"
+                Dim nMesi As Integer = CInt(Choose(" BTRU".IndexOf(Trim(strPerRagg)), 2, 3, 4, 6))
+                Return New Date(dtIn.Year, ((dtIn.Month - 1) \ nMesi) * nMesi + 1, 1)
+        End Select
+        Return dtIn
+    End Function
+
     ''' <summary>The run log, BSDBEMRP.log in AscDir.</summary>
     Public ReadOnly Property FileLog() As String
         Get
