@@ -181,16 +181,11 @@ Partial Public Class CLDDBEMRP
         Return True
     End Function
 
-    ''' <summary>The low-level code of an article (ar_llcode), or of its phase (af_llcode) when it is managed by phases; no row when not computed.</summary>
+    ''' <summary>The low-level code of the run (ZZLLC) of an article, or of its phase when it is managed by phases; no row when not computed.</summary>
     Public Overridable Function TrattaSL5C_2(ByVal strDitta As String, ByVal strCodart As String, ByVal strGesfasi As String, ByVal nFase As Integer,
                                              ByRef dtt As DataTable) As Boolean
-        If strGesfasi = "S" Then
-            Riempi(dtt, "SELECT af_llcode AS zln_llcode FROM ARTFASI WHERE codditt = @ditta AND af_codart = @codart AND af_fase = @fase " &
-                   "AND af_llcode IS NOT NULL", "@ditta", strDitta, "@codart", strCodart, "@fase", nFase)
-        Else
-            Riempi(dtt, "SELECT ar_llcode AS zln_llcode FROM ARTICO WHERE codditt = @ditta AND ar_codart = @codart AND ar_llcode IS NOT NULL",
-                   "@ditta", strDitta, "@codart", strCodart)
-        End If
+        Riempi(dtt, "SELECT zln_llcode FROM ZZLLC WHERE codditt = @ditta AND zln_codart = @codart AND zln_fase = @fase AND zln_llcode IS NOT NULL",
+               "@ditta", strDitta, "@codart", strCodart, "@fase", IIf(strGesfasi = "S", nFase, 0))
         Return True
     End Function
 

@@ -3,9 +3,10 @@ Public Class EsplosioneTests
 
     Private Shared Sub Articolo(a As Ambiente, strCodart As String, strTipo As String, Optional strCoddb As String = Nothing,
                                 Optional nRrfence As Integer = 0, Optional dFcorrlt As Decimal = 0, Optional strConsmrp As String = "S")
-        a.Sql("INSERT INTO ARTICO (codditt, ar_codart, ar_unmis, ar_tipoart, ar_coddb, ar_rrfence, ar_fcorrlt, ar_consmrp, ar_llcode, ar_forn) " &
-              "VALUES ('PROVA', @art, 'PZ', @tipo, @db, @rr, @fc, @cons, 1, 100)",
+        a.Sql("INSERT INTO ARTICO (codditt, ar_codart, ar_unmis, ar_tipoart, ar_coddb, ar_rrfence, ar_fcorrlt, ar_consmrp, ar_forn) " &
+              "VALUES ('PROVA', @art, 'PZ', @tipo, @db, @rr, @fc, @cons, 100)",
               "@art", strCodart, "@tipo", strTipo, "@db", strCoddb, "@rr", nRrfence, "@fc", dFcorrlt, "@cons", strConsmrp)
+        a.Sql("INSERT INTO ZZLLC VALUES ('PROVA', @art, 0, 1)", "@art", strCodart)
     End Sub
 
     Private Shared Sub Riga(a As Ambiente, strCoddb As String, nRiga As Integer, strComp As String, dCoeff As Decimal, Optional strDatini As String = Nothing)
