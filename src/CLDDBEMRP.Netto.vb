@@ -42,7 +42,7 @@ Partial Public Class CLDDBEMRP
     ''' <summary>
     ''' The secondary requirements start again from the primary ones: level 0, each in its own
     ''' warehouse (parent, root and netting warehouse alike), its article as parent and root, and the
-    ''' low-level code of the article (of its phase, ARTFASI af_llcode, for articles by phase) as band.
+    ''' low-level code of the run (ZZLLC) of the article (of its phase for articles by phase) as band.
     ''' </summary>
     Public Overridable Function CreaNetFabSecLowLevelCode8_3(ByVal strDitta As String) As Boolean
         EseguiComando("DELETE FROM ZZFABSEC WHERE codditt = @ditta", "@ditta", strDitta)
@@ -56,7 +56,7 @@ Partial Public Class CLDDBEMRP
                       "SELECT p.codditt, p.instid, ROW_NUMBER() OVER (ORDER BY p.ttp_progr), ttp_codart, ttp_codmaga, ttp_datcons, " &
                       "COALESCE(ttp_datord, ttp_datcons), ttp_unmis, ttp_ump, ttp_colli, ttp_quant, COALESCE(ttp_commeca, 0), ttp_subcommeca, ttp_datval, " &
                       "ttp_codclie, ttp_misura1, ttp_misura2, ttp_misura3, " &
-                      "COALESCE(CASE WHEN ar_gesfasi = 'S' THEN af_llcode END, ar_llcode, 0), " &
+                      "COALESCE(zln_llcode, 0), " &
                       "CASE WHEN COALESCE(ttp_commecaord, 0) <> 0 THEN ttp_commecaord ELSE COALESCE(ttp_commeca, 0) END, ttp_subcommeca, " &
                       "ttp_codart, ttp_codart, ttp_tipork, ttp_anno, ttp_serie, ttp_numord, ttp_riga, ttp_progrlp, ttp_progrpv, " &
                       "ttp_codmaga, 0, 0, 'M', 0, ' ', ' ', ' ', ' ', 'N', 0, 0, 0, '2099-01-01', '2099-01-01', " &
@@ -64,7 +64,8 @@ Partial Public Class CLDDBEMRP
                       "COALESCE(ttp_tctaglia, ' '), COALESCE(ttp_tcindtagl, 0), COALESCE(ttp_tctaglia, ' '), COALESCE(ttp_tcindtagl, 0), " &
                       "COALESCE(ttp_tctaglia, ' '), COALESCE(ttp_tcindtagl, 0), ttp_descr1, COALESCE(ttp_totgg, 0) " &
                       "FROM ZZFABPRI p LEFT JOIN ARTICO ar ON ar.codditt = p.codditt AND ar_codart = ttp_codart " &
-                      "LEFT JOIN ARTFASI af ON af.codditt = p.codditt AND af_codart = ttp_codart AND af_fase = COALESCE(ttp_faseterz, 0) " &
+                      "LEFT JOIN ZZLLC l ON l.codditt = p.codditt AND zln_codart = ttp_codart " &
+                      "AND zln_fase = CASE WHEN ar_gesfasi = 'S' THEN COALESCE(ttp_faseterz, 0) ELSE 0 END " &
                       "WHERE p.codditt = @ditta", "@ditta", strDitta)
         Return True
     End Function
@@ -114,12 +115,11 @@ Partial Public Class CLDDBEMRP
     End Function
 
     ''' <summary>
-    ''' The low-level codes to process, ascending: those of the articles and phases, those of the
+    ''' The low-level codes to process, ascending: those of the run (ZZLLC), those of the
     ''' requirements, and 9999 (where the requirements of a loop in the bills of materials go).
     ''' </summary>
     Public Overridable Function CreaNetFabSecLowLevelCode8_5(ByVal strDitta As String, ByRef dttLLC As DataTable) As Boolean
-        Riempi(dttLLC, "SELECT zln_llcode FROM (SELECT ar_llcode AS zln_llcode FROM ARTICO WHERE codditt = @ditta AND ar_llcode IS NOT NULL " &
-                       "UNION SELECT af_llcode FROM ARTFASI WHERE codditt = @ditta AND af_llcode IS NOT NULL " &
+        Riempi(dttLLC, "SELECT zln_llcode FROM (SELECT zln_llcode FROM ZZLLC WHERE codditt = @ditta AND zln_llcode IS NOT NULL " &
                        "UNION SELECT ttn_fascialiv FROM ZZFABSEC WHERE codditt = @ditta AND ttn_fascialiv IS NOT NULL " &
                        "UNION SELECT 9999) ORDER BY zln_llcode", "@ditta", strDitta)
         Return True
@@ -224,12 +224,17 @@ Partial Public Class CLDDBEMRP
                                      "@ditta", strDitta, "@codart", strCodart, "@fase", nFase, "@maga", nCodmaga, "@commeca", lCommeca), 3)
     End Function
 
-    ''' <summary>The availability of an article, phase, size, warehouse and job up to a date, as column Somma.</summary>
+    ''' <summary>
+    ''' The availability of an article, phase, size and warehouse up to a date, as column Somma: of the
+    ''' job (strColCommessa ttd_commeca) or of the order's job (ttd_commecaord: what was ordered or is
+    ''' kept for the job, also of the articles not managed by job).
+    ''' </summary>
     Private Sub LeggiSommaDispSca(ByVal strDitta As String, ByVal strCodart As String, ByVal nFase As Integer, ByVal nIndiceTaglia As Integer,
-                                  ByVal nCodmaga As Integer, ByVal dtData As Date, ByVal lCommeca As Integer, ByRef dt As DataTable)
+                                  ByVal nCodmaga As Integer, ByVal dtData As Date, ByVal strColCommessa As String, ByVal lCommeca As Integer,
+                                  ByRef dt As DataTable)
         Riempi(dt, "SELECT COALESCE(SUM(ttd_quant - COALESCE(ttd_quantass, 0)), 0) AS Somma FROM ZZDISPSCA WHERE codditt = @ditta " &
                    "AND ttd_codart = @codart AND COALESCE(ttd_faseterz, 0) = @fase AND COALESCE(ttd_tcindtagl, 0) = @taglia " &
-                   "AND ttd_codmaga = @maga AND COALESCE(ttd_commeca, 0) = @commeca AND ttd_datcons <= @data",
+                   "AND ttd_codmaga = @maga AND COALESCE(" & strColCommessa & ", 0) = @commeca AND ttd_datcons <= @data",
                "@ditta", strDitta, "@codart", strCodart, "@fase", nFase, "@taglia", nIndiceTaglia, "@maga", nCodmaga,
                "@commeca", lCommeca, "@data", dtData)
     End Sub
@@ -237,27 +242,27 @@ Partial Public Class CLDDBEMRP
     Public Overridable Function LeggiEsistenza8(ByVal strDitta As String, ByVal strCodart As String, ByVal nFase As Integer,
                                                 ByVal nIndiceTaglia As Integer, ByVal nCodmaga As Integer, ByVal dtData As Date,
                                                 ByVal lCommeca As Integer, ByRef oDt As DataTable) As Boolean
-        LeggiSommaDispSca(strDitta, strCodart, nFase, nIndiceTaglia, nCodmaga, dtData, lCommeca, oDt)
+        LeggiSommaDispSca(strDitta, strCodart, nFase, nIndiceTaglia, nCodmaga, dtData, "ttd_commeca", lCommeca, oDt)
         Return True
     End Function
 
     Public Overridable Function LeggiEsistenza8OrdImp(ByVal strDitta As String, ByVal strCodart As String, ByVal nFase As Integer,
                                                       ByVal nIndiceTaglia As Integer, ByVal nCodmaga As Integer, ByVal dtData As Date,
                                                       ByVal lCommeca As Integer, ByRef dt As DataTable) As Boolean
-        LeggiSommaDispSca(strDitta, strCodart, nFase, nIndiceTaglia, nCodmaga, dtData, lCommeca, dt)
+        LeggiSommaDispSca(strDitta, strCodart, nFase, nIndiceTaglia, nCodmaga, dtData, "ttd_commecaord", lCommeca, dt)
         Return True
     End Function
 
     ''' <summary>
-    ''' The availability movements up to a date, oldest first, each with what is not yet assigned
-    ''' (ttd_quant) and what is (ttd_quantass).
+    ''' The availability movements of the order's job up to a date, oldest first, each with what is
+    ''' not yet assigned (ttd_quant) and what is (ttd_quantass).
     ''' </summary>
     Public Overridable Function LeggiEsistenza8OrdImpAssegna(ByVal strDitta As String, ByVal strCodart As String, ByVal nCodmaga As Integer,
                                                              ByVal dtData As Date, ByVal lCommeca As Integer, ByVal nFase As Integer,
                                                              ByVal nIndiceTaglia As Integer, ByRef oDt As DataTable) As Boolean
         Riempi(oDt, "SELECT ttd_progr, ttd_tipo, ttd_quant - COALESCE(ttd_quantass, 0) AS ttd_quant, COALESCE(ttd_quantass, 0) AS ttd_quantass " &
                     "FROM ZZDISPSCA WHERE codditt = @ditta AND ttd_codart = @codart AND ttd_codmaga = @maga AND ttd_datcons <= @data " &
-                    "AND COALESCE(ttd_commeca, 0) = @commeca AND COALESCE(ttd_faseterz, 0) = @fase AND COALESCE(ttd_tcindtagl, 0) = @taglia " &
+                    "AND COALESCE(ttd_commecaord, 0) = @commeca AND COALESCE(ttd_faseterz, 0) = @fase AND COALESCE(ttd_tcindtagl, 0) = @taglia " &
                     "AND ttd_quant - COALESCE(ttd_quantass, 0) <> 0 ORDER BY ttd_datcons, ttd_progr",
                "@ditta", strDitta, "@codart", strCodart, "@maga", nCodmaga, "@data", dtData, "@commeca", lCommeca, "@fase", nFase,
                "@taglia", nIndiceTaglia)
