@@ -10,6 +10,8 @@ CREATE TABLE TABINSTID (tii_tabella TEXT PRIMARY KEY, tii_ultimo INTEGER);
 -- Activity log.
 CREATE TABLE ACTLOG (codditt TEXT, al_data TEXT, al_programma TEXT, al_programma2 TEXT, al_rif1 TEXT, al_rif2 TEXT,
   al_tipo TEXT, al_stato TEXT, al_testo TEXT);
+-- Alerts of the programs (CLELBMENU.Verifica_Genera_Alert): company, program, alert type, message.
+CREATE TABLE ALERT (codditt TEXT, alr_programma TEXT, alr_tipo INTEGER, alr_messaggio TEXT);
 -- Company data: date of the last closing of progressive totals.
 CREATE TABLE TABANAZ (codditt TEXT, tb_dtulap TEXT);
 -- Cost parameters: price list of loaded materials.
@@ -20,10 +22,10 @@ CREATE TABLE TABSTAG (codditt TEXT, tb_codstag INTEGER, tb_desstag TEXT);
 CREATE TABLE TABVARI (codditt TEXT, tb_codvari TEXT, tb_desvari TEXT);
 -- Values of the variants.
 CREATE TABLE TABVALV (codditt TEXT, tb_codvari TEXT, tb_valvari TEXT, tb_desvalv TEXT);
--- BDDBEMRP.core.sql: master, document and work tables of the batch MRP run (SQLite).
+-- Below: the master, document and work tables of the batch MRP run.
 -- Dates are TEXT yyyy-MM-dd. Work tables (ZZ*/TT*) are scoped by codditt and, for TT*, instid.
--- Settings, instance ids, activity log and the simple lookup tables (REGISTRO, IMPOSTAZIONI, TABINSTID,
--- ACTLOG, TABANAZ, TABPEAC, TABSTAG, TABVARI, TABVALV, ALERT) live in another file.
+-- Settings, instance ids, activity log, alerts and the simple lookup tables (REGISTRO, IMPOSTAZIONI, TABINSTID,
+-- ACTLOG, ALERT, TABANAZ, TABPEAC, TABSTAG, TABVARI, TABVALV) are at the top of this file.
 
 -- ===================== Master tables =====================
 
@@ -31,6 +33,7 @@ CREATE TABLE TABVALV (codditt TEXT, tb_codvari TEXT, tb_valvari TEXT, tb_desvalv
 CREATE TABLE ARTICO (
   codditt TEXT, ar_codart TEXT, ar_descr TEXT, ar_desint TEXT, ar_note TEXT,
   ar_unmis TEXT, ar_unmis2 TEXT, ar_confez2 TEXT, ar_um4 TEXT, ar_umdapra TEXT, ar_umpdapra TEXT,
+  ar_conver NUMERIC, ar_qtacon2 NUMERIC, ar_conv4 NUMERIC,     -- ar_unmis held by one ar_unmis2 / ar_confez2 / ar_um4
   ar_tipoart TEXT,                                   -- P finished, S semi-finished, M raw material, F phantom
   ar_inven TEXT DEFAULT 'S',                         -- S = inventory article (bIncludiArtNoInventario)
   ar_tipoopz TEXT, ar_gesvar TEXT, ar_codvar1 TEXT, ar_codmod TEXT, ar_valvar1 TEXT, ar_valvar2 TEXT,
@@ -144,12 +147,13 @@ CREATE TABLE TABVALU (
   codditt TEXT, tb_codvalu INTEGER, tb_desvalu TEXT, tb_decimp INTEGER
 );
 
--- Exchange rates per currency and date (name picked).
+-- Exchange rates per currency and date (name picked), common to the companies (CercaCambioDiOggi gets none):
+-- units of the currency for one unit of the company's currency.
 CREATE TABLE CAMBI (
-  codditt TEXT, cb_codvalu INTEGER, cb_data TEXT, cb_cambio NUMERIC
+  cb_codvalu INTEGER, cb_data TEXT, cb_cambio NUMERIC
 );
 
--- Price lists (name picked); 0 / '' in a key column = any.
+-- Price lists (name picked); 0 / '' in a key column = any, but lc_codvalu is the currency of the price (0 company's).
 CREATE TABLE LISTINI (
   codditt TEXT, lc_listino INTEGER, lc_codart TEXT, lc_conto INTEGER, lc_codvalu INTEGER, lc_unmis TEXT,
   lc_fase INTEGER, lc_codlavo INTEGER, lc_datini TEXT, lc_datfin TEXT, lc_daquant NUMERIC,
@@ -316,7 +320,7 @@ CREATE TABLE ZZDISPSCA (
   ttd_subcommeca TEXT, ttd_codclie INTEGER, ttd_progrfs INTEGER, ttd_progrfs2 INTEGER,
   ttd_tipo TEXT, ttd_descr TEXT, ttd_note TEXT,
   ttd_misura1 NUMERIC, ttd_misura2 NUMERIC, ttd_misura3 NUMERIC,
-  ttd_datordmax TEXT,                                -- arg 30 (date handed over as text; '' = none)
+  ttd_datordmax TEXT,                                -- arg 30 (date handed over as text; NULL = none)
   ttd_commecaord INTEGER, ttd_riserva INTEGER, ttd_conto INTEGER, ttd_taskid INTEGER,
   ttd_faseterz INTEGER, ttd_tctaglia TEXT, ttd_tcindtagl INTEGER,
   ttd_quantass NUMERIC DEFAULT 0,                    -- quantity already assigned
@@ -334,7 +338,7 @@ CREATE TABLE ZZASSDISP (
   tta_dsprogrol INTEGER, tta_dstprogrol INTEGER, tta_dsdatcons TEXT,
   tta_fataskid INTEGER, tta_flag1 TEXT, tta_flag2 TEXT,   -- args 27-28, always 'N'
   tta_commecaord INTEGER,
-  tta_tiporiga INTEGER,                              -- 3 demand (FA) row, 0 supply (DS) row
+  tta_tiporiga INTEGER,                              -- 3 demand (FA) row, 0 supply (DS) row, 1 assignment (both sides)
   tta_faimpl TEXT, tta_tctaglia TEXT, tta_tcindtagl INTEGER
 );
 

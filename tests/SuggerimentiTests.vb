@@ -118,4 +118,107 @@ Public Class SuggerimentiTests
         End Using
     End Sub
 
+    ''' <summary>The cached article tables that RaggDateEx reads (as Elabora loads them), no grouping.</summary>
+    Private Shared Sub Articoli(a As Ambiente, strArt As String, nGGant As Integer, nGGpost As Integer)
+        a.Sql("INSERT INTO ARTICO (codditt, ar_codart, ar_ggant, ar_ggpost, ar_perragg, ar_ggragg) VALUES ('PROVA', @art, @ant, @post, ' ', 0)",
+              "@art", strArt, "@ant", nGGant, "@post", nGGpost)
+        a.oEnt.bEscludiArtmaga = True
+        a.oEnt.dttArtArti = a.Tab("SELECT * FROM ARTICO WHERE codditt = 'PROVA'")
+        a.oEnt.dtDataElab = #1/1/2026#
+        a.oEnt.dtMinAntPost = #1/1/2026#
+    End Sub
+
+    ''' <summary>Demand of 30 on 1 Feb, supplier order 5 of 30 due 5 Feb (10 days of advance): one AO to 1 Feb; article C, whose order is due in time, gets none.</summary>
+    <Fact>
+    Public Sub SegnalaAnticipi_OrdineInRitardoAnticipato()
+        Using a As New Ambiente
+            Articoli(a, "A", 10, 0)
+            Articoli(a, "C", 10, 0)
+            Disp(a, 1, "S", "2026-02-01", -30)
+            Disp(a, 2, "B", "2026-02-05", 30, "O", 5)
+            Disp(a, 3, "B", "2026-01-10", 20, "O", 6, 0, "G", 0, "C")
+            Disp(a, 4, "S", "2026-02-01", -20, , , , "G", 0, "C")
+            Assert.True(a.oEnt.SegnalaAnticipi())
+            Dim t As DataTable = Sugg(a)
+            Assert.Equal(1, t.Rows.Count)
+            Assert.Equal("AO", NTSCStr(t.Rows(0)!tts_tiposug))
+            Assert.Equal("Ordine a fornitore (anno 2026) n. 5 riga 1", NTSCStr(t.Rows(0)!tts_descr))
+            Assert.Equal(30D, NTSCDec(t.Rows(0)!tts_quant))
+            Assert.Equal(#2/5/2026#, NTSCDate(t.Rows(0)!tts_datcons))
+            Assert.Equal(#2/1/2026#, NTSCDate(t.Rows(0)!tts_datsug))
+        End Using
+    End Sub
+
+    ''' <summary>A need of 50 takes the 20 of both orders within the 5 days of advance; the order due later is not used and the rest is logged.</summary>
+    <Fact>
+    Public Sub SegnalaAnticipi_PiuOrdiniEFinestra()
+        Using a As New Ambiente
+            Articoli(a, "A", 5, 0)
+            Disp(a, 1, "S", "2026-02-01", -50)
+            Disp(a, 2, "B", "2026-02-03", 20, "O", 5)
+            Disp(a, 3, "E", "2026-02-05", 20, "O", 0, 12)
+            Disp(a, 4, "C", "2026-02-20", 10, "H", 7)
+            Assert.True(a.oEnt.SegnalaAnticipi())
+            Dim t As DataTable = Sugg(a)
+            Assert.Equal(2, t.Rows.Count)
+            Assert.Equal(5, NTSCInt(t.Rows(0)!tts_numord))
+            Assert.Equal(20D, NTSCDec(t.Rows(0)!tts_quant))
+            Assert.Equal(12, NTSCInt(t.Rows(1)!tts_progrol))
+            Assert.Equal(20D, NTSCDec(t.Rows(1)!tts_quant))
+            Assert.Contains("non trovati ordini da anticipare", File.ReadAllText(a.oEnt.FileLog))
+        End Using
+    End Sub
+
+    ''' <summary>With the assignment table: order 5 due 10 Jan covers a demand of 1 Mar (5 days of postponement): PO to 1 Mar; order 6 due 26 Feb for the same demand is in time.</summary>
+    <Fact>
+    Public Sub SegnalaPosticipiNew_OrdineInAnticipo()
+        Using a As New Ambiente
+            Articoli(a, "A", 0, 5)
+            Ass(a, 1, "O", 5, 0, "2026-01-10", "2026-03-01", 30)
+            Ass(a, 2, "O", 6, 0, "2026-02-26", "2026-03-01", 10)
+            a.Sql("INSERT INTO ORDRIG (codditt, or_tipork, or_anno, or_serie, or_numord, or_riga, or_codart, or_ump, or_quant, or_quaeva, or_subcommeca) " &
+                  "VALUES ('PROVA', 'O', 2026, ' ', 5, 1, 'A', 'PZ', 30, 0, ' ')")
+            Assert.True(a.oEnt.SegnalaPosticipiNew())
+            Dim t As DataTable = Sugg(a)
+            Assert.Equal(1, t.Rows.Count)
+            Assert.Equal("PO", NTSCStr(t.Rows(0)!tts_tiposug))
+            Assert.Equal(5, NTSCInt(t.Rows(0)!tts_numord))
+            Assert.Equal(30D, NTSCDec(t.Rows(0)!tts_quant))
+            Assert.Equal(30D, NTSCDec(t.Rows(0)!tts_quantdoc))
+            Assert.Equal(#3/1/2026#, NTSCDate(t.Rows(0)!tts_datsug))
+        End Using
+    End Sub
+
+    ''' <summary>Without the assignment table: order 5 of 50 due 10 Jan, first needed on 30 Jan: PO to 30 Jan and its availability row moves there.</summary>
+    <Fact>
+    Public Sub SegnalaPosticipi_OrdineInAnticipo()
+        Using a As New Ambiente
+            Articoli(a, "A", 0, 5)
+            Disp(a, 1, "B", "2026-01-10", 50, "O", 5)
+            Disp(a, 2, "S", "2026-01-30", -50)
+            Disp(a, 3, "A", "2026-01-01", 5, , , , "G", 0, "Z")
+            Assert.True(a.oEnt.SegnalaPosticipi())
+            Dim t As DataTable = Sugg(a)
+            Assert.Equal(1, t.Rows.Count)
+            Assert.Equal("PO", NTSCStr(t.Rows(0)!tts_tiposug))
+            Assert.Equal(50D, NTSCDec(t.Rows(0)!tts_quant))
+            Assert.Equal(#1/10/2026#, NTSCDate(t.Rows(0)!tts_datcons))
+            Assert.Equal(#1/30/2026#, NTSCDate(t.Rows(0)!tts_datsug))
+            Assert.Equal(#1/30/2026#, NTSCDate(a.Tab("SELECT ttd_datcons FROM ZZDISPSCA WHERE ttd_progr = 1").Rows(0)(0)))
+        End Using
+    End Sub
+
+    ''' <summary>An order needed before its date plus the days of postponement is not postponed.</summary>
+    <Fact>
+    Public Sub SegnalaPosticipi_NecessarioPrimaDellaNuovaData()
+        Using a As New Ambiente
+            Articoli(a, "A", 0, 5)
+            Disp(a, 1, "B", "2026-01-10", 50, "O", 5)
+            Disp(a, 2, "S", "2026-01-12", -50)
+            Disp(a, 3, "A", "2026-01-01", 5, , , , "G", 0, "Z")
+            Assert.True(a.oEnt.SegnalaPosticipi())
+            Assert.Equal(0, Sugg(a).Rows.Count)
+        End Using
+    End Sub
+
 End Class
