@@ -8,10 +8,11 @@
 ''' </summary>
 Partial Public Class CLDDBEMRP
 
-    ''' <summary>1: empties the availability and the assignment records of the company.</summary>
+    ''' <summary>1: empties the availability, the assignment and the action-suggestion records of the company.</summary>
     Public Overridable Function CreaDispSca8_1(ByVal strDitta As String) As Boolean
         EseguiComando("DELETE FROM ZZDISPSCA WHERE codditt = @ditta", "@ditta", strDitta)
         EseguiComando("DELETE FROM ZZASSDISP WHERE codditt = @ditta", "@ditta", strDitta)
+        EseguiComando("DELETE FROM ZZSUGGAZ WHERE codditt = @ditta", "@ditta", strDitta)
         Return True
     End Function
 
