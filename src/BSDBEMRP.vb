@@ -31,9 +31,11 @@ Public Module BSDBEMRP
             oEnt.Init(oApp, Nothing, oMenu, "", False, "", "")
             If Not oEnt.LeggiRegistro() Then Return 1
             If oEnt.strMsgReg <> "" Then Console.WriteLine(oEnt.strMsgReg)
-            If Not oEnt.CaricaControlli() Then Return 1
+            Dim bRicorsione As Boolean = False
+            If Not oEnt.Elabora(bRicorsione) Then Return 1
             If Not oEnt.ScriviActLog() Then Return 1
-            Console.WriteLine("Proposte d'ordine scritte: " & oEnt.lContaOrList)
+            If oEnt.bGestAlert AndAlso Not oEnt.AlertMRPEseguito() Then Return 1
+            Console.WriteLine("Proposte d'ordine scritte: " & (oEnt.lContaOrList - oEnt.lOrdlistDel))
             Return 0
         Catch ex As Exception
             Console.Error.WriteLine(ex.Message)

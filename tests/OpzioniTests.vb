@@ -1,4 +1,4 @@
-''' <summary>Options, parameter file, options log, saved option sets, code checks, instance ids, the start.</summary>
+''' <summary>Options, parameter file, options log, saved option sets, code checks, instance ids.</summary>
 Public Class OpzioniTests
 
     <Fact>
@@ -123,19 +123,6 @@ Public Class OpzioniTests
     Public Sub IstanziaCondCommerciali()
         Using a As New Ambiente
             Assert.IsType(Of SOLNONEXCondCommerciali)(a.oEnt.IstanziaSOLNONEXCondCommerciali())
-        End Using
-    End Sub
-
-    <Fact>
-    Public Sub Avvio_EsceZeroEScriveLeOpzioni_UnoSenzaFile()
-        Using a As New Ambiente
-            a.FileParametri("MRP1.BUB", "eddatelab;01/02/2027")
-            a.oApp.Batch = True
-            a.oApp.AvvioProgrammaParametri = "\MRP1.BUB"
-            Assert.Equal(0, BSDBEMRP.Esegui(a.oApp))
-            Assert.Contains("01/02/2027", CStr(a.Tab("SELECT al_testo FROM ACTLOG").Rows(0)(0)))
-            a.oApp.AvvioProgrammaParametri = "\MRP2.BUB"
-            Assert.Equal(1, BSDBEMRP.Esegui(a.oApp))
         End Using
     End Sub
 End Class

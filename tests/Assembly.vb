@@ -1,0 +1,2 @@
+' The start's tests capture the console, so tests run one at a time.
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
