@@ -1,5 +1,3 @@
-Imports System.IO
-
 ''' <summary>
 ''' The batch MRP run: dotnet run --project src -- &lt;company database file&gt; &lt;company code&gt; [batch parameters]
 ''' </summary>

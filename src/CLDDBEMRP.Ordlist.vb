@@ -1,5 +1,3 @@
-Imports System.Globalization
-
 ''' <summary>
 ''' Step 11 of the run (CreaOrdListLLC8): the temporary proposals of TTORLIST completed with prices
 ''' and discounts, merged by article and date, numbered and saved into ORDLIST with their phases,

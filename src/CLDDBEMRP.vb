@@ -1,5 +1,3 @@
-Imports System.Globalization
-
 ''' <summary>
 ''' The data class of the MRP run. This part holds the options, the saved option sets, the code
 ''' checks and the table-instance ids; each step of the run has its own part

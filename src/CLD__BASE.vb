@@ -1,6 +1,3 @@
-Imports System.Globalization
-Imports System.Text.RegularExpressions
-
 ''' <summary>
 ''' The data-layer base: the one connection to the company database (SQLite stands in for the
 ''' ERP's database server) and the query helpers that every data method uses. Parameters are

@@ -1,5 +1,3 @@
-Imports System.IO
-
 ''' <summary>
 ''' The entity base: the company and application context, the data object named by strNomeDal,
 ''' the remote event, the run log, and the options that the bill-of-materials explosion reads.

@@ -1,6 +1,3 @@
-Imports System.Globalization
-Imports System.Reflection
-
 ''' <summary>
 ''' Framework functions that the entity calls unqualified: null-tolerant conversions, rounding,
 ''' filter literals, error handling, the company's licensed modules and class loading by name.
