@@ -5,8 +5,6 @@
 Public Class CLEDBTRDB
     Public strDittaCorrente As String = ""
     Public oApp As CLE__APP
-    Public oScript As INT__SCRIPT
-    Public strTabella As String = ""
     ''' <summary>The data module created by Init: "BD" + name gives the class "CLD" + name.</summary>
     Public strNomeDal As String = "BD__BASE"
     Public ocldBase As CLD__BASE
@@ -37,9 +35,7 @@ Public Class CLEDBTRDB
                                      ByVal strTabella As String, ByVal bRemoting As Boolean, ByVal strRemoteServer As String,
                                      ByVal strRemotePort As String) As Boolean
         oApp = App
-        oScript = oScriptEngine
         oCleComm = oCleLbmenu
-        Me.strTabella = strTabella
         strDittaCorrente = App.Ditta
         Dim tp As Type = GetType(CLEDBTRDB).Assembly.GetType("SytaVan.CLD" & strNomeDal.Substring(2), True, True)
         ocldBase = CType(Activator.CreateInstance(tp), CLD__BASE)
