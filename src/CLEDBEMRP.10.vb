@@ -882,7 +882,7 @@ Partial Public Class CLEDBEMRP
                     ' no grouping, no taglia (nTcRefTagl is 0, so no TC lines) and no default-job
                     ' borrowing. Only rows without any document reference read stock through
                     ' LeggiEsistenza8ROP, go through the reorder policy, and get a transfer or an
-                    ' order.
+                    ' order when the policy gives a quantity other than 0.
                     If bNuovaGestROP Then
                         strSqlAddict = " AND ttn_totgg = 1"
                         If oCldEmrp.CreaNetFabSecLowLevelCode8_5_1(strDittaCorrente, nLLCProcessato, strSqlAddict, dttTTOrdOrig) = False Then
@@ -942,7 +942,7 @@ Partial Public Class CLEDBEMRP
                                 End If
                             End If
 
-                            If NTSCInt(dttTTOrdOrig.Rows(jj).Item("ttn_liv")) = 0 And NTSCInt(dttTTOrdOrig.Rows(jj).Item("ttn_numord")) = 0 And NTSCInt(dttTTOrdOrig.Rows(jj).Item("ttn_progrlp")) = 0 And NTSCInt(dttTTOrdOrig.Rows(jj).Item("ttn_progrpv")) = 0 And NTSCInt(dttTTOrdOrig.Rows(jj).Item("ttn_progrol")) = 0 And NTSCInt(dttTTOrdOrig.Rows(jj).Item("ttn_taskid")) = 0 Then
+                            If NTSCInt(dttTTOrdOrig.Rows(jj).Item("ttn_liv")) = 0 And NTSCInt(dttTTOrdOrig.Rows(jj).Item("ttn_numord")) = 0 And NTSCInt(dttTTOrdOrig.Rows(jj).Item("ttn_progrlp")) = 0 And NTSCInt(dttTTOrdOrig.Rows(jj).Item("ttn_progrpv")) = 0 And NTSCInt(dttTTOrdOrig.Rows(jj).Item("ttn_progrol")) = 0 And NTSCInt(dttTTOrdOrig.Rows(jj).Item("ttn_taskid")) = 0 And dQtaOrdine <> 0 Then
                                 dQtaDaOrd = dQtaOrdine
                                 dColliDaOrd = dColliOrdine
                                 nMagRif = nMagApp

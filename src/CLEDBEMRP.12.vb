@@ -93,12 +93,12 @@ Partial Public Class CLEDBEMRP
                         Or NTSCStr(oRow("ttd_tipo")) = "I" Or NTSCStr(oRow("ttd_tipo")) = "J" Or NTSCStr(oRow("ttd_tipo")) = "K" Or NTSCStr(oRow("ttd_tipo")) = "L" _
                         Or NTSCStr(oRow("ttd_tipo")) = "$" Then
                         ' The amount assigned is the smaller of what is still requested and the
-                        ' row's own quantity. It is not capped by the running total.
-                        If dQuant < ArrDbl(NTSCDec(oRow("ttd_quant")), 3) Then
+                        ' running total.
+                        If dQuant < dQuantAssegn Then
                             dQuantDaAssegn = dQuant
                             dQuant = 0
                         Else
-                            dQuantDaAssegn = ArrDbl(NTSCDec(oRow("ttd_quant")), 3)
+                            dQuantDaAssegn = dQuantAssegn
                             dQuant = ArrDbl(dQuant - dQuantDaAssegn, 3)
                         End If
                         ' Takes the assigned part off the running total so the next rows see only

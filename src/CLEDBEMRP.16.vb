@@ -205,9 +205,8 @@ Partial Public Class CLEDBEMRP
 
                 'calcolo aggiornamento dq dm
                 nRifOrd = 0
-                ' Runs until every supplier row is used or until a row's own share (not the
-                ' running total) is 100. dPercRip starts at 0, so the first row is always read.
-                Do While Not nRifOrd = dtCatFor.Rows.Count And dPercRip < 100
+                ' Runs until every supplier row is used or until the running total is 100.
+                Do While Not nRifOrd = dtCatFor.Rows.Count And dTotPercRip < 100
 
                     ' Shares are rounded to 2 decimals before any comparison with 100.
                     dPercRip = ArrDbl(NTSCDec(dtCatFor.Rows(nRifOrd).Item("caf_percrip")), 2)
@@ -269,10 +268,10 @@ Partial Public Class CLEDBEMRP
                     If bNonConsideraTempi Then
                         dtMaxOrd = dtDataCons
                     Else
-                        ' Offset in days = fence + Int(lead factor × this supplier's share), added
-                        ' to the delivery date. For example, fence 5, factor 0.5, share 7 gives 5
-                        ' + Int(3.5) = 8 days.
-                        dtMaxOrd = oCleComm.DateAddEx(strDittaCorrente, "d", (nFence + Int(dDurappr * dQuantumpInUp)), dtDataCons)
+                        ' Offset in days = fence + Int(lead factor × this supplier's share), taken
+                        ' from the delivery date. For example, fence 5, factor 0.5, share 7 gives 5
+                        ' + Int(3.5) = 8 days earlier.
+                        dtMaxOrd = oCleComm.DateAddEx(strDittaCorrente, "d", ((nFence + Int(dDurappr * dQuantumpInUp)) * (-1)), dtDataCons)
                     End If
 
                     'ricerca progr ordine se quantità portata in ordine 

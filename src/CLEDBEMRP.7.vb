@@ -132,10 +132,10 @@ Partial Public Class CLEDBEMRP
             If Not oCldEmrp.CreaDispSca8_13(strDittaCorrente, bModLEX) Then Return False
 
             ''RETTIFICA DATE DI CONSEGNA PER ORDINI
-            ThrowRemoteEvent(New NTSEventArgs("AGGLABEL_:", oApp.Tr(Me, 130365913410642744, "Passo 3 di 11: creazione disponibilità scadenziata (14 di 19: rettifica date di consegna)...")))
+            ThrowRemoteEvent(New NTSEventArgs("AGGLABEL_:", oApp.Tr(Me, 130365913410642744, "Passo 3 di 12: creazione disponibilità scadenziata (14 di 19: rettifica date di consegna)...")))
             ' Delivery dates are corrected before sub-steps 15 and 16, which build their grouping
             ' keys from ttd_datcons.
-            Me.LogWrite(DateTime.Now & oApp.Tr(Me, 130365913550641848, " Passo 3 di 12: creazione disponibilità scadenziata (14 di 18: rettifica date di consegna)..."), False)
+            Me.LogWrite(DateTime.Now & oApp.Tr(Me, 130365913550641848, " Passo 3 di 12: creazione disponibilità scadenziata (14 di 19: rettifica date di consegna)..."), False)
             'CREA MESSAGGIO ANTE ESECUZIONE PASSO
             If Not oCldEmrp.CreaDispSca8_14(strDittaCorrente, strDatadisp, strDatelab, bNonConsidDataOrdiniROP, nchkNonconsdatord, nchkNonconsDatImp) Then Return False
 

@@ -159,6 +159,21 @@ Public Class EsplosioneTests
     End Sub
 
     <Fact>
+    Public Sub TrattaMp5_RipartizioneOltreIl100_NienteDopoIl100EOrdineAnticipato()
+        Using a As New Ambiente
+            Articolo(a, "M", "M", nRrfence:=10)
+            a.Sql("UPDATE ARTICO SET ar_ripriord = 'S', ar_minord = 0")
+            a.Sql("INSERT INTO RIPFORN VALUES ('PROVA', 'M', 1, 200, 60), ('PROVA', 'M', 2, 300, 50), ('PROVA', 'M', 3, 400, 30)")
+            Prepara(a)
+            Assert.True(Acquisto(a, "M", 3), a.Testi())
+            ' 60 % to 200, the rest to 300, nothing to 400; ordered the lead time before the delivery
+            Dim dtt = a.Tab("SELECT ol_conto || ':' || ol_quant, ol_datord FROM TTORLIST ORDER BY ol_progr")
+            Assert.Equal({"200:1.8", "300:1.2"}, dtt.Rows.Cast(Of DataRow).Select(Function(r) CStr(r(0))))
+            Assert.Equal(#3/10/2026#, dtt.Rows(1)!ol_datord)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub ConvQuantUM_FattoreDellArticolo_SenzaFattoreErrore()
         Using a As New Ambiente
             a.Sql("INSERT INTO ARTICO (codditt, ar_codart, ar_unmis, ar_unmis2, ar_conver, ar_confez2, ar_umdapra) VALUES " &

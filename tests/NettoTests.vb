@@ -169,23 +169,54 @@ Public Class NettoTests
     End Sub
 
     <Fact>
+    Public Sub CreaNetFabSecOrdImp_PreassegnazioneFinoAlProgressivo()
+        Using a As New Ambiente
+            Articolo(a, "P", "M", 0, strGescomm:="S")
+            Disponibilita(a, "P", -5, "2026-03-01", lCommeca:=5)
+            Disponibilita(a, "P", 10, "2026-03-11", "B", 5)
+            Disponibilita(a, "P", 3, "2026-03-31", "B", 5)
+            Fabbisogno(a, "P", 6, "2026-03-21", 5)
+            Fabbisogno(a, "P", 8, "2026-04-10", 5)
+            Prepara(a)
+            Assert.True(a.oEnt.CreaNetFabSecLowLevelCode8(), a.Testi())
+            ' the job's stock of -5 takes 5 of the +10 order: 5 and 3 are assigned, 14 - 8 = 6 to order
+            Assert.Equal("P:6", Proposte(a, "O"))
+            Assert.Equal("5 3", String.Join(" ", a.Tab("SELECT CAST(ttd_quantass AS INTEGER) FROM ZZDISPSCA WHERE ttd_tipo = 'B' ORDER BY ttd_progr").
+                                                 Rows.Cast(Of DataRow).Select(Function(r) CStr(r(0)))))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub CreaNetFabSecLowLevelCode8_PassoDelPuntoDiRiordino()
         Using a As New Ambiente
-            Articolo(a, "R", "M", 0)
-            a.Sql("UPDATE ARTICO SET ar_polriord = 'M', ar_scomin = 20, ar_minord = 10, ar_rrfence = 4")
-            ' the implicit requirement of a reorder-point article: no document, no quantity
-            a.Sql("INSERT INTO ZZFABPRI (codditt, instid, ttp_progr, ttp_codart, ttp_codmaga, ttp_datcons, ttp_datord, ttp_tipork, ttp_numord, " &
-                  "ttp_unmis, ttp_ump, ttp_colli, ttp_quant, ttp_commeca, ttp_totgg) VALUES ('PROVA', 0, 1, 'R', 1, '2026-03-01', '2026-03-01', ' ', 0, 'PZ', 'PZ', 0, 0, 0, 1)")
-            Disponibilita(a, "R", 12, "2026-03-01")
-            Disponibilita(a, "R", 3, "2026-05-01", "B")
-            Prepara(a)
-            a.oEnt.bNuovaGestROP = True
-            a.oEnt.nchkDomande(3) = 1
+            PuntoDiRiordino(a, 12)
             Assert.True(a.oEnt.CreaNetFabSecLowLevelCode8(), a.Testi())
             ' 12 in stock and 3 on order, at any date, are below the reorder point of 20: 5 to order, raised to the lot of 10,
             ' due after the article's lead time from the processing date
             Assert.Equal("R:10", Proposte(a, "O"))
             Assert.Equal(#3/5/2026#, a.Tab("SELECT ol_datcons FROM TTORLIST").Rows(0)(0))
+        End Using
+    End Sub
+
+    ''' <summary>A reorder-point article R (point 20, lot 10) with its implicit requirement (no document, no quantity) and stock.</summary>
+    Private Shared Sub PuntoDiRiordino(a As Ambiente, dGiac As Decimal)
+        Articolo(a, "R", "M", 0)
+        a.Sql("UPDATE ARTICO SET ar_polriord = 'M', ar_scomin = 20, ar_minord = 10, ar_rrfence = 4")
+        a.Sql("INSERT INTO ZZFABPRI (codditt, instid, ttp_progr, ttp_codart, ttp_codmaga, ttp_datcons, ttp_datord, ttp_tipork, ttp_numord, " &
+              "ttp_unmis, ttp_ump, ttp_colli, ttp_quant, ttp_commeca, ttp_totgg) VALUES ('PROVA', 0, 1, 'R', 1, '2026-03-01', '2026-03-01', ' ', 0, 'PZ', 'PZ', 0, 0, 0, 1)")
+        Disponibilita(a, "R", dGiac, "2026-03-01")
+        Disponibilita(a, "R", 3, "2026-05-01", "B")
+        Prepara(a)
+        a.oEnt.bNuovaGestROP = True
+        a.oEnt.nchkDomande(3) = 1
+    End Sub
+
+    <Fact>
+    Public Sub CreaNetFabSecLowLevelCode8_PuntoDiRiordinoCoperto_NessunaProposta()
+        Using a As New Ambiente
+            PuntoDiRiordino(a, 30)
+            Assert.False(a.oEnt.CreaNetFabSecLowLevelCode8())
+            Assert.Empty(a.Tab("SELECT * FROM TTORLIST").Rows)
         End Using
     End Sub
 
