@@ -189,16 +189,16 @@ Partial Public Class CLDDBEMRP
     End Function
 
     ''' <summary>
-    ''' The net quantity of the key on each of its dates, earliest first; the caller runs the
-    ''' balance from the first date and looks for the first date from dtNuovaData on where the
-    ''' order is needed.
+    ''' The net quantity of the key on each of its dates from dtNuovaData on, earliest first; the
+    ''' caller runs the balance from there and looks for the first date where the order is needed.
     ''' </summary>
     Public Overridable Function SegnalaPosticipi_1_2_1(ByVal strDitta As String, ByVal strCodart As String, ByVal nFase As Integer,
                                                        ByVal nTcIndTagl As Integer, ByVal nCodmaga As Integer, ByVal dtNuovaData As Date,
                                                        ByVal lCommeca As Integer, ByRef dttFabb As DataTable) As Boolean
         Riempi(dttFabb, "SELECT ttd_datcons AS datcons, SUM(ttd_quant) AS quant FROM ZZDISPSCA WHERE codditt = @ditta" & strKeyTtd &
-               " GROUP BY ttd_datcons ORDER BY ttd_datcons",
-               "@ditta", strDitta, "@codart", strCodart, "@fase", nFase, "@tcindtagl", nTcIndTagl, "@codmaga", nCodmaga, "@commeca", lCommeca)
+               " AND ttd_datcons >= @data GROUP BY ttd_datcons ORDER BY ttd_datcons",
+               "@ditta", strDitta, "@codart", strCodart, "@fase", nFase, "@tcindtagl", nTcIndTagl, "@codmaga", nCodmaga, "@commeca", lCommeca,
+               "@data", dtNuovaData)
         Return True
     End Function
 

@@ -129,6 +129,23 @@ Public Class DomindTests
     End Sub
 
     <Fact>
+    Public Sub NuovaGestROP_MagazzinoAssimilato_LaRigaROPPassaAlMagazzinoCheAssorbe()
+        Using a As New Ambiente
+            Imposta(a)
+            a.Sql("INSERT INTO ARTICO (codditt, ar_codart, ar_unmis, ar_polriord, ar_scomin, ar_gescomm) VALUES ('PROVA', 'R1', 'PZ', 'M', 10, 'N')")
+            a.Sql("INSERT INTO TABMAGA (codditt, tb_codmaga, tb_magass) VALUES ('PROVA', 1, 0), ('PROVA', 4, 1)")
+            a.Sql("INSERT INTO ESISTENZE (codditt, es_codart, es_codmaga, es_esist, es_prenot) VALUES ('PROVA', 'R1', 4, 3, 0)")
+            With a.oEnt
+                .nchkDomande(3) = 1 : .boptTipofabimp(2) = True : .bNuovaGestROP = True
+                .bConsMagAss = True
+            End With
+            Assert.True(a.oEnt.CreaDomind8(), a.Testi())
+            ' the stock of warehouse 4 is netted in warehouse 1: so is its reorder point
+            Assert.Equal("R1/1//7", Righe(a))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub FpFence_AnticipaLaConsegnaDegliImpegniClientiFittizi_SenzaPeriodoNonRaggruppa()
         Using a As New Ambiente
             Imposta(a)

@@ -208,6 +208,19 @@ Public Class SuggerimentiTests
         End Using
     End Sub
 
+    ''' <summary>Stock of 2 before order 5 of 6 due 10 Jan, first needed on 1 May: PO to 1 May.</summary>
+    <Fact>
+    Public Sub SegnalaPosticipi_GiacenzaPrimaDellOrdine()
+        Using a As New Ambiente
+            Articoli(a, "A", 0, 5)
+            Disp(a, 1, "A", "2026-01-01", 2)
+            Disp(a, 2, "B", "2026-01-10", 6, "O", 5)
+            Disp(a, 3, "S", "2026-05-01", -8)
+            Assert.True(a.oEnt.SegnalaPosticipi())
+            Assert.Equal(#5/1/2026#, NTSCDate(Sugg(a).Rows(0)!tts_datsug))
+        End Using
+    End Sub
+
     ''' <summary>An order needed before its date plus the days of postponement is not postponed.</summary>
     <Fact>
     Public Sub SegnalaPosticipi_NecessarioPrimaDellaNuovaData()
