@@ -303,7 +303,7 @@ Public Class CLEDBTRDB
             ' The routing; an article managed by phases takes only its own phase.
             If Not LeggiCicliDb(strCoddb, dtDatVal, lCommeca, dttCicli) Then Return False
             Dim aFasi() As DataRow = dttCicli.Select(IIf(bGesfasi, "dd_fase = " & nFaseTerz, "").ToString, "dd_fase")
-            If aFasi.Length > 0 Then o.lFaseIniz = NTSCInt(aFasi(0)!dd_fase)
+            If dttCicli.Rows.Count > 0 Then o.lFaseIniz = NTSCInt(dttCicli.Rows(0)!dd_fase)
             ' The last phase goes on into the phase lFase of the parent: a proposal of this run below the first level,
             ' the parent's document otherwise.
             Dim lCodLavo As Integer

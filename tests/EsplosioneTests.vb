@@ -27,11 +27,11 @@ Public Class EsplosioneTests
     End Sub
 
     ''' <summary>One lot of a requirement of nLiv 0 to Trattadb in mode 5, as the netting loop passes it.</summary>
-    Private Shared Function Esplodi(a As Ambiente, strCodart As String, dQuant As Decimal) As Boolean
+    Private Shared Function Esplodi(a As Ambiente, strCodart As String, dQuant As Decimal, Optional nFase As Integer = 0) As Boolean
         Dim nFaseLiv As Integer = 0
         Return a.oEnt.Trattadb(strCodart, strCodart, 1, 1, 0, 1, 0, #3/1/2026#, 0, 77, 0, #3/20/2026#, "PZ", "PZ", dQuant, dQuant, 0, 0, 0, 1,
                                a.oEnt.nMaxLiv, nFaseLiv, 2, -1, "", "", True, 5, "R", 2026, "A", 12, 3, 0, 0, "", "M", 0, 0, 0, #12/30/1899#,
-                               " ", " ", "N", 0, 0, #1/1/2099#, False, 0, False, False, 0, "", "", 0, 0, "", "")
+                               " ", " ", "N", 0, 0, #1/1/2099#, False, 0, False, nFase > 0, nFase, "", "", 0, 0, "", "")
     End Function
 
     Private Shared Function Acquisto(a As Ambiente, strCodart As String, dQuant As Decimal) As Boolean
@@ -155,6 +155,24 @@ Public Class EsplosioneTests
 
             Assert.True(Acquisto(a, "Z", 10), a.Testi())
             Assert.Equal(2, a.Tab("SELECT * FROM TTORLIST").Rows.Count)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub Trattadb_RigaDiFase0_SoloConLaPrimaFase()
+        Using a As New Ambiente
+            Articolo(a, "P", "P", "P")
+            Articolo(a, "E", "M")
+            Riga(a, "P", 1, "E", 1)
+            a.Sql("UPDATE ARTICO SET ar_gesfasi = 'S', ar_ultfase = 20 WHERE ar_codart = 'P'")
+            a.Sql("INSERT INTO ARTFASI (codditt, af_codart, af_fase) VALUES ('PROVA', 'P', 10)")
+            a.Sql("INSERT INTO ZZLLC VALUES ('PROVA', 'P', 10, 1)")
+            a.Sql("INSERT INTO CICLI (codditt, dd_coddb, dd_fase, dd_perqta) VALUES ('PROVA', 'P', 10, 1), ('PROVA', 'P', 20, 1)")
+            Prepara(a)
+            Assert.True(Esplodi(a, "P", 10, 20), a.Testi())
+            Assert.True(Esplodi(a, "P", 10, 10), a.Testi())
+            Assert.Equal("H:P:20 Y:P:10 H:P:10 Y:E:0", String.Join(" ", a.Tab("SELECT ol_tipork || ':' || ol_codart || ':' || ol_fase FROM TTORLIST ORDER BY ol_progr").
+                                                                       Rows.Cast(Of DataRow).Select(Function(r) CStr(r(0)))))
         End Using
     End Sub
 
