@@ -14,14 +14,14 @@ Public Class CLDDBTRDB
 
     ''' <summary>
     ''' The rows of bill of materials strCoddb in row order, with the component's type, unit, bill of
-    ''' materials, level band, variant flag and option type. Optional filters: valid on dtData, for job
+    ''' materials, level band, variant flag, option type, phase flag and last phase. Optional filters: valid on dtData, for job
     ''' lCommessa (rows without a job always), for final parent strCodPadre (rows without one always),
     ''' without the rows supplied by the subcontractor.
     ''' </summary>
     Public Overridable Function LeggiDistinta(ByVal strDitta As String, ByVal strCoddb As String, ByVal bFiltroData As Boolean, ByVal dtData As Date,
                                               ByVal bFiltroCommessa As Boolean, ByVal lCommessa As Integer, ByVal bFiltroPadre As Boolean,
                                               ByVal strCodPadre As String, ByVal bEscludiFornitoDaTerz As Boolean, ByRef dtt As DataTable) As Boolean
-        Dim strSQL As String = "SELECT d.*, a.ar_tipoart, a.ar_unmis, a.ar_coddb, a.ar_fascialiv, a.ar_gesvar, a.ar_tipoopz FROM DISTBAS d " &
+        Dim strSQL As String = "SELECT d.*, a.ar_tipoart, a.ar_unmis, a.ar_coddb, a.ar_fascialiv, a.ar_gesvar, a.ar_tipoopz, a.ar_gesfasi, a.ar_ultfase FROM DISTBAS d " &
             "LEFT JOIN ARTICO a ON a.codditt = d.codditt AND a.ar_codart = d.db_codart WHERE d.codditt = @ditta AND d.db_coddb = @coddb"
         If bFiltroData Then strSQL &= " AND (COALESCE(d.db_datini, '') = '' OR d.db_datini <= @data) AND (COALESCE(d.db_datfin, '') = '' OR d.db_datfin >= @data)"
         If bFiltroCommessa Then strSQL &= " AND (COALESCE(d.db_commeca, 0) = 0 OR d.db_commeca = @commeca)"

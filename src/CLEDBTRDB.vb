@@ -351,7 +351,8 @@ Public Class CLEDBTRDB
     ''' The components of bill of materials strCoddb for a quantity of its parent (dColli in the parent's unit,
     ''' dQuantump in its planning unit) into proposal o: one TrattaSl5_C each; a phantom component is exploded
     ''' into the same proposal at the next level, with its phases when bRiportaFasiFantasmi. With bFasi only
-    ''' the rows of phase nFase (rows without a phase go with the first phase).
+    ''' the rows of phase nFase (rows without a phase go with the first phase). A component managed by phases
+    ''' is taken at phase db_fasecomp, at its last phase (ar_ultfase) when that is 0.
     ''' </summary>
     Protected Overridable Function EsplodiComponentiDb(ByVal strCoddb As String, ByVal o As OrdineDb, ByVal dColli As Decimal, ByVal dQuantump As Decimal,
                                                        ByVal nLiv As Integer, ByVal nMaxLiv As Integer, ByVal nFasLiv As Integer, ByVal bFasi As Boolean,
@@ -382,7 +383,8 @@ Public Class CLEDBTRDB
                                dQuantumpC, NTSCDec(dr!db_misura1), NTSCDec(dr!db_misura2), NTSCDec(dr!db_misura3), o.strSubc, o.lRigaScrittaOL,
                                nLiv, o.lProgrFS, o.nCodmaga, nMagC, o.strProven, o.strGesvarRoot, o.strGesvarPadr, o.strTipoRoot, o.strTipoPadr,
                                Interrotto(dr), o.lRigaScrittaOL, o.nMagRoot, o.lConto, dtMaxOrdC, NTSCInt(dr!db_fase), o.lFaseIniz, o.lTaskId,
-                               NTSCInt(dr!db_fasecomp), NTSCStr(dr!db_note), o.strDescrTagliaRoot, o.strDescrTagliaPadr, o.nIndiceTagliaRoot,
+                               NTSCInt(IIf(NTSCInt(dr!db_fasecomp) = 0 And NTSCStr(dr!ar_gesfasi) = "S", dr!ar_ultfase, dr!db_fasecomp)),
+                               NTSCStr(dr!db_note), o.strDescrTagliaRoot, o.strDescrTagliaPadr, o.nIndiceTagliaRoot,
                                o.nIndiceTagliaPadr, o.strColoreRoot, o.strColorePadr, "") Then Return False
         Next
         Return True

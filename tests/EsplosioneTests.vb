@@ -177,6 +177,21 @@ Public Class EsplosioneTests
     End Sub
 
     <Fact>
+    Public Sub Trattadb_ComponenteAFasiConFase0_PresoAllUltimaFase()
+        Using a As New Ambiente
+            Articolo(a, "R", "P", "R")
+            Articolo(a, "S", "S", "S")
+            Riga(a, "R", 1, "S", 2)
+            a.Sql("UPDATE ARTICO SET ar_gesfasi = 'S', ar_ultfase = 20 WHERE ar_codart = 'S'")
+            a.Sql("INSERT INTO ARTFASI (codditt, af_codart, af_fase) VALUES ('PROVA', 'S', 20)")
+            a.Sql("INSERT INTO ZZLLC VALUES ('PROVA', 'S', 20, 1)")
+            Prepara(a)
+            Assert.True(Esplodi(a, "R", 3), a.Testi())
+            Assert.Equal("20 6", String.Join(" ", a.Tab("SELECT ol_fase, ol_quant FROM TTORLIST WHERE ol_tipork = 'Y'").Rows(0).ItemArray))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub ConvQuantUM_FattoreDellArticolo_SenzaFattoreErrore()
         Using a As New Ambiente
             a.Sql("INSERT INTO ARTICO (codditt, ar_codart, ar_unmis, ar_unmis2, ar_conver, ar_confez2, ar_umdapra) VALUES " &
