@@ -307,7 +307,7 @@ Public Class CLEDBTRDB
             ' The last phase goes on into the phase lFase of the parent: a proposal of this run below the first level,
             ' the parent's document otherwise.
             Dim lCodLavo As Integer
-            If Not TrattaFasiDb(aFasi, o, lRigaProgr, lFase, nLiv > 1, False, lCodLavo) Then Return False
+            If Not TrattaFasiDb(aFasi, o, o.dQuantump, lRigaProgr, lFase, nLiv > 1, False, lCodLavo) Then Return False
 
             If Not TrattaSl5_B(o.lRigaScrittaOL, lCodLavo) Then Return False
 
@@ -372,7 +372,7 @@ Public Class CLEDBTRDB
             If Fantasma(dr) And NTSCStr(dr!ar_coddb).Trim <> "" And nLiv < nMaxLiv And NellaFascia(dr, nFasLiv) And Interrotto(dr) = "N" Then
                 If bRiportaFasiFantasmi Then
                     If Not LeggiCicliDb(NTSCStr(dr!ar_coddb).Trim, o.dtDatVal, o.lCommeca, dttCicli) Then Return False
-                    If Not TrattaFasiDb(dttCicli.Select("", "dd_fase"), o, o.lRigaScrittaOL, NTSCInt(dr!db_fase), True, True, lCodLavo) Then Return False
+                    If Not TrattaFasiDb(dttCicli.Select("", "dd_fase"), o, dQuantumpC, o.lRigaScrittaOL, NTSCInt(dr!db_fase), True, True, lCodLavo) Then Return False
                 End If
                 If Not EsplodiComponentiDb(NTSCStr(dr!ar_coddb).Trim, o, dColliC, dQuantumpC, nLiv + 1, nMaxLiv, nFasLiv, False, 0, True) Then Return False
                 Continue For
@@ -391,19 +391,20 @@ Public Class CLEDBTRDB
     End Function
 
     ''' <summary>
-    ''' One TrattaFase5 per routing row of proposal o, in phase order: each phase goes on into the next one of
-    ''' the proposal, the last one into phase lFaseSucc of lProgrSucc (a proposal of this run when bSuccTMP, the
-    ''' document of the proposal otherwise). lCodLavo: the subcontract code of the last phase that gave one.
+    ''' One TrattaFase5 per routing row of proposal o for quantity dQuantump (a phantom's own quantity for its
+    ''' phases), in phase order: each phase goes on into the next one of the proposal, the last one into phase
+    ''' lFaseSucc of lProgrSucc (a proposal of this run when bSuccTMP, the document of the proposal otherwise).
+    ''' lCodLavo: the subcontract code of the last phase that gave one.
     ''' </summary>
-    Protected Overridable Function TrattaFasiDb(ByVal aFasi() As DataRow, ByVal o As OrdineDb, ByVal lProgrSucc As Integer, ByVal lFaseSucc As Integer,
-                                                ByVal bSuccTMP As Boolean, ByVal bPadreFantasma As Boolean, ByRef lCodLavo As Integer) As Boolean
+    Protected Overridable Function TrattaFasiDb(ByVal aFasi() As DataRow, ByVal o As OrdineDb, ByVal dQuantump As Decimal, ByVal lProgrSucc As Integer,
+                                                ByVal lFaseSucc As Integer, ByVal bSuccTMP As Boolean, ByVal bPadreFantasma As Boolean, ByRef lCodLavo As Integer) As Boolean
         Dim lLavo As Integer
         Dim bTrattata As Boolean
         For i As Integer = 0 To aFasi.Length - 1
             If i < aFasi.Length - 1 Then
-                If Not TrattaFase5(aFasi(i), o.lRigaScrittaOL, o.dQuantump, o.lRigaScrittaOL, NTSCInt(aFasi(i + 1)!dd_fase), o.dtMaxOrd, o.dtDataCons,
+                If Not TrattaFase5(aFasi(i), o.lRigaScrittaOL, dQuantump, o.lRigaScrittaOL, NTSCInt(aFasi(i + 1)!dd_fase), o.dtMaxOrd, o.dtDataCons,
                                    o.nRRfence, o.dFcorrlt, lLavo, True, 0, " ", 0, 0, 0, bTrattata, bPadreFantasma, o.bRaggruppaTaglie) Then Return False
-            ElseIf Not TrattaFase5(aFasi(i), o.lRigaScrittaOL, o.dQuantump, lProgrSucc, lFaseSucc, o.dtMaxOrd, o.dtDataCons, o.nRRfence,
+            ElseIf Not TrattaFase5(aFasi(i), o.lRigaScrittaOL, dQuantump, lProgrSucc, lFaseSucc, o.dtMaxOrd, o.dtDataCons, o.nRRfence,
                                    o.dFcorrlt, lLavo, bSuccTMP, o.nAnno, o.strSerie, o.lNumord, o.lRiga, 0, bTrattata, bPadreFantasma,
                                    o.bRaggruppaTaglie) Then
                 Return False

@@ -192,6 +192,21 @@ Public Class EsplosioneTests
     End Sub
 
     <Fact>
+    Public Sub Trattadb_FasiDelFantasmaConLaSuaQuantita()
+        Using a As New Ambiente
+            a.oEnt.bRiportaFasiFantasmi = True
+            Articolo(a, "P", "P", "P")
+            Articolo(a, "F", "F", "F")
+            Riga(a, "P", 1, "F", 2)
+            a.Sql("INSERT INTO CICLI (codditt, dd_coddb, dd_fase, dd_tempese, dd_perqta) VALUES ('PROVA', 'P', 10, 1, 1), ('PROVA', 'F', 5, 1, 1)")
+            Prepara(a)
+            Assert.True(Esplodi(a, "P", 3), a.Testi())
+            Assert.Equal("5 6 6|10 3 3", String.Join("|", a.Tab("SELECT za_fase, za_quant, za_tempese FROM TTZZATT ORDER BY za_fase").
+                                                         Rows.Cast(Of DataRow).Select(Function(r) String.Join(" ", r.ItemArray))))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub ConvQuantUM_FattoreDellArticolo_SenzaFattoreErrore()
         Using a As New Ambiente
             a.Sql("INSERT INTO ARTICO (codditt, ar_codart, ar_unmis, ar_unmis2, ar_conver, ar_confez2, ar_umdapra) VALUES " &
