@@ -150,8 +150,9 @@ Partial Public Class CLDDBEMRP
     End Function
 
     ''' <summary>
-    ''' The component lines (Y) of a group of production orders, one row per component with its
-    ''' totals (COLLI, quant) and the line that keeps them (ProgrY: the first, i.e. the survivor's).
+    ''' The component lines (Y) of a group of production orders, the n-th line of a component in each
+    ''' order summed together: one row each with its totals (COLLI, quant) and the line that keeps them
+    ''' (ProgrY: the first, i.e. the survivor's).
     ''' </summary>
     Public Overridable Function CreaOrdListLLC8_3_1_1(ByVal strDitta As String, ByVal lIIOrlist As Integer, ByVal bConsideraMisure As Boolean,
                                                       ByVal bNonRaggSeSubCommDiv As Boolean, ByVal strCodart As String, ByVal nFase As Integer,
@@ -159,11 +160,12 @@ Partial Public Class CLDDBEMRP
                                                       ByVal strUnmis As String, ByVal nMagimp As Integer, ByVal nPmTaskid As Integer,
                                                       ByVal dMisura1 As Decimal, ByVal dMisura2 As Decimal, ByVal dMisura3 As Decimal,
                                                       ByVal strSubComm As String, ByRef dttOut As DataTable) As Boolean
-        Riempi(dttOut, "SELECT MIN(y.ol_progr) AS ProgrY, SUM(y.ol_colli) AS COLLI, SUM(y.ol_quant) AS quant " &
+        Const strRiga As String = "y.ol_codart, y.ol_fase, y.ol_magaz, y.ol_unmis, y.ol_ump, y.ol_misura1, y.ol_misura2, y.ol_misura3"
+        Riempi(dttOut, "SELECT MIN(y.ol_progr) AS ProgrY, SUM(y.ol_colli) AS COLLI, SUM(y.ol_quant) AS quant FROM (SELECT y.*, " &
+                       "ROW_NUMBER() OVER (PARTITION BY y.ol_progrpad, " & strRiga & " ORDER BY y.ol_progr) AS nRigaY " &
                        "FROM TTORLIST h JOIN TTORLIST y ON y.codditt = h.codditt AND y.instid = h.instid AND y.ol_tipork = 'Y' " &
-                       "AND y.ol_progrpad = h.ol_progr WHERE " & FiltroGruppo("h.", "H", bConsideraMisure, bNonRaggSeSubCommDiv) & " " &
-                       "GROUP BY y.ol_codart, y.ol_fase, y.ol_magaz, y.ol_unmis, y.ol_ump, y.ol_misura1, y.ol_misura2, y.ol_misura3 " &
-                       "ORDER BY MIN(y.ol_progr)",
+                       "AND y.ol_progrpad = h.ol_progr WHERE " & FiltroGruppo("h.", "H", bConsideraMisure, bNonRaggSeSubCommDiv) & ") y " &
+                       "GROUP BY " & strRiga & ", y.nRigaY ORDER BY MIN(y.ol_progr)",
                ParametriGruppo(strDitta, lIIOrlist, "H", strCodart, nFase, dtDatcons, nMagaz, nCommeca, strUnmis, "", nMagimp, nPmTaskid,
                                dMisura1, dMisura2, dMisura3, strSubComm))
         Return True

@@ -125,6 +125,22 @@ Public Class OrdlistTests
     End Sub
 
     <Fact>
+    Public Sub CreaOrdListLLC8_Compatta_OgniRigaConLaSuaRigaTempiEValore()
+        Using a = Prepara()
+            For Each p In {1, 4}
+                Proposta(a, p, "H", 0, "A", 10 + p)
+                Proposta(a, p + 1, "Y", 0, "C", 20 + p, p)
+                Proposta(a, p + 2, "Y", 0, "C", 2 + p, p)
+            Next
+            a.oEnt.bRaggArtico = True
+            a.oEnt.bCompattaPOP = True
+            Assert.True(a.oEnt.CreaOrdListLLC8(" ", 0), a.Testi())
+            Assert.Equal("H 25|Y 45|Y 9", String.Join("|", a.Tab("SELECT ol_tipork || ' ' || ol_quant FROM ORDLIST ORDER BY ol_progr").
+                                                          Rows.Cast(Of DataRow).Select(Function(r) CStr(r(0)))))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub CreaOrdListLLC8_PrezzoInValutaValidoAllaDataESenzaListinoZero()
         Using a = Prepara()
             a.Sql("UPDATE ANAGRA SET an_valuta = 1")
