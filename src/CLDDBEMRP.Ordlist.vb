@@ -228,10 +228,11 @@ Partial Public Class CLDDBEMRP
         Return True
     End Function
 
-    ''' <summary>Sets the quantity of the phases of a merged production order.</summary>
+    ''' <summary>Sets the quantity of the phases of a merged production order; the run time of an internal phase follows it, a subcontract phase or chain stop keeps its own.</summary>
     Public Overridable Function UpdateTTZZAtt(ByVal strDitta As String, ByVal lIIzzatt As Integer, ByVal lProgr As Integer,
                                               ByVal dQuant As Decimal) As Boolean
-        EseguiComando("UPDATE TTZZATT SET za_quant = @quant WHERE codditt = @ditta AND instid = @inst AND za_progr = @progr",
+        EseguiComando("UPDATE TTZZATT SET za_quant = @quant, za_tempese = CASE WHEN za_terzista IN ('S', 'E') THEN za_tempese " &
+                      "ELSE ROUND(za_tempese * @quant / za_quant, 4) END WHERE codditt = @ditta AND instid = @inst AND za_progr = @progr",
                       "@quant", dQuant, "@ditta", strDitta, "@inst", lIIzzatt, "@progr", lProgr)
         Return True
     End Function
