@@ -194,16 +194,23 @@ Partial Public Class CLDDBEMRP
         Return True
     End Function
 
-    ''' <summary>Sets the packages and quantity of a proposal to its group's; a component line (Y) also moves to the order lProgrPadre.</summary>
+    ''' <summary>
+    ''' Sets the packages and quantity of a proposal to its group's, and its values to those of the new quantity at
+    ''' its price and discounts, as step 11 computes them; a component line (Y) also moves to the order lProgrPadre.
+    ''' </summary>
     Public Overridable Function UpdateQuantTTOrlist(ByVal strDitta As String, ByVal lIIOrlist As Integer, ByVal lProgr As Integer,
                                                     ByVal dColli As Decimal, ByVal dQuant As Decimal, ByVal lProgrPadre As Integer,
                                                     ByVal strTipork As String) As Boolean
         Dim strPadre As String = ""
         If strTipork = "Y" Then strPadre = ", ol_progrpad = @padre"
-        EseguiComando("UPDATE TTORLIST SET ol_colli = @colli, ol_quant = @quant" & strPadre &
+        Const strNetto As String = " * CASE WHEN ol_prznetum = 'S' THEN @colli ELSE @quant END / ol_perqta * (100 - ol_scont1) / 100 * " &
+            "(100 - ol_scont2) / 100 * (100 - ol_scont3) / 100 * (100 - ol_scont4) / 100 * (100 - ol_scont5) / 100 * (100 - ol_scont6) / 100"
+        EseguiComando("UPDATE TTORLIST SET ol_colli = @colli, ol_quant = @quant, ol_valore = ROUND(ol_prezzo" & strNetto & ", @dec), " &
+                      "ol_valorev = CASE WHEN ol_codvalu > 0 THEN ROUND(ol_prezvalc" & strNetto & ", COALESCE((SELECT tb_decimp FROM TABVALU " &
+                      "WHERE codditt = @ditta AND tb_codvalu = ol_codvalu), 2)) ELSE ol_valorev END" & strPadre &
                       " WHERE codditt = @ditta AND instid = @inst AND ol_progr = @progr AND ol_tipork = @tipork",
                       "@colli", dColli, "@quant", dQuant, "@padre", lProgrPadre, "@ditta", strDitta, "@inst", lIIOrlist,
-                      "@progr", lProgr, "@tipork", strTipork)
+                      "@progr", lProgr, "@tipork", strTipork, "@dec", TrovaNdec(0))
         Return True
     End Function
 

@@ -131,13 +131,14 @@ Public Class OrdlistTests
                 Proposta(a, p, "H", 0, "A", 10 + p)
                 Proposta(a, p + 1, "Y", 0, "C", 20 + p, p)
                 Proposta(a, p + 2, "Y", 0, "C", 2 + p, p)
+                Proposta(a, p + 6, "O", 100, "A", 20 + p)
             Next
             a.Sql("INSERT INTO TTZZATT (codditt, instid, za_progr, za_fase, za_quant, za_tempese, za_terzista) VALUES " &
                   "('PROVA', 1, 1, 10, 11, 5.5, ' '), ('PROVA', 1, 1, 20, 11, 32, 'S')")
             a.oEnt.bRaggArtico = True
             a.oEnt.bCompattaPOP = True
             Assert.True(a.oEnt.CreaOrdListLLC8(" ", 0), a.Testi())
-            Assert.Equal("H 25|Y 45|Y 9", String.Join("|", a.Tab("SELECT ol_tipork || ' ' || ol_quant FROM ORDLIST ORDER BY ol_progr").
+            Assert.Equal("H 25 0|Y 45 0|Y 9 0|O 45 384.75", String.Join("|", a.Tab("SELECT ol_tipork || ' ' || ol_quant || ' ' || ol_valore FROM ORDLIST ORDER BY ol_progr").
                                                           Rows.Cast(Of DataRow).Select(Function(r) CStr(r(0)))))
             Assert.Equal("25 12.5|25 32", String.Join("|", a.Tab("SELECT za_quant || ' ' || za_tempese FROM ORDLISTATT ORDER BY za_fase").
                                                           Rows.Cast(Of DataRow).Select(Function(r) CStr(r(0)))))
