@@ -150,8 +150,9 @@ Partial Public Class CLDDBEMRP
     End Function
 
     ''' <summary>
-    ''' The component lines (Y) of a group of production orders, one row per component with its
-    ''' totals (COLLI, quant) and the line that keeps them (ProgrY: the first, i.e. the survivor's).
+    ''' The component lines (Y) of a group of production orders, the n-th line of a component in each
+    ''' order summed together: one row each with its totals (COLLI, quant) and the line that keeps them
+    ''' (ProgrY: the first, i.e. the survivor's).
     ''' </summary>
     Public Overridable Function CreaOrdListLLC8_3_1_1(ByVal strDitta As String, ByVal lIIOrlist As Integer, ByVal bConsideraMisure As Boolean,
                                                       ByVal bNonRaggSeSubCommDiv As Boolean, ByVal strCodart As String, ByVal nFase As Integer,
@@ -159,11 +160,12 @@ Partial Public Class CLDDBEMRP
                                                       ByVal strUnmis As String, ByVal nMagimp As Integer, ByVal nPmTaskid As Integer,
                                                       ByVal dMisura1 As Decimal, ByVal dMisura2 As Decimal, ByVal dMisura3 As Decimal,
                                                       ByVal strSubComm As String, ByRef dttOut As DataTable) As Boolean
-        Riempi(dttOut, "SELECT MIN(y.ol_progr) AS ProgrY, SUM(y.ol_colli) AS COLLI, SUM(y.ol_quant) AS quant " &
+        Const strRiga As String = "y.ol_codart, y.ol_fase, y.ol_magaz, y.ol_unmis, y.ol_ump, y.ol_misura1, y.ol_misura2, y.ol_misura3"
+        Riempi(dttOut, "SELECT MIN(y.ol_progr) AS ProgrY, SUM(y.ol_colli) AS COLLI, SUM(y.ol_quant) AS quant FROM (SELECT y.*, " &
+                       "ROW_NUMBER() OVER (PARTITION BY y.ol_progrpad, " & strRiga & " ORDER BY y.ol_progr) AS nRigaY " &
                        "FROM TTORLIST h JOIN TTORLIST y ON y.codditt = h.codditt AND y.instid = h.instid AND y.ol_tipork = 'Y' " &
-                       "AND y.ol_progrpad = h.ol_progr WHERE " & FiltroGruppo("h.", "H", bConsideraMisure, bNonRaggSeSubCommDiv) & " " &
-                       "GROUP BY y.ol_codart, y.ol_fase, y.ol_magaz, y.ol_unmis, y.ol_ump, y.ol_misura1, y.ol_misura2, y.ol_misura3 " &
-                       "ORDER BY MIN(y.ol_progr)",
+                       "AND y.ol_progrpad = h.ol_progr WHERE " & FiltroGruppo("h.", "H", bConsideraMisure, bNonRaggSeSubCommDiv) & ") y " &
+                       "GROUP BY " & strRiga & ", y.nRigaY ORDER BY MIN(y.ol_progr)",
                ParametriGruppo(strDitta, lIIOrlist, "H", strCodart, nFase, dtDatcons, nMagaz, nCommeca, strUnmis, "", nMagimp, nPmTaskid,
                                dMisura1, dMisura2, dMisura3, strSubComm))
         Return True
@@ -192,16 +194,23 @@ Partial Public Class CLDDBEMRP
         Return True
     End Function
 
-    ''' <summary>Sets the packages and quantity of a proposal to its group's; a component line (Y) also moves to the order lProgrPadre.</summary>
+    ''' <summary>
+    ''' Sets the packages and quantity of a proposal to its group's, and its values to those of the new quantity at
+    ''' its price and discounts, as step 11 computes them; a component line (Y) also moves to the order lProgrPadre.
+    ''' </summary>
     Public Overridable Function UpdateQuantTTOrlist(ByVal strDitta As String, ByVal lIIOrlist As Integer, ByVal lProgr As Integer,
                                                     ByVal dColli As Decimal, ByVal dQuant As Decimal, ByVal lProgrPadre As Integer,
                                                     ByVal strTipork As String) As Boolean
         Dim strPadre As String = ""
         If strTipork = "Y" Then strPadre = ", ol_progrpad = @padre"
-        EseguiComando("UPDATE TTORLIST SET ol_colli = @colli, ol_quant = @quant" & strPadre &
+        Const strNetto As String = " * CASE WHEN ol_prznetum = 'S' THEN @colli ELSE @quant END / ol_perqta * (100 - ol_scont1) / 100 * " &
+            "(100 - ol_scont2) / 100 * (100 - ol_scont3) / 100 * (100 - ol_scont4) / 100 * (100 - ol_scont5) / 100 * (100 - ol_scont6) / 100"
+        EseguiComando("UPDATE TTORLIST SET ol_colli = @colli, ol_quant = @quant, ol_valore = ROUND(ol_prezzo" & strNetto & ", @dec), " &
+                      "ol_valorev = CASE WHEN ol_codvalu > 0 THEN ROUND(ol_prezvalc" & strNetto & ", COALESCE((SELECT tb_decimp FROM TABVALU " &
+                      "WHERE codditt = @ditta AND tb_codvalu = ol_codvalu), 2)) ELSE ol_valorev END" & strPadre &
                       " WHERE codditt = @ditta AND instid = @inst AND ol_progr = @progr AND ol_tipork = @tipork",
                       "@colli", dColli, "@quant", dQuant, "@padre", lProgrPadre, "@ditta", strDitta, "@inst", lIIOrlist,
-                      "@progr", lProgr, "@tipork", strTipork)
+                      "@progr", lProgr, "@tipork", strTipork, "@dec", TrovaNdec(0))
         Return True
     End Function
 
@@ -226,10 +235,11 @@ Partial Public Class CLDDBEMRP
         Return True
     End Function
 
-    ''' <summary>Sets the quantity of the phases of a merged production order.</summary>
+    ''' <summary>Sets the quantity of the phases of a merged production order; the run time of an internal phase follows it, a subcontract phase or chain stop keeps its own.</summary>
     Public Overridable Function UpdateTTZZAtt(ByVal strDitta As String, ByVal lIIzzatt As Integer, ByVal lProgr As Integer,
                                               ByVal dQuant As Decimal) As Boolean
-        EseguiComando("UPDATE TTZZATT SET za_quant = @quant WHERE codditt = @ditta AND instid = @inst AND za_progr = @progr",
+        EseguiComando("UPDATE TTZZATT SET za_quant = @quant, za_tempese = CASE WHEN za_terzista IN ('S', 'E') THEN za_tempese " &
+                      "ELSE ROUND(za_tempese * @quant / za_quant, 4) END WHERE codditt = @ditta AND instid = @inst AND za_progr = @progr",
                       "@quant", dQuant, "@ditta", strDitta, "@inst", lIIzzatt, "@progr", lProgr)
         Return True
     End Function

@@ -303,11 +303,11 @@ Public Class CLEDBTRDB
             ' The routing; an article managed by phases takes only its own phase.
             If Not LeggiCicliDb(strCoddb, dtDatVal, lCommeca, dttCicli) Then Return False
             Dim aFasi() As DataRow = dttCicli.Select(IIf(bGesfasi, "dd_fase = " & nFaseTerz, "").ToString, "dd_fase")
-            If aFasi.Length > 0 Then o.lFaseIniz = NTSCInt(aFasi(0)!dd_fase)
+            If dttCicli.Rows.Count > 0 Then o.lFaseIniz = NTSCInt(dttCicli.Rows(0)!dd_fase)
             ' The last phase goes on into the phase lFase of the parent: a proposal of this run below the first level,
             ' the parent's document otherwise.
             Dim lCodLavo As Integer
-            If Not TrattaFasiDb(aFasi, o, lRigaProgr, lFase, nLiv > 1, False, lCodLavo) Then Return False
+            If Not TrattaFasiDb(aFasi, o, o.dQuantump, lRigaProgr, lFase, nLiv > 1, False, lCodLavo) Then Return False
 
             If Not TrattaSl5_B(o.lRigaScrittaOL, lCodLavo) Then Return False
 
@@ -351,7 +351,8 @@ Public Class CLEDBTRDB
     ''' The components of bill of materials strCoddb for a quantity of its parent (dColli in the parent's unit,
     ''' dQuantump in its planning unit) into proposal o: one TrattaSl5_C each; a phantom component is exploded
     ''' into the same proposal at the next level, with its phases when bRiportaFasiFantasmi. With bFasi only
-    ''' the rows of phase nFase (rows without a phase go with the first phase).
+    ''' the rows of phase nFase (rows without a phase go with the first phase). A component managed by phases
+    ''' is taken at phase db_fasecomp, at its last phase (ar_ultfase) when that is 0.
     ''' </summary>
     Protected Overridable Function EsplodiComponentiDb(ByVal strCoddb As String, ByVal o As OrdineDb, ByVal dColli As Decimal, ByVal dQuantump As Decimal,
                                                        ByVal nLiv As Integer, ByVal nMaxLiv As Integer, ByVal nFasLiv As Integer, ByVal bFasi As Boolean,
@@ -371,7 +372,7 @@ Public Class CLEDBTRDB
             If Fantasma(dr) And NTSCStr(dr!ar_coddb).Trim <> "" And nLiv < nMaxLiv And NellaFascia(dr, nFasLiv) And Interrotto(dr) = "N" Then
                 If bRiportaFasiFantasmi Then
                     If Not LeggiCicliDb(NTSCStr(dr!ar_coddb).Trim, o.dtDatVal, o.lCommeca, dttCicli) Then Return False
-                    If Not TrattaFasiDb(dttCicli.Select("", "dd_fase"), o, o.lRigaScrittaOL, NTSCInt(dr!db_fase), True, True, lCodLavo) Then Return False
+                    If Not TrattaFasiDb(dttCicli.Select("", "dd_fase"), o, dQuantumpC, o.lRigaScrittaOL, NTSCInt(dr!db_fase), True, True, lCodLavo) Then Return False
                 End If
                 If Not EsplodiComponentiDb(NTSCStr(dr!ar_coddb).Trim, o, dColliC, dQuantumpC, nLiv + 1, nMaxLiv, nFasLiv, False, 0, True) Then Return False
                 Continue For
@@ -382,26 +383,28 @@ Public Class CLEDBTRDB
                                dQuantumpC, NTSCDec(dr!db_misura1), NTSCDec(dr!db_misura2), NTSCDec(dr!db_misura3), o.strSubc, o.lRigaScrittaOL,
                                nLiv, o.lProgrFS, o.nCodmaga, nMagC, o.strProven, o.strGesvarRoot, o.strGesvarPadr, o.strTipoRoot, o.strTipoPadr,
                                Interrotto(dr), o.lRigaScrittaOL, o.nMagRoot, o.lConto, dtMaxOrdC, NTSCInt(dr!db_fase), o.lFaseIniz, o.lTaskId,
-                               NTSCInt(dr!db_fasecomp), NTSCStr(dr!db_note), o.strDescrTagliaRoot, o.strDescrTagliaPadr, o.nIndiceTagliaRoot,
+                               NTSCInt(IIf(NTSCInt(dr!db_fasecomp) = 0 And NTSCStr(dr!ar_gesfasi) = "S", dr!ar_ultfase, dr!db_fasecomp)),
+                               NTSCStr(dr!db_note), o.strDescrTagliaRoot, o.strDescrTagliaPadr, o.nIndiceTagliaRoot,
                                o.nIndiceTagliaPadr, o.strColoreRoot, o.strColorePadr, "") Then Return False
         Next
         Return True
     End Function
 
     ''' <summary>
-    ''' One TrattaFase5 per routing row of proposal o, in phase order: each phase goes on into the next one of
-    ''' the proposal, the last one into phase lFaseSucc of lProgrSucc (a proposal of this run when bSuccTMP, the
-    ''' document of the proposal otherwise). lCodLavo: the subcontract code of the last phase that gave one.
+    ''' One TrattaFase5 per routing row of proposal o for quantity dQuantump (a phantom's own quantity for its
+    ''' phases), in phase order: each phase goes on into the next one of the proposal, the last one into phase
+    ''' lFaseSucc of lProgrSucc (a proposal of this run when bSuccTMP, the document of the proposal otherwise).
+    ''' lCodLavo: the subcontract code of the last phase that gave one.
     ''' </summary>
-    Protected Overridable Function TrattaFasiDb(ByVal aFasi() As DataRow, ByVal o As OrdineDb, ByVal lProgrSucc As Integer, ByVal lFaseSucc As Integer,
-                                                ByVal bSuccTMP As Boolean, ByVal bPadreFantasma As Boolean, ByRef lCodLavo As Integer) As Boolean
+    Protected Overridable Function TrattaFasiDb(ByVal aFasi() As DataRow, ByVal o As OrdineDb, ByVal dQuantump As Decimal, ByVal lProgrSucc As Integer,
+                                                ByVal lFaseSucc As Integer, ByVal bSuccTMP As Boolean, ByVal bPadreFantasma As Boolean, ByRef lCodLavo As Integer) As Boolean
         Dim lLavo As Integer
         Dim bTrattata As Boolean
         For i As Integer = 0 To aFasi.Length - 1
             If i < aFasi.Length - 1 Then
-                If Not TrattaFase5(aFasi(i), o.lRigaScrittaOL, o.dQuantump, o.lRigaScrittaOL, NTSCInt(aFasi(i + 1)!dd_fase), o.dtMaxOrd, o.dtDataCons,
+                If Not TrattaFase5(aFasi(i), o.lRigaScrittaOL, dQuantump, o.lRigaScrittaOL, NTSCInt(aFasi(i + 1)!dd_fase), o.dtMaxOrd, o.dtDataCons,
                                    o.nRRfence, o.dFcorrlt, lLavo, True, 0, " ", 0, 0, 0, bTrattata, bPadreFantasma, o.bRaggruppaTaglie) Then Return False
-            ElseIf Not TrattaFase5(aFasi(i), o.lRigaScrittaOL, o.dQuantump, lProgrSucc, lFaseSucc, o.dtMaxOrd, o.dtDataCons, o.nRRfence,
+            ElseIf Not TrattaFase5(aFasi(i), o.lRigaScrittaOL, dQuantump, lProgrSucc, lFaseSucc, o.dtMaxOrd, o.dtDataCons, o.nRRfence,
                                    o.dFcorrlt, lLavo, bSuccTMP, o.nAnno, o.strSerie, o.lNumord, o.lRiga, 0, bTrattata, bPadreFantasma,
                                    o.bRaggruppaTaglie) Then
                 Return False
