@@ -189,16 +189,19 @@ Partial Public Class CLDDBEMRP
     End Function
 
     ''' <summary>
-    ''' The net quantity of the key on each of its dates from dtNuovaData on, earliest first; the
-    ''' caller runs the balance from there and looks for the first date where the order is needed.
+    ''' First dtDatcons, the order's date, with the key's availability up to it (all its rows up to
+    ''' that date), then each later date of the key with its net quantity, earliest first; the
+    ''' caller runs the balance from the order's date and looks for the first date where the order
+    ''' is needed.
     ''' </summary>
     Public Overridable Function SegnalaPosticipi_1_2_1(ByVal strDitta As String, ByVal strCodart As String, ByVal nFase As Integer,
-                                                       ByVal nTcIndTagl As Integer, ByVal nCodmaga As Integer, ByVal dtNuovaData As Date,
+                                                       ByVal nTcIndTagl As Integer, ByVal nCodmaga As Integer, ByVal dtDatcons As Date,
                                                        ByVal lCommeca As Integer, ByRef dttFabb As DataTable) As Boolean
-        Riempi(dttFabb, "SELECT ttd_datcons AS datcons, SUM(ttd_quant) AS quant FROM ZZDISPSCA WHERE codditt = @ditta" & strKeyTtd &
-               " AND ttd_datcons >= @data GROUP BY ttd_datcons ORDER BY ttd_datcons",
+        Riempi(dttFabb, "SELECT @data AS datcons, COALESCE(SUM(ttd_quant), 0) AS quant FROM ZZDISPSCA WHERE codditt = @ditta" & strKeyTtd &
+               " AND ttd_datcons <= @data UNION ALL SELECT ttd_datcons, SUM(ttd_quant) FROM ZZDISPSCA WHERE codditt = @ditta" & strKeyTtd &
+               " AND ttd_datcons > @data GROUP BY ttd_datcons ORDER BY datcons",
                "@ditta", strDitta, "@codart", strCodart, "@fase", nFase, "@tcindtagl", nTcIndTagl, "@codmaga", nCodmaga, "@commeca", lCommeca,
-               "@data", dtNuovaData)
+               "@data", dtDatcons)
         Return True
     End Function
 

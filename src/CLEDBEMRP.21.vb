@@ -113,7 +113,7 @@ Partial Public Class CLEDBEMRP
 									' of 40 is skipped and an order of 25 is tried.
 									If dQtaPost >= dQtaOrd Then
 										dQtaProgr = 0
-										If Not oCldEmrp.SegnalaPosticipi_1_2_1(strDittaCorrente, NTSCStr(dtrT!ttd_codart), NTSCInt(dtrT!ttd_faseterz), NTSCInt(dtrT!ttd_tcindtagl), NTSCInt(dtrT!ttd_codmaga), dtNuovaData, NTSCInt(dtrT!ttd_commeca), dttFabb) Then Return False
+										If Not oCldEmrp.SegnalaPosticipi_1_2_1(strDittaCorrente, NTSCStr(dtrT!ttd_codart), NTSCInt(dtrT!ttd_faseterz), NTSCInt(dtrT!ttd_tcindtagl), NTSCInt(dtrT!ttd_codmaga), NTSCDate(dtrT!datcons), NTSCInt(dtrT!ttd_commeca), dttFabb) Then Return False
 
 										k = 0
 										Do While k <> dttFabb.Rows.Count

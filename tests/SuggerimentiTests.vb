@@ -221,13 +221,14 @@ Public Class SuggerimentiTests
         End Using
     End Sub
 
-    ''' <summary>An order needed before its date plus the days of postponement is not postponed.</summary>
+    ''' <summary>An order needed before its date plus the days of postponement is not postponed, though a need follows the new date.</summary>
     <Fact>
     Public Sub SegnalaPosticipi_NecessarioPrimaDellaNuovaData()
         Using a As New Ambiente
             Articoli(a, "A", 0, 5)
             Disp(a, 1, "B", "2026-01-10", 50, "O", 5)
             Disp(a, 2, "S", "2026-01-12", -50)
+            Disp(a, 4, "S", "2026-02-10", -10)
             Disp(a, 3, "A", "2026-01-01", 5, , , , "G", 0, "Z")
             Assert.True(a.oEnt.SegnalaPosticipi())
             Assert.Equal(0, Sugg(a).Rows.Count)
