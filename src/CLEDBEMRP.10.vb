@@ -910,7 +910,7 @@ Partial Public Class CLEDBEMRP
                             If NTSCInt(dttTTOrdOrig.Rows(jj).Item("ttn_liv")) = 0 And NTSCInt(dttTTOrdOrig.Rows(jj).Item("ttn_numord")) = 0 And NTSCInt(dttTTOrdOrig.Rows(jj).Item("ttn_progrlp")) = 0 And NTSCInt(dttTTOrdOrig.Rows(jj).Item("ttn_progrpv")) = 0 And NTSCInt(dttTTOrdOrig.Rows(jj).Item("ttn_progrol")) = 0 And NTSCInt(dttTTOrdOrig.Rows(jj).Item("ttn_taskid")) = 0 Then
                                 dEsistenza = oCldEmrp.LeggiEsistenza8ROP(strDittaCorrente, strCodArt, NTSCInt(dttTTOrdOrig.Rows(jj).Item("ttn_faseterz")), nMagApp, nCommOrdine)
                             End If
-                            If NTSCInt(dttTTOrdOrig.Rows(jj).Item("ttn_liv")) = 0 And NTSCInt(dttTTOrdOrig.Rows(jj).Item("ttn_numord")) = 0 And NTSCInt(dttTTOrdOrig.Rows(jj).Item("ttn_progrlp")) = 0 And NTSCInt(dttTTOrdOrig.Rows(jj).Item("ttn_progrol")) = 0 And NTSCInt(dttTTOrdOrig.Rows(jj).Item("ttn_taskid")) = 0 Then
+                            If NTSCInt(dttTTOrdOrig.Rows(jj).Item("ttn_liv")) = 0 And NTSCInt(dttTTOrdOrig.Rows(jj).Item("ttn_numord")) = 0 And NTSCInt(dttTTOrdOrig.Rows(jj).Item("ttn_progrlp")) = 0 And NTSCInt(dttTTOrdOrig.Rows(jj).Item("ttn_progrpv")) = 0 And NTSCInt(dttTTOrdOrig.Rows(jj).Item("ttn_progrol")) = 0 And NTSCInt(dttTTOrdOrig.Rows(jj).Item("ttn_taskid")) = 0 Then
                                 bRec = True
                             Else
                                 bRec = False

@@ -108,7 +108,7 @@ Partial Public Class CLEDBEMRP
                     If Not oCldEmrp.InsertZZDispSca(strDittaCorrente, 0, NTSCStr(dta_padrRow("ttn_codart")), nCodmagaPadr, NTSCDate(dta_padrRow("ttn_datcons")), _
                                     NTSCStr(dta_padrRow("ttn_tipork")), NTSCInt(dta_padrRow("ttn_anno")), NTSCStr(dta_padrRow("ttn_serie")), _
                                     NTSCInt(dta_padrRow("ttn_numord")), NTSCInt(dta_padrRow("ttn_riga")), NTSCInt(dta_padrRow("ttn_progrol")), NTSCInt(dta_padrRow("ttn_progrlp")), NTSCInt(dta_padrRow("ttn_progrpv")), _
-                                    0, 0, NTSCStr(dta_padrRow("ttn_ump")), NTSCStr(dta_padrRow("ttn_ump")), nQuantResid * -1, 0, _
+                                    0, 0, NTSCStr(dta_padrRow("ttn_ump")), NTSCStr(dta_padrRow("ttn_ump")), NTSCDec(dta_padrRow("ttn_quant")) * -1, 0, _
                                     " ", NTSCInt(dta_padrRow("ttn_codclie")), NTSCInt(dta_padrRow("ttn_progr")), NTSCInt(dta_padrRow("ttn_progr")), "S", _
                                     NTSCStr(dta_padrRow("ttn_descr1")), "", 0, 0, 0, "", NTSCInt(dta_padrRow("ttn_commecaord")), _
                                     0, 0, NTSCInt(dta_padrRow("ttn_taskid")), NTSCInt(dta_padrRow("ttn_faseterz")), NTSCStr(dta_padrRow("ttn_tctaglia")), NTSCInt(dta_padrRow("ttn_tcindtagl"))) Then Return False

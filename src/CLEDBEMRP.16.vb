@@ -386,7 +386,7 @@ AGGIORNAMENTO:
                 If Not nIndiceTaglia = 0 And Not bFrazionato Then
                     If Not oCldEmrp.TrattaMP5_SL5_2(strDittaCorrente, lIIOrlist, "O", strCodpadre, nFase, _
                                                     ConvDataOrdlist(dtDataCons), nCodmaga, _
-                                                    lProgrPadre, strUnmis, strUMP, NTSCInt(IIf(nLiv = 1, lTaskId, 0)), _
+                                                    lProgrPadre, strUnmis, strUMP, NTSCInt(IIf(nLiv = 0, lTaskId, 0)), _
                                                     dMisura1, dMisura2, dMisura3, NTSCStr(IIf(lProgrPadre = 0, " ", strSubc)), _
                                                     bConsideraMisureNeiRaggrupp, _
                                                     bNonRaggSeSubCommDiv, dtOrdMP) Then

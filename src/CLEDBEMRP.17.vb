@@ -316,6 +316,8 @@ Partial Public Class CLEDBEMRP
                         dttLeadTimeFasi.Dispose()
 
                     Else
+                        LogWrite(oApp.Tr(Me, 130366019168892012, "Articolo non trovato '|" & strCodpadre & strColorePadr & strVarianteTagliaPadre & "|'! Articolo padre '|" & strCodRoot & "|'."), True)
+                        dtMaxOrd = dtDataCons
                         Return False
                     End If
                 End If

@@ -98,10 +98,10 @@ Partial Public Class CLEDBEMRP
                         nPosSlash = nCont
                     End If
                 End While
-                ' Mid keeps the backslash and drops any folder, so the file is always looked up in
-                ' oApp.AscDir. For example, "D:\run\MRP1.BUB" gives "\MRP1.BUB", which is then
-                ' read as AscDir & "\MRP1.BUB".
-                strNomeFileLista = Mid(strControlli, nPosSlash)
+                ' Mid drops any folder and a backslash goes in front, so the file is always looked
+                ' up in oApp.AscDir. For example, "D:\run\MRP1.BUB" and "MRP1.BUB" give "\MRP1.BUB",
+                ' which is then read as AscDir & "\MRP1.BUB".
+                strNomeFileLista = "\" & Mid(strControlli, nPosSlash + 1)
             End If
 
             strNomeFileLista = strNomeFileLista.Replace("\"c, Path.DirectorySeparatorChar)

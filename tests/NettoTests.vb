@@ -181,6 +181,8 @@ Public Class NettoTests
             Assert.True(a.oEnt.CreaNetFabSecLowLevelCode8(), a.Testi())
             ' the job's stock of -5 takes 5 of the +10 order: 5 and 3 are assigned, 14 - 8 = 6 to order
             Assert.Equal("P:6", Proposte(a, "O"))
+            ' the requirement of 8 covered by the job is recorded with its own quantity
+            Assert.Equal(-8D, a.Tab("SELECT ttd_colli FROM ZZDISPSCA WHERE ttd_tipo = 'S' AND ttd_quant = 0").Rows(0)(0))
             Assert.Equal("5 3", String.Join(" ", a.Tab("SELECT CAST(ttd_quantass AS INTEGER) FROM ZZDISPSCA WHERE ttd_tipo = 'B' ORDER BY ttd_progr").
                                                  Rows.Cast(Of DataRow).Select(Function(r) CStr(r(0)))))
         End Using
@@ -195,6 +197,15 @@ Public Class NettoTests
             ' due after the article's lead time from the processing date
             Assert.Equal("R:10", Proposte(a, "O"))
             Assert.Equal(#3/5/2026#, a.Tab("SELECT ol_datcons FROM TTORLIST").Rows(0)(0))
+        End Using
+        Using a As New Ambiente
+            ' a ROP row whose only reference is progrpv is a movement of the availability, as one of an order: 12 + 3 - 7 = 8, 12 to order in lots of 10
+            a.Sql("INSERT INTO ZZFABPRI (codditt, instid, ttp_progr, ttp_codart, ttp_codmaga, ttp_datcons, ttp_datord, ttp_tipork, ttp_numord, " &
+                  "ttp_unmis, ttp_ump, ttp_colli, ttp_quant, ttp_commeca, ttp_progrpv, ttp_totgg) VALUES ('PROVA', 0, 2, 'R', 1, '2026-02-28', '2026-02-28', ' ', 0, 'PZ', 'PZ', 7, 7, 0, 4, 1)")
+            PuntoDiRiordino(a, 12)
+            Assert.True(a.oEnt.CreaNetFabSecLowLevelCode8(), a.Testi())
+            Assert.Equal(-7D, a.Tab("SELECT ttd_quant FROM ZZDISPSCA WHERE ttd_tipo = 'S' AND ttd_progrpv = 4").Rows(0)(0))
+            Assert.Equal("R:20", Proposte(a, "O"))
         End Using
     End Sub
 

@@ -41,6 +41,9 @@ Public Class OpzioniTests
             Assert.True(a.oEnt.boptSoloCritici)
             Assert.Equal(1, a.oEnt.nckSugType(1))
             Assert.Equal(0, a.oEnt.nFasLiv)
+            ' a bare file name is looked up in AscDir too
+            a.oApp.AvvioProgrammaParametri = "MRP1.BUB"
+            Assert.True(a.oEnt.CaricaControlli(), a.Testi())
         End Using
     End Sub
 
