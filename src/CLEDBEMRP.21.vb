@@ -53,16 +53,16 @@ Partial Public Class CLEDBEMRP
 			nRighe = dttArt.Rows.Count
 			For i = 0 To dttArt.Rows.Count - 1
 				dtrT = dttArt.Rows(i)
-				' The key is taken from the current row itself. On the last row it is blanked, so
-				' the check below passes there only if that row's own key fields are empty and
-				' zero.
+				' The key is taken from the next row. On the last row it is blanked, so the check
+				' below passes only when the next row holds the same key: the last date of a key
+				' has no later date to move an order to.
 				nRigaSucc = i + 1
 				If nRigaSucc <> nRighe Then
-					strCodart = NTSCStr(dtrT!ttd_codart)
-					nFase = NTSCInt(dtrT!ttd_faseterz)
-					nIndTagl = NTSCInt(dtrT!ttd_tcindtagl)
-					nMaga = NTSCInt(dtrT!ttd_codmaga)
-					nCommeca = NTSCInt(dtrT!ttd_commeca)
+					strCodart = NTSCStr(dttArt.Rows(nRigaSucc)!ttd_codart)
+					nFase = NTSCInt(dttArt.Rows(nRigaSucc)!ttd_faseterz)
+					nIndTagl = NTSCInt(dttArt.Rows(nRigaSucc)!ttd_tcindtagl)
+					nMaga = NTSCInt(dttArt.Rows(nRigaSucc)!ttd_codmaga)
+					nCommeca = NTSCInt(dttArt.Rows(nRigaSucc)!ttd_commeca)
 				Else
 					strCodart = ""
 					nFase = 0
