@@ -339,9 +339,9 @@ Partial Public Class CLEDBEMRP
                         End If
                     End If
 
-                    ' nchkDomande(3) = 1 removes this level's implicit requirements before they
-                    ' are netted.
-                    If nchkDomande(3) = 1 Then
+                    ' nchkDomande(FABBIMPL) = 1 removes this level's implicit requirements
+                    ' before they are netted.
+                    If nchkDomande(FABBIMPL) = 1 Then
                         If oCldEmrp.EliminaFabbisogniImpliciti(strDittaCorrente, nLLCProcessato, bNuovaGestROP) = False Then
                             Return False
                         End If
@@ -430,14 +430,14 @@ Partial Public Class CLEDBEMRP
 
                         ' And binds tighter than Or, so each checkbox test pairs with its own row
                         ' kind, and the whole set then also requires level 0. For a level-0 row
-                        ' whose netting checkbox is 0, stock is taken as zero: index 0 covers
-                        ' tipork "R", 4 covers "V", 6 covers "#", 1 covers a ttn_progrlp row, 5
-                        ' covers a ttn_taskid row, and 3 covers a row with no document reference
-                        ' at all. Every other group reads its stock and the default-job stock
-                        ' through LeggiEsistenza8. Stock is read once, using the first row of the
-                        ' group.
-                        If NTSCInt(dttTTOrdOrig.Rows(jj).Item("ttn_liv")) = 0 And (nchkNetfabpri(0) = 0 And NTSCStr(dttTTOrdOrig.Rows(jj).Item("ttn_tipork")) = "R" Or nchkNetfabpri(4) = 0 And NTSCStr(dttTTOrdOrig.Rows(jj).Item("ttn_tipork")) = "V" Or nchkNetfabpri(6) = 0 And NTSCStr(dttTTOrdOrig.Rows(jj).Item("ttn_tipork")) = "#" Or nchkNetfabpri(1) = 0 And NTSCInt(dttTTOrdOrig.Rows(jj).Item("ttn_progrlp")) <> 0 Or nchkNetfabpri(5) = 0 And NTSCInt(dttTTOrdOrig.Rows(jj).Item("ttn_taskid")) <> 0 Or
-                           nchkNetfabpri(3) = 0 And NTSCInt(dttTTOrdOrig.Rows(jj).Item("ttn_numord")) = 0 And NTSCInt(dttTTOrdOrig.Rows(jj).Item("ttn_progrlp")) = 0 And NTSCInt(dttTTOrdOrig.Rows(jj).Item("ttn_progrpv")) = 0 And NTSCInt(dttTTOrdOrig.Rows(jj).Item("ttn_progrol")) = 0 And NTSCInt(dttTTOrdOrig.Rows(jj).Item("ttn_taskid")) = 0) Then
+                        ' whose netting checkbox is 0, stock is taken as zero: index IMPCLI covers
+                        ' tipork "R", IMPCLIAP covers "V", IMPCOMM covers "#", LISTPROD covers a
+                        ' ttn_progrlp row, PMTASK covers a ttn_taskid row, and FABBIMPL covers a
+                        ' row with no document reference at all. Every other group reads its stock
+                        ' and the default-job stock through LeggiEsistenza8. Stock is read once,
+                        ' using the first row of the group.
+                        If NTSCInt(dttTTOrdOrig.Rows(jj).Item("ttn_liv")) = 0 And (nchkNetfabpri(IMPCLI) = 0 And NTSCStr(dttTTOrdOrig.Rows(jj).Item("ttn_tipork")) = "R" Or nchkNetfabpri(IMPCLIAP) = 0 And NTSCStr(dttTTOrdOrig.Rows(jj).Item("ttn_tipork")) = "V" Or nchkNetfabpri(IMPCOMM) = 0 And NTSCStr(dttTTOrdOrig.Rows(jj).Item("ttn_tipork")) = "#" Or nchkNetfabpri(LISTPROD) = 0 And NTSCInt(dttTTOrdOrig.Rows(jj).Item("ttn_progrlp")) <> 0 Or nchkNetfabpri(PMTASK) = 0 And NTSCInt(dttTTOrdOrig.Rows(jj).Item("ttn_taskid")) <> 0 Or
+                           nchkNetfabpri(FABBIMPL) = 0 And NTSCInt(dttTTOrdOrig.Rows(jj).Item("ttn_numord")) = 0 And NTSCInt(dttTTOrdOrig.Rows(jj).Item("ttn_progrlp")) = 0 And NTSCInt(dttTTOrdOrig.Rows(jj).Item("ttn_progrpv")) = 0 And NTSCInt(dttTTOrdOrig.Rows(jj).Item("ttn_progrol")) = 0 And NTSCInt(dttTTOrdOrig.Rows(jj).Item("ttn_taskid")) = 0) Then
                             dEsistenza = 0
                             dEsistenza2 = 0
                         Else
@@ -472,8 +472,8 @@ Partial Public Class CLEDBEMRP
                             ' goes in its own slot.
                             If bTrattaZZAssDisp Then
                                 If bRec = False Then 'Gestione per alimentare le disponibilità dei componenti per le regole di assorbimento per aggancio
-                                    If NTSCInt(dttTTOrdOrig.Rows(jj).Item("ttn_liv")) = 0 And (nchkNetfabpri(0) = 0 And NTSCStr(dttTTOrdOrig.Rows(jj).Item("ttn_tipork")) = "R" Or nchkNetfabpri(4) = 0 And NTSCStr(dttTTOrdOrig.Rows(jj).Item("ttn_tipork")) = "V" Or nchkNetfabpri(6) = 0 And NTSCStr(dttTTOrdOrig.Rows(jj).Item("ttn_tipork")) = "#" Or nchkNetfabpri(1) = 0 And NTSCInt(dttTTOrdOrig.Rows(jj).Item("ttn_progrlp")) <> 0 Or nchkNetfabpri(5) = 0 And NTSCInt(dttTTOrdOrig.Rows(jj).Item("ttn_taskid")) <> 0 Or
-                                       nchkNetfabpri(3) = 0 And NTSCInt(dttTTOrdOrig.Rows(jj).Item("ttn_numord")) = 0 And NTSCInt(dttTTOrdOrig.Rows(jj).Item("ttn_progrlp")) = 0 And NTSCInt(dttTTOrdOrig.Rows(jj).Item("ttn_progrpv")) = 0 And NTSCInt(dttTTOrdOrig.Rows(jj).Item("ttn_progrol")) = 0 And NTSCInt(dttTTOrdOrig.Rows(jj).Item("ttn_taskid")) = 0) Then
+                                    If NTSCInt(dttTTOrdOrig.Rows(jj).Item("ttn_liv")) = 0 And (nchkNetfabpri(IMPCLI) = 0 And NTSCStr(dttTTOrdOrig.Rows(jj).Item("ttn_tipork")) = "R" Or nchkNetfabpri(IMPCLIAP) = 0 And NTSCStr(dttTTOrdOrig.Rows(jj).Item("ttn_tipork")) = "V" Or nchkNetfabpri(IMPCOMM) = 0 And NTSCStr(dttTTOrdOrig.Rows(jj).Item("ttn_tipork")) = "#" Or nchkNetfabpri(LISTPROD) = 0 And NTSCInt(dttTTOrdOrig.Rows(jj).Item("ttn_progrlp")) <> 0 Or nchkNetfabpri(PMTASK) = 0 And NTSCInt(dttTTOrdOrig.Rows(jj).Item("ttn_taskid")) <> 0 Or
+                                       nchkNetfabpri(FABBIMPL) = 0 And NTSCInt(dttTTOrdOrig.Rows(jj).Item("ttn_numord")) = 0 And NTSCInt(dttTTOrdOrig.Rows(jj).Item("ttn_progrlp")) = 0 And NTSCInt(dttTTOrdOrig.Rows(jj).Item("ttn_progrpv")) = 0 And NTSCInt(dttTTOrdOrig.Rows(jj).Item("ttn_progrol")) = 0 And NTSCInt(dttTTOrdOrig.Rows(jj).Item("ttn_taskid")) = 0) Then
                                         If oCldEmrp.InsertZZAssDisp(strDittaCorrente, NTSCInt(IIf(NTSCInt(dttTTOrdOrig.Rows(jj).Item("ttn_liv")) = 0, dttTTOrdOrig.Rows(jj).Item("INSTID"), 0)), strCodArt, nMagApp, nCommOrdine, NTSCInt(dttTTOrdOrig.Rows(jj).Item("ttn_faseterz")), NTSCDec(dttTTOrdOrig.Rows(jj).Item("ttn_quant")),
                                                                     NTSCStr(IIf(NTSCInt(dttTTOrdOrig.Rows(jj).Item("ttn_liv")) = 0, dttTTOrdOrig.Rows(jj).Item("ttn_tipork"), "Y")), NTSCInt(IIf(NTSCInt(dttTTOrdOrig.Rows(jj).Item("ttn_liv")) = 0, dttTTOrdOrig.Rows(jj).Item("ttn_anno"), 0)), NTSCStr(IIf(NTSCInt(dttTTOrdOrig.Rows(jj).Item("ttn_liv")) = 0, dttTTOrdOrig.Rows(jj).Item("ttn_serie"), " ")),
                                                                     NTSCInt(IIf(NTSCInt(dttTTOrdOrig.Rows(jj).Item("ttn_liv")) = 0, dttTTOrdOrig.Rows(jj).Item("ttn_numord"), 0)), NTSCInt(IIf(NTSCInt(dttTTOrdOrig.Rows(jj).Item("ttn_liv")) = 0, dttTTOrdOrig.Rows(jj).Item("ttn_riga"), 0)), NTSCInt(IIf(NTSCInt(dttTTOrdOrig.Rows(jj).Item("ttn_liv")) = 0, dttTTOrdOrig.Rows(jj).Item("ttn_progrlp"), 0)),
