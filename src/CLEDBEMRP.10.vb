@@ -40,8 +40,8 @@ Partial Public Class CLEDBEMRP
         Dim dQtaDispSca As Decimal
         Dim dQtaResidua As Decimal
         Dim dQtaLotto As Decimal
-        Dim dQtaRichiesta As Decimal
-        Dim dQtaMatrice As Decimal
+        Dim dColliRaggr As Decimal
+        Dim dQtaRaggr As Decimal
         Dim dDataEff As Date
         Dim dDataCons As Date
         Dim dDataInizio As Date
@@ -450,8 +450,8 @@ Partial Public Class CLEDBEMRP
                             End If
                         End If
 
-                        dQtaRichiesta = 0
-                        dQtaMatrice = 0
+                        dColliRaggr = 0
+                        dQtaRaggr = 0
 
                         ' bRec marks level-0 rows that carry no order, ttn_progrlp, ttn_progrpv,
                         ' ttn_progrol or task reference. Such rows write no ZZDispSca row and add
@@ -574,21 +574,21 @@ Partial Public Class CLEDBEMRP
                                 Exit Do
                             End If
 
-                            ' These accumulators hold the rows already merged. dQtaRichiesta sums
-                            ' packages and dQtaMatrice sums quantities, and the row just processed
+                            ' These accumulators hold the rows already merged. dColliRaggr sums
+                            ' packages and dQtaRaggr sums quantities, and the row just processed
                             ' is added only after the loop. Example: three mergeable rows of 10,
-                            ' 20 and 5 leave dQtaMatrice = 30 and dQtaDispSca = 5, which gives a
+                            ' 20 and 5 leave dQtaRaggr = 30 and dQtaDispSca = 5, which gives a
                             ' group total of 35 below.
-                            dQtaRichiesta = dQtaRichiesta + dColliDispSca
-                            dQtaMatrice = dQtaMatrice + dQtaDispSca
+                            dColliRaggr = dColliRaggr + dColliDispSca
+                            dQtaRaggr = dQtaRaggr + dQtaDispSca
                             jj = jj + 1
                             If nRec2 <> dttTTOrdOrig2.Rows.Count Then nRec2 = nRec2 + 1
                             nRecElab = nRecElab + 1
                         Loop
                         ' These are the group totals: the last row's own figures plus everything
                         ' merged before it. Rows flagged by bRec add zero.
-                        dColliDispSca = dQtaRichiesta + dColliDispSca
-                        dQtaDispSca = dQtaMatrice + dQtaDispSca
+                        dColliDispSca = dColliRaggr + dColliDispSca
+                        dQtaDispSca = dQtaRaggr + dQtaDispSca
 
                         ' Default-job borrowing. When the job's stock does not cover the demand
                         ' and the default job has stock, the shortfall moves from lCommessaPredef
