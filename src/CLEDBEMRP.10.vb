@@ -24,7 +24,7 @@ Partial Public Class CLEDBEMRP
         Dim dEsistenza2 As Decimal
         Dim dDataApp As Date
         Dim nRec2 As Integer
-        Dim nMagPrinc As Integer
+        Dim nContoMag As Integer
         Dim bRec As Boolean
         Dim bUltimoLotto As Boolean
         Dim bSpezzato As Boolean
@@ -601,10 +601,10 @@ Partial Public Class CLEDBEMRP
                             If dEsistenza < dQtaDispSca And dEsistenza2 > 0 Then
                                 dQtaPredef = ArrDbl(dQtaDispSca - dEsistenza, 3)
                                 If dQtaPredef > dEsistenza2 Then dQtaPredef = dEsistenza2
-                                If oCldEmrp.InsertZZDispSca(strDittaCorrente, 0, strCodArt, nMagApp, NTSCDate(dttTTOrdOrig.Rows(jj).Item("ttn_datcons")), " ", 0, " ", 0, 0, -999999999, 0, 0, 0, lCommessaPredef, NTSCStr(dttTTOrdOrig.Rows(jj).Item("ttn_ump")), NTSCStr(dttTTOrdOrig.Rows(jj).Item("ttn_ump")), dQtaPredef * -1, dQtaPredef * -1, " ", NTSCInt(dttTTOrdOrig.Rows(jj).Item("ttn_codclie")), NTSCInt(dttTTOrdOrig.Rows(jj).Item("ttn_progr")), NTSCInt(dttTTOrdOrig.Rows(jj).Item("ttn_progr")), "U", "", "", 0, 0, 0, "", 0, 0, nMagPrinc, 0, NTSCInt(dttTTOrdOrig.Rows(jj).Item("ttn_faseterz")), strTcTaglia, nTcRefTagl) = False Then
+                                If oCldEmrp.InsertZZDispSca(strDittaCorrente, 0, strCodArt, nMagApp, NTSCDate(dttTTOrdOrig.Rows(jj).Item("ttn_datcons")), " ", 0, " ", 0, 0, -999999999, 0, 0, 0, lCommessaPredef, NTSCStr(dttTTOrdOrig.Rows(jj).Item("ttn_ump")), NTSCStr(dttTTOrdOrig.Rows(jj).Item("ttn_ump")), dQtaPredef * -1, dQtaPredef * -1, " ", NTSCInt(dttTTOrdOrig.Rows(jj).Item("ttn_codclie")), NTSCInt(dttTTOrdOrig.Rows(jj).Item("ttn_progr")), NTSCInt(dttTTOrdOrig.Rows(jj).Item("ttn_progr")), "U", "", "", 0, 0, 0, "", 0, 0, nContoMag, 0, NTSCInt(dttTTOrdOrig.Rows(jj).Item("ttn_faseterz")), strTcTaglia, nTcRefTagl) = False Then
                                     Return False
                                 End If
-                                If oCldEmrp.InsertZZDispSca(strDittaCorrente, 0, strCodArt, nMagApp, NTSCDate(dttTTOrdOrig.Rows(jj).Item("ttn_datcons")), " ", 0, " ", 0, 0, -999999999, 0, 0, 0, nCommOrdine, NTSCStr(dttTTOrdOrig.Rows(jj).Item("ttn_ump")), NTSCStr(dttTTOrdOrig.Rows(jj).Item("ttn_ump")), dQtaPredef, dQtaPredef, " ", NTSCInt(dttTTOrdOrig.Rows(jj).Item("ttn_codclie")), NTSCInt(dttTTOrdOrig.Rows(jj).Item("ttn_progr")), NTSCInt(dttTTOrdOrig.Rows(jj).Item("ttn_progr")), "L", "", "", 0, 0, 0, "", 0, 0, nMagPrinc, 0, NTSCInt(dttTTOrdOrig.Rows(jj).Item("ttn_faseterz")), strTcTaglia, nTcRefTagl) = False Then
+                                If oCldEmrp.InsertZZDispSca(strDittaCorrente, 0, strCodArt, nMagApp, NTSCDate(dttTTOrdOrig.Rows(jj).Item("ttn_datcons")), " ", 0, " ", 0, 0, -999999999, 0, 0, 0, nCommOrdine, NTSCStr(dttTTOrdOrig.Rows(jj).Item("ttn_ump")), NTSCStr(dttTTOrdOrig.Rows(jj).Item("ttn_ump")), dQtaPredef, dQtaPredef, " ", NTSCInt(dttTTOrdOrig.Rows(jj).Item("ttn_codclie")), NTSCInt(dttTTOrdOrig.Rows(jj).Item("ttn_progr")), NTSCInt(dttTTOrdOrig.Rows(jj).Item("ttn_progr")), "L", "", "", 0, 0, 0, "", 0, 0, nContoMag, 0, NTSCInt(dttTTOrdOrig.Rows(jj).Item("ttn_faseterz")), strTcTaglia, nTcRefTagl) = False Then
                                     Return False
                                 End If
                                 If bTrattaZZAssDisp Then
@@ -640,9 +640,9 @@ Partial Public Class CLEDBEMRP
                                 If Not LeggiEsistenza8(strCodArt, NTSCInt(dttTTOrdOrig.Rows(jj).Item("ttn_faseterz")), nMagazFasiApp, NTSCDate(dttTTOrdOrig.Rows(jj).Item("ttn_datcons")), nCommOrdine, NTSCInt(IIf(nckGestAnt = 1, dttTTOrdOrig.Rows(jj).Item("ar_ggant"), 0)), dEsistenza2, nTcRefTagl, dEsistenza, NTSCStr(IIf(NTSCStr(dttTTOrdOrig.Rows(jj).Item("am_perragg")) = "", dttTTOrdOrig.Rows(jj).Item("ar_perragg"), dttTTOrdOrig.Rows(jj).Item("am_perragg"))), NTSCInt(IIf(NTSCStr(dttTTOrdOrig.Rows(jj).Item("am_ggragg")) = "", dttTTOrdOrig.Rows(jj).Item("ar_ggragg"), dttTTOrdOrig.Rows(jj).Item("am_ggragg")))) Then
                                     Return False
                                 End If
-                                nMagPrinc = 0
+                                nContoMag = 0
                                 rowTabMaga = dttTabMaga.Select("tb_codmaga = " & nMagApp)
-                                If rowTabMaga.Length <> 0 Then nMagPrinc = NTSCInt(rowTabMaga(0).Item("tb_magconto"))
+                                If rowTabMaga.Length <> 0 Then nContoMag = NTSCInt(rowTabMaga(0).Item("tb_magconto"))
                                 rowTabMaga = Nothing
                                 ' Unlike nCommOrdine, ar_gescomm "O" also keeps the job here.
                                 ' Those articles net stock without a job, but their transfer line
@@ -675,14 +675,14 @@ Partial Public Class CLEDBEMRP
                                     ' reordering these steps breaks the link. The pair moves
                                     ' dQtaOrdine out of nMagazFasiApp as "U" (negative) and into
                                     ' nMagApp as "L" (positive).
-                                    If oCldEmrp.InsertZZDispSca(strDittaCorrente, 0, strCodArt, nMagazFasiApp, NTSCDate(dttTTOrdOrig.Rows(jj).Item("ttn_datcons")), " ", 0, " ", 0, 0, lContaOrList + 1, 0, 0, 0, nCommOrdine, NTSCStr(dttTTOrdOrig.Rows(jj).Item("ttn_ump")), NTSCStr(dttTTOrdOrig.Rows(jj).Item("ttn_ump")), dQtaOrdine * -1, dQtaOrdine * -1, " ", NTSCInt(dttTTOrdOrig.Rows(jj).Item("ttn_codclie")), NTSCInt(dttTTOrdOrig.Rows(jj).Item("ttn_progr")), NTSCInt(dttTTOrdOrig.Rows(jj).Item("ttn_progr")), "U", "", "", 0, 0, 0, "", 0, 0, nMagPrinc, 0, NTSCInt(dttTTOrdOrig.Rows(jj).Item("ttn_faseterz")), strTcTaglia, nTcRefTagl) = False Then
+                                    If oCldEmrp.InsertZZDispSca(strDittaCorrente, 0, strCodArt, nMagazFasiApp, NTSCDate(dttTTOrdOrig.Rows(jj).Item("ttn_datcons")), " ", 0, " ", 0, 0, lContaOrList + 1, 0, 0, 0, nCommOrdine, NTSCStr(dttTTOrdOrig.Rows(jj).Item("ttn_ump")), NTSCStr(dttTTOrdOrig.Rows(jj).Item("ttn_ump")), dQtaOrdine * -1, dQtaOrdine * -1, " ", NTSCInt(dttTTOrdOrig.Rows(jj).Item("ttn_codclie")), NTSCInt(dttTTOrdOrig.Rows(jj).Item("ttn_progr")), NTSCInt(dttTTOrdOrig.Rows(jj).Item("ttn_progr")), "U", "", "", 0, 0, 0, "", 0, 0, nContoMag, 0, NTSCInt(dttTTOrdOrig.Rows(jj).Item("ttn_faseterz")), strTcTaglia, nTcRefTagl) = False Then
                                         Return False
                                     End If
-                                    If oCldEmrp.InsertZZDispSca(strDittaCorrente, 0, strCodArt, nMagApp, NTSCDate(dttTTOrdOrig.Rows(jj).Item("ttn_datcons")), " ", 0, " ", 0, 0, lContaOrList + 1, 0, 0, 0, nCommOrdine, NTSCStr(dttTTOrdOrig.Rows(jj).Item("ttn_ump")), NTSCStr(dttTTOrdOrig.Rows(jj).Item("ttn_ump")), dQtaOrdine, dQtaOrdine, " ", NTSCInt(dttTTOrdOrig.Rows(jj).Item("ttn_codclie")), NTSCInt(dttTTOrdOrig.Rows(jj).Item("ttn_progr")), NTSCInt(dttTTOrdOrig.Rows(jj).Item("ttn_progr")), "L", "", "", 0, 0, 0, "", 0, 0, nMagPrinc, 0, NTSCInt(dttTTOrdOrig.Rows(jj).Item("ttn_faseterz")), strTcTaglia, nTcRefTagl) = False Then
+                                    If oCldEmrp.InsertZZDispSca(strDittaCorrente, 0, strCodArt, nMagApp, NTSCDate(dttTTOrdOrig.Rows(jj).Item("ttn_datcons")), " ", 0, " ", 0, 0, lContaOrList + 1, 0, 0, 0, nCommOrdine, NTSCStr(dttTTOrdOrig.Rows(jj).Item("ttn_ump")), NTSCStr(dttTTOrdOrig.Rows(jj).Item("ttn_ump")), dQtaOrdine, dQtaOrdine, " ", NTSCInt(dttTTOrdOrig.Rows(jj).Item("ttn_codclie")), NTSCInt(dttTTOrdOrig.Rows(jj).Item("ttn_progr")), NTSCInt(dttTTOrdOrig.Rows(jj).Item("ttn_progr")), "L", "", "", 0, 0, 0, "", 0, 0, nContoMag, 0, NTSCInt(dttTTOrdOrig.Rows(jj).Item("ttn_faseterz")), strTcTaglia, nTcRefTagl) = False Then
                                         Return False
                                     End If
                                     lContaOrList = lContaOrList + 1
-                                    If oCldEmrp.InsertTTOrlist(strDittaCorrente, lIIOrlist, lContaOrList, "X", nMagPrinc, strCodArt, nMagazFasiApp, nMagApp, 0, ConvDataOrdlist(NTSCDate(dttTTOrdOrig.Rows(jj).Item("ttn_datcons"))), ConvDataOrdlist(NTSCDate(dttTTOrdOrig.Rows(jj).Item("ttn_datord"))), NTSCStr(dttTTOrdOrig.Rows(jj).Item("ttn_unmis")), NTSCStr(dttTTOrdOrig.Rows(jj).Item("ttn_ump")), dColliOrdine, dQtaOrdine, nCommOrdine2, NTSCStr(IIf(nCommOrdine2 = 0, " ", dttTTOrdOrig.Rows(jj).Item("ttn_subcommeca"))), NTSCInt(dttTTOrdOrig.Rows(jj).Item("ttn_codclie")), NTSCInt(dttTTOrdOrig.Rows(jj).Item("ttn_progr")), 0, NTSCDec(dttTTOrdOrig.Rows(jj).Item("ttn_misura1")), NTSCDec(dttTTOrdOrig.Rows(jj).Item("ttn_misura2")), NTSCDec(dttTTOrdOrig.Rows(jj).Item("ttn_misura3")), NTSCInt(dttTTOrdOrig.Rows(jj).Item("ttn_faseterz")), 0, "S", "", " ", 0) = False Then
+                                    If oCldEmrp.InsertTTOrlist(strDittaCorrente, lIIOrlist, lContaOrList, "X", nContoMag, strCodArt, nMagazFasiApp, nMagApp, 0, ConvDataOrdlist(NTSCDate(dttTTOrdOrig.Rows(jj).Item("ttn_datcons"))), ConvDataOrdlist(NTSCDate(dttTTOrdOrig.Rows(jj).Item("ttn_datord"))), NTSCStr(dttTTOrdOrig.Rows(jj).Item("ttn_unmis")), NTSCStr(dttTTOrdOrig.Rows(jj).Item("ttn_ump")), dColliOrdine, dQtaOrdine, nCommOrdine2, NTSCStr(IIf(nCommOrdine2 = 0, " ", dttTTOrdOrig.Rows(jj).Item("ttn_subcommeca"))), NTSCInt(dttTTOrdOrig.Rows(jj).Item("ttn_codclie")), NTSCInt(dttTTOrdOrig.Rows(jj).Item("ttn_progr")), 0, NTSCDec(dttTTOrdOrig.Rows(jj).Item("ttn_misura1")), NTSCDec(dttTTOrdOrig.Rows(jj).Item("ttn_misura2")), NTSCDec(dttTTOrdOrig.Rows(jj).Item("ttn_misura3")), NTSCInt(dttTTOrdOrig.Rows(jj).Item("ttn_faseterz")), 0, "S", "", " ", 0) = False Then
                                         Return False
                                     End If
                                     If nTcRefTagl <> 0 Then
@@ -701,7 +701,7 @@ Partial Public Class CLEDBEMRP
                                         Return False
                                     End If
                                     If dttProgrZZ.Rows.Count = 0 Then
-                                        If oCldEmrp.InsertZZDispSca(strDittaCorrente, 0, strCodArt, nMagazFasiApp, NTSCDate(dttTTOrdOrig.Rows(jj).Item("ttn_datcons")), " ", 0, " ", 0, 0, nProgrOLComm, 0, 0, 0, nCommOrdine, NTSCStr(dttTTOrdOrig.Rows(jj).Item("ttn_ump")), NTSCStr(dttTTOrdOrig.Rows(jj).Item("ttn_ump")), dQtaOrdine * -1, dQtaOrdine * -1, " ", NTSCInt(dttTTOrdOrig.Rows(jj).Item("ttn_codclie")), NTSCInt(dttTTOrdOrig.Rows(jj).Item("ttn_progr")), NTSCInt(dttTTOrdOrig.Rows(jj).Item("ttn_progr")), "U", "", "", 0, 0, 0, "", 0, 0, nMagPrinc, 0, NTSCInt(dttTTOrdOrig.Rows(jj).Item("ttn_faseterz")), strTcTaglia, nTcRefTagl) = False Then
+                                        If oCldEmrp.InsertZZDispSca(strDittaCorrente, 0, strCodArt, nMagazFasiApp, NTSCDate(dttTTOrdOrig.Rows(jj).Item("ttn_datcons")), " ", 0, " ", 0, 0, nProgrOLComm, 0, 0, 0, nCommOrdine, NTSCStr(dttTTOrdOrig.Rows(jj).Item("ttn_ump")), NTSCStr(dttTTOrdOrig.Rows(jj).Item("ttn_ump")), dQtaOrdine * -1, dQtaOrdine * -1, " ", NTSCInt(dttTTOrdOrig.Rows(jj).Item("ttn_codclie")), NTSCInt(dttTTOrdOrig.Rows(jj).Item("ttn_progr")), NTSCInt(dttTTOrdOrig.Rows(jj).Item("ttn_progr")), "U", "", "", 0, 0, 0, "", 0, 0, nContoMag, 0, NTSCInt(dttTTOrdOrig.Rows(jj).Item("ttn_faseterz")), strTcTaglia, nTcRefTagl) = False Then
                                             Return False
                                         End If
                                     Else
@@ -715,7 +715,7 @@ Partial Public Class CLEDBEMRP
                                         Return False
                                     End If
                                     If dttProgrZZ.Rows.Count = 0 Then
-                                        If oCldEmrp.InsertZZDispSca(strDittaCorrente, 0, strCodArt, nMagApp, NTSCDate(dttTTOrdOrig.Rows(jj).Item("ttn_datcons")), " ", 0, " ", 0, 0, nProgrOLComm, 0, 0, 0, nCommOrdine, NTSCStr(dttTTOrdOrig.Rows(jj).Item("ttn_ump")), NTSCStr(dttTTOrdOrig.Rows(jj).Item("ttn_ump")), dQtaOrdine, dQtaOrdine, " ", NTSCInt(dttTTOrdOrig.Rows(jj).Item("ttn_codclie")), NTSCInt(dttTTOrdOrig.Rows(jj).Item("ttn_progr")), NTSCInt(dttTTOrdOrig.Rows(jj).Item("ttn_progr")), "L", "", "", 0, 0, 0, "", 0, 0, nMagPrinc, 0, NTSCInt(dttTTOrdOrig.Rows(jj).Item("ttn_faseterz")), strTcTaglia, nTcRefTagl) = False Then
+                                        If oCldEmrp.InsertZZDispSca(strDittaCorrente, 0, strCodArt, nMagApp, NTSCDate(dttTTOrdOrig.Rows(jj).Item("ttn_datcons")), " ", 0, " ", 0, 0, nProgrOLComm, 0, 0, 0, nCommOrdine, NTSCStr(dttTTOrdOrig.Rows(jj).Item("ttn_ump")), NTSCStr(dttTTOrdOrig.Rows(jj).Item("ttn_ump")), dQtaOrdine, dQtaOrdine, " ", NTSCInt(dttTTOrdOrig.Rows(jj).Item("ttn_codclie")), NTSCInt(dttTTOrdOrig.Rows(jj).Item("ttn_progr")), NTSCInt(dttTTOrdOrig.Rows(jj).Item("ttn_progr")), "L", "", "", 0, 0, 0, "", 0, 0, nContoMag, 0, NTSCInt(dttTTOrdOrig.Rows(jj).Item("ttn_faseterz")), strTcTaglia, nTcRefTagl) = False Then
                                             Return False
                                         End If
                                     Else
@@ -753,10 +753,10 @@ Partial Public Class CLEDBEMRP
                                     If dEsistenza < dQtaOrdine And dEsistenza2 > 0 Then
                                         dQtaPredef = ArrDbl(dQtaOrdine - dEsistenza, 3)
                                         If dQtaPredef > dEsistenza2 Then dQtaPredef = dEsistenza2
-                                        If oCldEmrp.InsertZZDispSca(strDittaCorrente, 0, strCodArt, nMagazFasiApp, NTSCDate(dttTTOrdOrig.Rows(jj).Item("ttn_datcons")), " ", 0, " ", 0, 0, -999999999, 0, 0, 0, lCommessaPredef, NTSCStr(dttTTOrdOrig.Rows(jj).Item("ttn_ump")), NTSCStr(dttTTOrdOrig.Rows(jj).Item("ttn_ump")), dQtaPredef * -1, dQtaPredef * -1, " ", NTSCInt(dttTTOrdOrig.Rows(jj).Item("ttn_codclie")), NTSCInt(dttTTOrdOrig.Rows(jj).Item("ttn_progr")), NTSCInt(dttTTOrdOrig.Rows(jj).Item("ttn_progr")), "U", "", "", 0, 0, 0, "", 0, 0, nMagPrinc, 0, NTSCInt(dttTTOrdOrig.Rows(jj).Item("ttn_faseterz")), strTcTaglia, nTcRefTagl) = False Then
+                                        If oCldEmrp.InsertZZDispSca(strDittaCorrente, 0, strCodArt, nMagazFasiApp, NTSCDate(dttTTOrdOrig.Rows(jj).Item("ttn_datcons")), " ", 0, " ", 0, 0, -999999999, 0, 0, 0, lCommessaPredef, NTSCStr(dttTTOrdOrig.Rows(jj).Item("ttn_ump")), NTSCStr(dttTTOrdOrig.Rows(jj).Item("ttn_ump")), dQtaPredef * -1, dQtaPredef * -1, " ", NTSCInt(dttTTOrdOrig.Rows(jj).Item("ttn_codclie")), NTSCInt(dttTTOrdOrig.Rows(jj).Item("ttn_progr")), NTSCInt(dttTTOrdOrig.Rows(jj).Item("ttn_progr")), "U", "", "", 0, 0, 0, "", 0, 0, nContoMag, 0, NTSCInt(dttTTOrdOrig.Rows(jj).Item("ttn_faseterz")), strTcTaglia, nTcRefTagl) = False Then
                                             Return False
                                         End If
-                                        If oCldEmrp.InsertZZDispSca(strDittaCorrente, 0, strCodArt, nMagazFasiApp, NTSCDate(dttTTOrdOrig.Rows(jj).Item("ttn_datcons")), " ", 0, " ", 0, 0, -999999999, 0, 0, 0, nCommOrdine, NTSCStr(dttTTOrdOrig.Rows(jj).Item("ttn_ump")), NTSCStr(dttTTOrdOrig.Rows(jj).Item("ttn_ump")), dQtaPredef, dQtaPredef, " ", NTSCInt(dttTTOrdOrig.Rows(jj).Item("ttn_codclie")), NTSCInt(dttTTOrdOrig.Rows(jj).Item("ttn_progr")), NTSCInt(dttTTOrdOrig.Rows(jj).Item("ttn_progr")), "L", "", "", 0, 0, 0, "", 0, 0, nMagPrinc, 0, NTSCInt(dttTTOrdOrig.Rows(jj).Item("ttn_faseterz")), strTcTaglia, nTcRefTagl) = False Then
+                                        If oCldEmrp.InsertZZDispSca(strDittaCorrente, 0, strCodArt, nMagazFasiApp, NTSCDate(dttTTOrdOrig.Rows(jj).Item("ttn_datcons")), " ", 0, " ", 0, 0, -999999999, 0, 0, 0, nCommOrdine, NTSCStr(dttTTOrdOrig.Rows(jj).Item("ttn_ump")), NTSCStr(dttTTOrdOrig.Rows(jj).Item("ttn_ump")), dQtaPredef, dQtaPredef, " ", NTSCInt(dttTTOrdOrig.Rows(jj).Item("ttn_codclie")), NTSCInt(dttTTOrdOrig.Rows(jj).Item("ttn_progr")), NTSCInt(dttTTOrdOrig.Rows(jj).Item("ttn_progr")), "L", "", "", 0, 0, 0, "", 0, 0, nContoMag, 0, NTSCInt(dttTTOrdOrig.Rows(jj).Item("ttn_faseterz")), strTcTaglia, nTcRefTagl) = False Then
                                             Return False
                                         End If
                                         If bTrattaZZAssDisp Then
@@ -950,23 +950,23 @@ Partial Public Class CLEDBEMRP
                                 ' and its two movements. No second policy call and no order
                                 ' follow.
                                 If nMagazFasiApp > 0 And nMagazFasiApp <> nMagApp Then
-                                    nMagPrinc = 0
+                                    nContoMag = 0
                                     rowTabMaga = dttTabMaga.Select("tb_codmaga = " & nMagApp)
-                                    If rowTabMaga.Length <> 0 Then nMagPrinc = NTSCInt(rowTabMaga(0).Item("tb_magconto"))
+                                    If rowTabMaga.Length <> 0 Then nContoMag = NTSCInt(rowTabMaga(0).Item("tb_magconto"))
                                     rowTabMaga = Nothing
                                     If NTSCStr(dttTTOrdOrig.Rows(jj).Item("ar_gescomm")) = "S" Or NTSCStr(dttTTOrdOrig.Rows(jj).Item("ar_gescomm")) = "O" Then
                                         nCommOrdine2 = NTSCInt(dttTTOrdOrig.Rows(jj).Item("ttn_commecaord"))
                                     Else
                                         nCommOrdine2 = 0
                                     End If
-                                    If oCldEmrp.InsertZZDispSca(strDittaCorrente, 0, strCodArt, nMagazFasiApp, NTSCDate(dttTTOrdOrig.Rows(jj).Item("ttn_datcons")), " ", 0, " ", 0, 0, lContaOrList + 1, 0, 0, 0, nCommOrdine, NTSCStr(dttTTOrdOrig.Rows(jj).Item("ttn_ump")), NTSCStr(dttTTOrdOrig.Rows(jj).Item("ttn_ump")), dQtaOrdine * -1, dQtaOrdine * -1, " ", NTSCInt(dttTTOrdOrig.Rows(jj).Item("ttn_codclie")), NTSCInt(dttTTOrdOrig.Rows(jj).Item("ttn_progr")), NTSCInt(dttTTOrdOrig.Rows(jj).Item("ttn_progr")), "U", "", "", 0, 0, 0, "", 0, 0, nMagPrinc, 0, NTSCInt(dttTTOrdOrig.Rows(jj).Item("ttn_faseterz")), strTcTaglia, nTcRefTagl) = False Then
+                                    If oCldEmrp.InsertZZDispSca(strDittaCorrente, 0, strCodArt, nMagazFasiApp, NTSCDate(dttTTOrdOrig.Rows(jj).Item("ttn_datcons")), " ", 0, " ", 0, 0, lContaOrList + 1, 0, 0, 0, nCommOrdine, NTSCStr(dttTTOrdOrig.Rows(jj).Item("ttn_ump")), NTSCStr(dttTTOrdOrig.Rows(jj).Item("ttn_ump")), dQtaOrdine * -1, dQtaOrdine * -1, " ", NTSCInt(dttTTOrdOrig.Rows(jj).Item("ttn_codclie")), NTSCInt(dttTTOrdOrig.Rows(jj).Item("ttn_progr")), NTSCInt(dttTTOrdOrig.Rows(jj).Item("ttn_progr")), "U", "", "", 0, 0, 0, "", 0, 0, nContoMag, 0, NTSCInt(dttTTOrdOrig.Rows(jj).Item("ttn_faseterz")), strTcTaglia, nTcRefTagl) = False Then
                                         Return False
                                     End If
-                                    If oCldEmrp.InsertZZDispSca(strDittaCorrente, 0, strCodArt, nMagApp, NTSCDate(dttTTOrdOrig.Rows(jj).Item("ttn_datcons")), " ", 0, " ", 0, 0, lContaOrList + 1, 0, 0, 0, nCommOrdine, NTSCStr(dttTTOrdOrig.Rows(jj).Item("ttn_ump")), NTSCStr(dttTTOrdOrig.Rows(jj).Item("ttn_ump")), dQtaOrdine, dQtaOrdine, " ", NTSCInt(dttTTOrdOrig.Rows(jj).Item("ttn_codclie")), NTSCInt(dttTTOrdOrig.Rows(jj).Item("ttn_progr")), NTSCInt(dttTTOrdOrig.Rows(jj).Item("ttn_progr")), "L", "", "", 0, 0, 0, "", 0, 0, nMagPrinc, 0, NTSCInt(dttTTOrdOrig.Rows(jj).Item("ttn_faseterz")), strTcTaglia, nTcRefTagl) = False Then
+                                    If oCldEmrp.InsertZZDispSca(strDittaCorrente, 0, strCodArt, nMagApp, NTSCDate(dttTTOrdOrig.Rows(jj).Item("ttn_datcons")), " ", 0, " ", 0, 0, lContaOrList + 1, 0, 0, 0, nCommOrdine, NTSCStr(dttTTOrdOrig.Rows(jj).Item("ttn_ump")), NTSCStr(dttTTOrdOrig.Rows(jj).Item("ttn_ump")), dQtaOrdine, dQtaOrdine, " ", NTSCInt(dttTTOrdOrig.Rows(jj).Item("ttn_codclie")), NTSCInt(dttTTOrdOrig.Rows(jj).Item("ttn_progr")), NTSCInt(dttTTOrdOrig.Rows(jj).Item("ttn_progr")), "L", "", "", 0, 0, 0, "", 0, 0, nContoMag, 0, NTSCInt(dttTTOrdOrig.Rows(jj).Item("ttn_faseterz")), strTcTaglia, nTcRefTagl) = False Then
                                         Return False
                                     End If
                                     lContaOrList = lContaOrList + 1
-                                    If oCldEmrp.InsertTTOrlist(strDittaCorrente, lIIOrlist, lContaOrList, "X", nMagPrinc, strCodArt, nMagazFasiApp, nMagApp, 0, ConvDataOrdlist(NTSCDate(dttTTOrdOrig.Rows(jj).Item("ttn_datcons"))), ConvDataOrdlist(NTSCDate(dttTTOrdOrig.Rows(jj).Item("ttn_datord"))), NTSCStr(dttTTOrdOrig.Rows(jj).Item("ttn_unmis")), NTSCStr(dttTTOrdOrig.Rows(jj).Item("ttn_ump")), dColliOrdine, dQtaOrdine, nCommOrdine2, NTSCStr(IIf(nCommOrdine2 = 0, " ", dttTTOrdOrig.Rows(jj).Item("ttn_subcommeca"))), NTSCInt(dttTTOrdOrig.Rows(jj).Item("ttn_codclie")), NTSCInt(dttTTOrdOrig.Rows(jj).Item("ttn_progr")), 0, NTSCDec(dttTTOrdOrig.Rows(jj).Item("ttn_misura1")), NTSCDec(dttTTOrdOrig.Rows(jj).Item("ttn_misura2")), NTSCDec(dttTTOrdOrig.Rows(jj).Item("ttn_misura3")), NTSCInt(dttTTOrdOrig.Rows(jj).Item("ttn_faseterz")), 0, "S", "", " ", 0) = False Then
+                                    If oCldEmrp.InsertTTOrlist(strDittaCorrente, lIIOrlist, lContaOrList, "X", nContoMag, strCodArt, nMagazFasiApp, nMagApp, 0, ConvDataOrdlist(NTSCDate(dttTTOrdOrig.Rows(jj).Item("ttn_datcons"))), ConvDataOrdlist(NTSCDate(dttTTOrdOrig.Rows(jj).Item("ttn_datord"))), NTSCStr(dttTTOrdOrig.Rows(jj).Item("ttn_unmis")), NTSCStr(dttTTOrdOrig.Rows(jj).Item("ttn_ump")), dColliOrdine, dQtaOrdine, nCommOrdine2, NTSCStr(IIf(nCommOrdine2 = 0, " ", dttTTOrdOrig.Rows(jj).Item("ttn_subcommeca"))), NTSCInt(dttTTOrdOrig.Rows(jj).Item("ttn_codclie")), NTSCInt(dttTTOrdOrig.Rows(jj).Item("ttn_progr")), 0, NTSCDec(dttTTOrdOrig.Rows(jj).Item("ttn_misura1")), NTSCDec(dttTTOrdOrig.Rows(jj).Item("ttn_misura2")), NTSCDec(dttTTOrdOrig.Rows(jj).Item("ttn_misura3")), NTSCInt(dttTTOrdOrig.Rows(jj).Item("ttn_faseterz")), 0, "S", "", " ", 0) = False Then
                                         Return False
                                     End If
                                 Else
