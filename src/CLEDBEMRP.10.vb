@@ -18,8 +18,8 @@ Partial Public Class CLEDBEMRP
         Dim dQtaOrdine2 As Decimal
         Dim dColliOrdine2 As Decimal
         Dim dLottoMassimo As Decimal
-        Dim dQtaAssegn As Decimal
-        Dim dQtaAssegn2 As Decimal
+        Dim dQtaNonAss As Decimal
+        Dim dQtaNonAss2 As Decimal
         Dim dEsistenza As Decimal
         Dim dEsistenza2 As Decimal
         Dim dDataApp As Date
@@ -488,7 +488,7 @@ Partial Public Class CLEDBEMRP
                                                                 NTSCStr(IIf(NTSCInt(dttTTOrdOrig.Rows(jj).Item("ttn_liv")) = 0, dttTTOrdOrig.Rows(jj).Item("ttn_serie"), " ")), NTSCInt(IIf(NTSCInt(dttTTOrdOrig.Rows(jj).Item("ttn_liv")) = 0, dttTTOrdOrig.Rows(jj).Item("ttn_numord"), 0)), NTSCInt(IIf(NTSCInt(dttTTOrdOrig.Rows(jj).Item("ttn_liv")) = 0, dttTTOrdOrig.Rows(jj).Item("ttn_riga"), 0)),
                                                                 NTSCInt(IIf(NTSCInt(dttTTOrdOrig.Rows(jj).Item("ttn_liv")) = 0, dttTTOrdOrig.Rows(jj).Item("ttn_progrlp"), 0)), NTSCInt(IIf(NTSCInt(dttTTOrdOrig.Rows(jj).Item("ttn_liv")) = 0, dttTTOrdOrig.Rows(jj).Item("ttn_progrpv"), 0)), NTSCInt(IIf(NTSCInt(dttTTOrdOrig.Rows(jj).Item("ttn_liv")) = 0, dttTTOrdOrig.Rows(jj).Item("ttn_progrol"), 0)),
                                                                 NTSCInt(IIf(NTSCInt(dttTTOrdOrig.Rows(jj).Item("ttn_liv")) > 0, dttTTOrdOrig.Rows(jj).Item("ttn_progrol"), 0)), NTSCInt(IIf(NTSCInt(dttTTOrdOrig.Rows(jj).Item("ttn_liv")) = 0, dttTTOrdOrig.Rows(jj).Item("ttn_taskid"), 0)), NTSCInt(IIf(NTSCInt(dttTTOrdOrig.Rows(jj).Item("ttn_liv")) = 0, dttTTOrdOrig.Rows(jj).Item("INSTID"), 0)),
-                                                                NTSCStr(IIf(bRec, "S", "N")), dQtaAssegn, nTcRefTagl, strTcTaglia, True, NTSCStr(IIf(NTSCStr(dttTTOrdOrig.Rows(jj).Item("am_perragg")) = "", dttTTOrdOrig.Rows(jj).Item("ar_perragg"), dttTTOrdOrig.Rows(jj).Item("am_perragg"))), NTSCInt(IIf(NTSCStr(dttTTOrdOrig.Rows(jj).Item("am_ggragg")) = "", dttTTOrdOrig.Rows(jj).Item("ar_ggragg"), dttTTOrdOrig.Rows(jj).Item("am_ggragg")))) = False Then
+                                                                NTSCStr(IIf(bRec, "S", "N")), dQtaNonAss, nTcRefTagl, strTcTaglia, True, NTSCStr(IIf(NTSCStr(dttTTOrdOrig.Rows(jj).Item("am_perragg")) = "", dttTTOrdOrig.Rows(jj).Item("ar_perragg"), dttTTOrdOrig.Rows(jj).Item("am_perragg"))), NTSCInt(IIf(NTSCStr(dttTTOrdOrig.Rows(jj).Item("am_ggragg")) = "", dttTTOrdOrig.Rows(jj).Item("ar_ggragg"), dttTTOrdOrig.Rows(jj).Item("am_ggragg")))) = False Then
                                             Return False
                                         End If
                                     End If
@@ -741,7 +741,7 @@ Partial Public Class CLEDBEMRP
                                     If oCldEmrp.InsertZZAssDisp(strDittaCorrente, 0, strCodArt, nMagApp, nCommOrdine, NTSCInt(dttTTOrdOrig.Rows(jj).Item("ttn_faseterz")), dQtaOrdine, " ", 0, " ", 0, 0, 0, 0, 0, 0, #12/30/1899#, "X", 0, " ", 0, 0, 0, nProgrOL, NTSCDate(dttTTOrdOrig.Rows(jj).Item("ttn_datcons")), 0, "N", "N", nCommOrdine2, 0, "N", strTcTaglia, nTcRefTagl) = False Then
                                         Return False
                                     End If
-                                    If AssegnaDisponibilita(strCodArt, NTSCInt(dttTTOrdOrig.Rows(jj).Item("ttn_faseterz")), nMagazFasiApp, NTSCDate(dttTTOrdOrig.Rows(jj).Item("ttn_datcons")), nCommOrdine, nCommOrdine2, dQtaOrdine, NTSCInt(IIf(nckGestAnt = 1, dttTTOrdOrig.Rows(jj).Item("ar_ggant"), 0)), "X", 0, " ", 0, 0, 0, 0, 0, nProgrOL, 0, 0, "N", dQtaAssegn2, nTcRefTagl, strTcTaglia, False, NTSCStr(IIf(NTSCStr(dttTTOrdOrig.Rows(jj).Item("am_perragg")) = "", dttTTOrdOrig.Rows(jj).Item("ar_perragg"), dttTTOrdOrig.Rows(jj).Item("am_perragg"))), NTSCInt(IIf(NTSCStr(dttTTOrdOrig.Rows(jj).Item("am_ggragg")) = "", dttTTOrdOrig.Rows(jj).Item("ar_ggragg"), dttTTOrdOrig.Rows(jj).Item("am_ggragg")))) = False Then
+                                    If AssegnaDisponibilita(strCodArt, NTSCInt(dttTTOrdOrig.Rows(jj).Item("ttn_faseterz")), nMagazFasiApp, NTSCDate(dttTTOrdOrig.Rows(jj).Item("ttn_datcons")), nCommOrdine, nCommOrdine2, dQtaOrdine, NTSCInt(IIf(nckGestAnt = 1, dttTTOrdOrig.Rows(jj).Item("ar_ggant"), 0)), "X", 0, " ", 0, 0, 0, 0, 0, nProgrOL, 0, 0, "N", dQtaNonAss2, nTcRefTagl, strTcTaglia, False, NTSCStr(IIf(NTSCStr(dttTTOrdOrig.Rows(jj).Item("am_perragg")) = "", dttTTOrdOrig.Rows(jj).Item("ar_perragg"), dttTTOrdOrig.Rows(jj).Item("am_perragg"))), NTSCInt(IIf(NTSCStr(dttTTOrdOrig.Rows(jj).Item("am_ggragg")) = "", dttTTOrdOrig.Rows(jj).Item("ar_ggragg"), dttTTOrdOrig.Rows(jj).Item("am_ggragg")))) = False Then
                                         Return False
                                     End If
                                 End If
