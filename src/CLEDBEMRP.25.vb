@@ -227,7 +227,7 @@ Partial Public Class CLEDBEMRP
                     ' When boptFILTAlcuni is set, nckFiltcosa needs at least two elements. Both
                     ' flags can be 1, and then customer commitments and production lists are added
                     ' to the same list.
-                    If nckFiltcosa(0) = 1 Then
+                    If nckFiltcosa(FILTIC) = 1 Then
                         ThrowRemoteEvent(New NTSEventArgs("AGGLABEL_:", oApp.Tr(Me, 130366117679518134, "Passo 6 di 12: creazione lista articoli da trattare (impegni cliente)...")))
                         LogWrite(CStr(DateTime.Now) & oApp.Tr(Me, 130366117821860973, " Passo 6 di 12: creazione lista articoli da trattare (impegni cliente)..."), False)
 
@@ -237,7 +237,7 @@ Partial Public Class CLEDBEMRP
                         End If
                     End If
 
-                    If nckFiltcosa(1) = 1 Then
+                    If nckFiltcosa(FILTLP) = 1 Then
                         ThrowRemoteEvent(New NTSEventArgs("AGGLABEL_:", oApp.Tr(Me, 130366118095296723, "Passo 6 di 12: creazione lista articoli da trattare (liste di produzione)...")))
                         LogWrite(CStr(DateTime.Now) & oApp.Tr(Me, 130366118200452300, " Passo 6 di 12: creazione lista articoli da trattare (liste di produzione)..."), False)
 
