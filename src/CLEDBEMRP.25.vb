@@ -51,7 +51,7 @@ Partial Public Class CLEDBEMRP
 
     Public Overridable Function AssegnaDisponibilitaTestFinale() As Boolean
         Dim dtArticoloFaseScal8 As New DataTable
-        Dim dtSumDispSca As New DataTable
+        Dim dtSumAssDisp As New DataTable
 
         Dim i As Integer
 
@@ -65,11 +65,11 @@ Partial Public Class CLEDBEMRP
             For i = 0 To dtArticoloFaseScal8.Rows.Count - 1
                 With dtArticoloFaseScal8.Rows(i)
                     If Not oCldEmrp.AssegnaDisponibilitaTestFinale_1_1(strDittaCorrente, NTSCStr(.Item("ttd_codart")), NTSCInt(.Item("ttd_codmaga")), NTSCInt(.Item("ttd_commeca")), NTSCInt(.Item("ttd_faseterz")), NTSCInt(.Item("ttd_tcindtagl")), _
-                                                                             dtSumDispSca) Then
+                                                                             dtSumAssDisp) Then
                         Return False
                     End If
 
-                    If dtSumDispSca.Rows.Count = 0 Then
+                    If dtSumAssDisp.Rows.Count = 0 Then
                         ' With no assignment row the expected total is zero, so only a sum still
                         ' nonzero after rounding to 3 decimals is reported; 0.0004 rounds to 0 and
                         ' is ignored.
@@ -87,7 +87,7 @@ Partial Public Class CLEDBEMRP
                         ' of 5 counts as equal. Both sides are rounded to 3 decimals and gaps up
                         ' to 0.01 are tolerated: 5.0004 against 5.008 becomes 5.000 against 5.008,
                         ' a gap of 0.008, so nothing is logged.
-                        If Math.Abs(Math.Abs(ArrDbl(NTSCDec(.Item("Somma")), 3)) - Math.Abs(ArrDbl(NTSCDec(dtSumDispSca.Rows(0).Item("Somma1")), 3))) > 0.01 Then
+                        If Math.Abs(Math.Abs(ArrDbl(NTSCDec(.Item("Somma")), 3)) - Math.Abs(ArrDbl(NTSCDec(dtSumAssDisp.Rows(0).Item("Somma1")), 3))) > 0.01 Then
                             LogWrite(oApp.Tr(Me, 130366114535788254, "TEST ZZASSDISP: differenze finali articolo |" & _
                                                                      UCase(NTSCStr(.Item("ttd_codart"))) & "|, fase |" & _
                                                                      NTSCInt(.Item("ttd_faseterz")) & "|, taglia '|" & _
@@ -95,15 +95,15 @@ Partial Public Class CLEDBEMRP
                                                                      NTSCInt(.Item("ttd_codmaga")) & "|, commessa |" & _
                                                                      NTSCInt(.Item("ttd_commeca")) & "|: ZZDISPSCA=|" & _
                                                                      NTSCDec(.Item("Somma")) & "|, ZZASSDISP=|" & _
-                                                                     NTSCDec(dtSumDispSca.Rows(0).Item("Somma1")) & "|"), True)
+                                                                     NTSCDec(dtSumAssDisp.Rows(0).Item("Somma1")) & "|"), True)
                         End If
                     End If
                 End With
 
                 ' Emptied after each row so the Rows.Count test on the next row never sees this
                 ' row's totals.
-                dtSumDispSca.Clear()
-                dtSumDispSca.Dispose()
+                dtSumAssDisp.Clear()
+                dtSumAssDisp.Dispose()
             Next
 
             ' The same table is filled again by the requirements and availability phases, so it is
@@ -126,11 +126,11 @@ Partial Public Class CLEDBEMRP
             For i = 0 To dtArticoloFaseScal8.Rows.Count - 1
                 With dtArticoloFaseScal8.Rows(i)
                     If Not oCldEmrp.AssegnaDisponibilitaTestFinale_3_1(strDittaCorrente, NTSCStr(.Item("ol_tipork")), NTSCInt(.Item("ol_progr")), _
-                                                                       dtSumDispSca) Then
+                                                                       dtSumAssDisp) Then
                         Return False
                     End If
 
-                    If dtSumDispSca.Rows.Count = 0 Then
+                    If dtSumAssDisp.Rows.Count = 0 Then
                         ' The order quantity is not rounded before this test, so any nonzero
                         ' value, however small, is reported when nothing was assigned.
                         If NTSCDec(.Item("ol_quant")) <> 0 Then
@@ -144,19 +144,19 @@ Partial Public Class CLEDBEMRP
                         ' Unlike the article check, the sign counts here. An order quantity of 10
                         ' against an assigned 9.98 differs by 0.02 and is logged, and 10 against
                         ' -10 is logged as well.
-                        If Math.Abs(ArrDbl(NTSCDec(.Item("ol_quant")), 3) - ArrDbl(NTSCDec(dtSumDispSca.Rows(0).Item("Somma1")), 3)) > 0.01 Then
+                        If Math.Abs(ArrDbl(NTSCDec(.Item("ol_quant")), 3) - ArrDbl(NTSCDec(dtSumAssDisp.Rows(0).Item("Somma1")), 3)) > 0.01 Then
                             LogWrite(oApp.Tr(Me, 130366115915154426, "TEST ZZASSDISP: differenze finali (fabbisogni) proposte d'ordine |" & _
                                                                            UCase(NTSCStr(.Item("ol_tipork"))) & "|/|" & _
                                                                            NTSCInt(.Item("ol_progr")) & "|, articolo |" & _
                                                                            UCase(NTSCStr(.Item("ol_codart"))) & "|: ORDLIST=|" & _
                                                                            NTSCDec(.Item("ol_quant")) & "|, ZZASSDISP=|" & _
-                                                                           NTSCDec(dtSumDispSca.Rows(0).Item("Somma1")) & "|"), True)
+                                                                           NTSCDec(dtSumAssDisp.Rows(0).Item("Somma1")) & "|"), True)
                         End If
                     End If
                 End With
 
-                dtSumDispSca.Clear()
-                dtSumDispSca.Dispose()
+                dtSumAssDisp.Clear()
+                dtSumAssDisp.Dispose()
             Next
 
             dtArticoloFaseScal8.Clear()
@@ -171,11 +171,11 @@ Partial Public Class CLEDBEMRP
             For i = 0 To dtArticoloFaseScal8.Rows.Count - 1
                 With dtArticoloFaseScal8.Rows(i)
                     If Not oCldEmrp.AssegnaDisponibilitaTestFinale_4_1(strDittaCorrente, NTSCStr(.Item("ol_tipork")), NTSCInt(.Item("ol_progr")), _
-                                                                       dtSumDispSca) Then
+                                                                       dtSumAssDisp) Then
                         Return False
                     End If
 
-                    If dtSumDispSca.Rows.Count = 0 Then
+                    If dtSumAssDisp.Rows.Count = 0 Then
                         If NTSCDec(.Item("ol_quant")) <> 0 Then
                             LogWrite(oApp.Tr(Me, 130366116581087664, "TEST ZZASSDISP: differenze finali (disponibilità) proposte d'ordine |" & _
                                                                            UCase(NTSCStr(.Item("ol_tipork"))) & "|/|" & _
@@ -184,19 +184,19 @@ Partial Public Class CLEDBEMRP
                                                                            NTSCDec(.Item("ol_quant")) & "|, ZZASSDISP=0"), True)
                         End If
                     Else
-                        If Math.Abs(ArrDbl(NTSCDec(.Item("ol_quant")), 3) - ArrDbl(NTSCDec(dtSumDispSca.Rows(0).Item("Somma1")), 3)) > 0.01 Then
+                        If Math.Abs(ArrDbl(NTSCDec(.Item("ol_quant")), 3) - ArrDbl(NTSCDec(dtSumAssDisp.Rows(0).Item("Somma1")), 3)) > 0.01 Then
                             LogWrite(oApp.Tr(Me, 130366117132334136, "TEST ZZASSDISP: differenze finali (disponibilità) proposte d'ordine |" & _
                                                                            UCase(NTSCStr(.Item("ol_tipork"))) & "|/|" & _
                                                                            NTSCInt(.Item("ol_progr")) & "|, articolo |" & _
                                                                            UCase(NTSCStr(.Item("ol_codart"))) & "|: ORDLIST=|" & _
                                                                            NTSCDec(.Item("ol_quant")) & "|, ZZASSDISP=|" & _
-                                                                           NTSCDec(dtSumDispSca.Rows(0).Item("Somma1")) & "|"), True)
+                                                                           NTSCDec(dtSumAssDisp.Rows(0).Item("Somma1")) & "|"), True)
                         End If
                     End If
                 End With
 
-                dtSumDispSca.Clear()
-                dtSumDispSca.Dispose()
+                dtSumAssDisp.Clear()
+                dtSumAssDisp.Dispose()
             Next
 
             dtArticoloFaseScal8.Clear()
