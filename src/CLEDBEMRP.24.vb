@@ -66,7 +66,7 @@ Partial Public Class CLEDBEMRP
         Dim strSubCommDiv As String
         Dim dTotalee As Decimal
         Dim dCambio As Decimal
-        Dim oTabValuta As System.Data.DataTable = New System.Data.DataTable
+        Dim oTabOrdlist As System.Data.DataTable = New System.Data.DataTable
         Dim oQtaDisY As System.Data.DataTable = New System.Data.DataTable
         Dim oTabTemp As System.Data.DataTable = New System.Data.DataTable
         Dim oPeriodi As System.Data.DataTable = New System.Data.DataTable
@@ -97,13 +97,13 @@ Partial Public Class CLEDBEMRP
 
             If oCldEmrp.CreaOrdListLLC8_1(strDittaCorrente, _
                                           lIIOrlist, _
-                                          oTabValuta) = False Then
+                                          oTabOrdlist) = False Then
                 Return False
             End If
 
             ' The label for step 2 appears only when there are rows. With no rows the loop does
             ' not run, and the later steps still execute.
-            If oTabValuta.Rows.Count > 0 Then
+            If oTabOrdlist.Rows.Count > 0 Then
                 ThrowRemoteEvent(New NTSEventArgs("AGGLABEL_:", oApp.Tr(Me, 130366058106305655, "Passo 11 di 12: creazione proposte d'ordine (2 di 8: integrazione dati ordine)...")))
 
                 LogWrite(Now & oApp.Tr(Me, 130366074660887205, " Passo 11 di 12: creazione proposte d'ordine (2 di 8: integrazione dati ordine)..."), False)
@@ -111,9 +111,9 @@ Partial Public Class CLEDBEMRP
 
             nClasses = 0
 
-            For i = 0 To oTabValuta.Rows.Count - 1
+            For i = 0 To oTabOrdlist.Rows.Count - 1
 
-                ActRowInpOrig = oTabValuta.Rows(i)
+                ActRowInpOrig = oTabOrdlist.Rows(i)
 
                 nClasses += 1
 
@@ -122,8 +122,8 @@ Partial Public Class CLEDBEMRP
                 If CLN__STD.NTSCStr(ActRowInpOrig("ar_codart")) = "" Then
                     LogWrite(oApp.Tr(Me, 130366074840886053, "Articolo '|" & CLN__STD.NTSCStr(ActRowInpOrig("ol_codart")) & "|' non più esistente! Elaborazione interrotta."), True)
                     ThrowRemoteEvent(New NTSEventArgs("", oApp.Tr(Me, 129634909405751979, "Articolo '|" & CLN__STD.NTSCStr(ActRowInpOrig("ol_codart")) & "|' non più esistente! Elaborazione interrotta.")))
-                    oTabValuta.Clear()
-                    oTabValuta.Dispose()
+                    oTabOrdlist.Clear()
+                    oTabOrdlist.Dispose()
                     Return False
                 End If
 
@@ -347,23 +347,23 @@ Partial Public Class CLEDBEMRP
                 With oCondCommReturn.Input
 
                     .strDitta = strDittaCorrente
-                    .strCodart = CLN__STD.NTSCStr(oTabValuta.Rows(i).Item("ol_codart"))
-                    .nCodlavo = CLN__STD.NTSCInt(oTabValuta.Rows(i).Item("ol_codlavo"))
+                    .strCodart = CLN__STD.NTSCStr(oTabOrdlist.Rows(i).Item("ol_codart"))
+                    .nCodlavo = CLN__STD.NTSCInt(oTabOrdlist.Rows(i).Item("ol_codlavo"))
                     .lConto = nCodclfo
                     .nListino = nListino
                     .strUnmis = strUnmis
-                    .strUmp = CLN__STD.NTSCStr(oTabValuta.Rows(i).Item("ol_ump"))
-                    .nFase = CLN__STD.NTSCInt(oTabValuta.Rows(i).Item("ol_fase"))
+                    .strUmp = CLN__STD.NTSCStr(oTabOrdlist.Rows(i).Item("ol_ump"))
+                    .nFase = CLN__STD.NTSCInt(oTabOrdlist.Rows(i).Item("ol_fase"))
                     .strTipoval = "P"
                     .bConspromo = True
                     .dtDatdoc = dtDatprinc
                     .nCodvalu = lCodvalu
                     .dColli = dColli
-                    .dQuant = CLN__STD.NTSCDec(oTabValuta.Rows(i).Item("ol_quant"))
+                    .dQuant = CLN__STD.NTSCDec(oTabOrdlist.Rows(i).Item("ol_quant"))
                     ' The outcome of GestioneUMPrezzo sets both the price lookup mode and
                     ' strPrzNetUm. strPrzNetUm later picks packages or quantity as the base of the
                     ' totals and is saved with the proposal.
-                    If CType(oCleComm, CLELBMENU).GestioneUMPrezzo(bGestionePrezzi, "BSORGSOL", CLN__STD.NTSCStr(oTabValuta.Rows(i).Item("ol_tipork")), bInterna, CLN__STD.NTSCStr(oTabValuta.Rows(i).Item("ol_codart")), strUnmis, strDittaCorrente) = True Then
+                    If CType(oCleComm, CLELBMENU).GestioneUMPrezzo(bGestionePrezzi, "BSORGSOL", CLN__STD.NTSCStr(oTabOrdlist.Rows(i).Item("ol_tipork")), bInterna, CLN__STD.NTSCStr(oTabOrdlist.Rows(i).Item("ol_codart")), strUnmis, strDittaCorrente) = True Then
                         .bPrezziPerUnmis = True
                         strPrzNetUm = "S"
                     Else
@@ -411,7 +411,7 @@ Partial Public Class CLEDBEMRP
                     With oCondCommReturn.Input
 
                         .strDitta = strDittaCorrente
-                        .strCodart = CLN__STD.NTSCStr(oTabValuta.Rows(i).Item("ol_codart"))
+                        .strCodart = CLN__STD.NTSCStr(oTabOrdlist.Rows(i).Item("ol_codart"))
                         .lConto = nCodclfo
                         .nClscan = nCodscor
                         .nClscar = nClascon
@@ -420,7 +420,7 @@ Partial Public Class CLEDBEMRP
                         .dtDatdoc = dtDatprinc
                         .nListino = nListino
                         .strPrzNet = strPrznet
-                        .dQuant = CLN__STD.NTSCDec(oTabValuta.Rows(i).Item("ol_quant"))
+                        .dQuant = CLN__STD.NTSCDec(oTabOrdlist.Rows(i).Item("ol_quant"))
                     End With
                     CType(oCleComm, CLELBMENU).CercaCondCommerciali(oCondCommReturn)
                     With oCondCommReturn.OutputSconti
@@ -522,8 +522,8 @@ Partial Public Class CLEDBEMRP
 
             Next i
 
-            oTabValuta.Clear()
-            oTabValuta.Dispose()
+            oTabOrdlist.Clear()
+            oTabOrdlist.Dispose()
 
             ' Proposals are merged into groups. For each group the first row of oTabTemp survives
             ' and receives the group packages and quantity, in both TTOrlist and the availability
@@ -541,15 +541,15 @@ Partial Public Class CLEDBEMRP
                                               lIIOrlist, _
                                               bConsideraMisureNeiRaggrupp, _
                                               bNonRaggSeSubCommDiv, _
-                                              oTabValuta) = False Then
+                                              oTabOrdlist) = False Then
                     Return False
                 End If
 
-                nNumRighe = oTabValuta.Rows.Count
+                nNumRighe = oTabOrdlist.Rows.Count
 
                 For i = 0 To nNumRighe - 1
 
-                    ActRowInpOrig = oTabValuta.Rows(i)
+                    ActRowInpOrig = oTabOrdlist.Rows(i)
 
                     nClasses += 1
 
@@ -639,8 +639,8 @@ Partial Public Class CLEDBEMRP
 
                 Next i
 
-                oTabValuta.Clear()
-                oTabValuta.Dispose()
+                oTabOrdlist.Clear()
+                oTabOrdlist.Dispose()
 
 
             End If
@@ -659,15 +659,15 @@ Partial Public Class CLEDBEMRP
                                               lIIOrlist, _
                                               bConsideraMisureNeiRaggrupp, _
                                               bNonRaggSeSubCommDiv, _
-                                              oTabValuta) = False Then
+                                              oTabOrdlist) = False Then
                     Return False
                 End If
 
-                nNumRighe = oTabValuta.Rows.Count
+                nNumRighe = oTabOrdlist.Rows.Count
 
                 For i = 0 To nNumRighe - 1
 
-                    ActRowInpOrig = oTabValuta.Rows(i)
+                    ActRowInpOrig = oTabOrdlist.Rows(i)
 
                     nClasses += 1
 
@@ -828,8 +828,8 @@ Partial Public Class CLEDBEMRP
 
 
                 Next i
-                oTabValuta.Clear()
-                oTabValuta.Dispose()
+                oTabOrdlist.Clear()
+                oTabOrdlist.Dispose()
 
 
             End If
