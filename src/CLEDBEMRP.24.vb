@@ -57,7 +57,7 @@ Partial Public Class CLEDBEMRP
         Dim nCodscor As Integer
         Dim nCodaliva As Integer
         Dim nClascon As Integer
-        Dim nConcova As Integer
+        Dim nCodling As Integer
         Dim nNumeCR As Integer
         Dim nNumRighe As Integer
         Dim strPrznet As String
@@ -198,7 +198,7 @@ Partial Public Class CLEDBEMRP
                 dCambio = 0
                 nListino = 0
                 nCodscor = 0
-                nConcova = 0
+                nCodling = 0
                 nContropartita = 0
 
                 bInterna = False
@@ -229,7 +229,7 @@ Partial Public Class CLEDBEMRP
                         If CLN__STD.NTSCInt(ActRowInpOrig("an_codese")) > 0 Then nCodaliva = CLN__STD.NTSCInt(ActRowInpOrig("an_codese"))
                         nListino = CLN__STD.NTSCInt(ActRowInpOrig("an_listino"))
                         nCodscor = CLN__STD.NTSCInt(ActRowInpOrig("an_clascon"))
-                        nConcova = CLN__STD.NTSCInt(ActRowInpOrig("an_codling"))
+                        nCodling = CLN__STD.NTSCInt(ActRowInpOrig("an_codling"))
                     Else
                         nCodclfo = 0
                     End If
@@ -454,10 +454,10 @@ Partial Public Class CLEDBEMRP
                 End If
                 ' With a positive an_codling, the description, internal description and notes from
                 ' LeggiDescrFromArtval replace the item's. They do so only when a row is found.
-                If nConcova > 0 Then
+                If nCodling > 0 Then
                     If oCldEmrp.LeggiDescrFromArtval(strDittaCorrente, _
                                                      CLN__STD.NTSCStr(ActRowInpOrig("ol_codart")), _
-                                                     nConcova, _
+                                                     nCodling, _
                                                      oTabTemp) = False Then
                         Return False
                     End If
