@@ -25,8 +25,8 @@ Partial Public Class CLEDBEMRP
         ' Creazione degli ordini fornitori
         '--------------------------------------------------------------------------------------------------------
         Dim i As Integer
-        Dim lDescriz As String
-        Dim lDesint As String
+        Dim strDescriz As String
+        Dim strDesint As String
         Dim strGesfasi As String
         Dim dtDatprinc As Date
         Dim nCodcontro As Integer
@@ -127,8 +127,8 @@ Partial Public Class CLEDBEMRP
                     Return False
                 End If
 
-                lDescriz = CLN__STD.NTSCStr(ActRowInpOrig("ar_descr"))
-                lDesint = CLN__STD.NTSCStr(ActRowInpOrig("ar_desint"))
+                strDescriz = CLN__STD.NTSCStr(ActRowInpOrig("ar_descr"))
+                strDesint = CLN__STD.NTSCStr(ActRowInpOrig("ar_desint"))
                 strNote = CLN__STD.NTSCStr(ActRowInpOrig("ar_note"))
                 nCodaliva = CLN__STD.NTSCInt(ActRowInpOrig("ar_codiva"))
 
@@ -462,8 +462,8 @@ Partial Public Class CLEDBEMRP
                         Return False
                     End If
                     If oTabTemp.Rows.Count <> 0 Then
-                        lDescriz = CLN__STD.NTSCStr(oTabTemp.Rows(0).Item("ax_descr"))
-                        lDesint = CLN__STD.NTSCStr(oTabTemp.Rows(0).Item("ax_desint"))
+                        strDescriz = CLN__STD.NTSCStr(oTabTemp.Rows(0).Item("ax_descr"))
+                        strDesint = CLN__STD.NTSCStr(oTabTemp.Rows(0).Item("ax_desint"))
                         strNote = CLN__STD.NTSCStr(oTabTemp.Rows(0).Item("ax_note"))
                     End If
                     oTabTemp.Clear()
@@ -487,7 +487,7 @@ Partial Public Class CLEDBEMRP
                                               , lIIOrlist _
                                               , CLN__STD.NTSCInt(ActRowInpOrig("ol_progr")) _
                                               , nCodclfo _
-                                              , lDescriz _
+                                              , strDescriz _
                                               , dPrezzo _
                                               , dSconto1 _
                                               , dSconto2 _
@@ -500,7 +500,7 @@ Partial Public Class CLEDBEMRP
                                               , CLN__STD.NTSCStr(IIf(strFamprod = "", " ", strFamprod)) _
                                               , dTotale _
                                               , nContropartita _
-                                              , lDesint _
+                                              , strDesint _
                                               , lCodvalu _
                                               , strStato _
                                               , dPerqta _
