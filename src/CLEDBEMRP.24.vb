@@ -81,8 +81,8 @@ Partial Public Class CLEDBEMRP
         Dim nClasses As Integer
         Dim nClassesY As Integer
         Dim lLastOrd As Integer = 0
-        Dim nCleteRowInp As Integer
-        Dim nTTIi As Integer
+        Dim nNumRigheY As Integer
+        Dim j As Integer
         Dim nRkProd1 As Integer
 
         Try
@@ -764,23 +764,23 @@ Partial Public Class CLEDBEMRP
                             Return False
                         End If
 
-                        nCleteRowInp = oQtaDisY.Rows.Count
+                        nNumRigheY = oQtaDisY.Rows.Count
 
-                        For nTTIi = 0 To nCleteRowInp - 1
+                        For j = 0 To nNumRigheY - 1
 
                             nClassesY += 1
 
                             ' A null ProgrY is passed as progressive 0.
-                            If Not oQtaDisY.Rows(nTTIi).Item("ProgrY").Equals(DBNull.Value) Then
-                                nRkProd1 = CLN__STD.NTSCInt(oQtaDisY.Rows(nTTIi).Item("ProgrY"))
+                            If Not oQtaDisY.Rows(j).Item("ProgrY").Equals(DBNull.Value) Then
+                                nRkProd1 = CLN__STD.NTSCInt(oQtaDisY.Rows(j).Item("ProgrY"))
                             Else
                                 nRkProd1 = 0
                             End If
                             If oCldEmrp.UpdateQuantTTOrlist(strDittaCorrente, _
                                                         lIIOrlist, _
                                                         nRkProd1, _
-                                                        CLN__STD.NTSCDec(oQtaDisY.Rows(nTTIi).Item("COLLI")), _
-                                                        CLN__STD.NTSCDec(oQtaDisY.Rows(nTTIi).Item("quant")), _
+                                                        CLN__STD.NTSCDec(oQtaDisY.Rows(j).Item("COLLI")), _
+                                                        CLN__STD.NTSCDec(oQtaDisY.Rows(j).Item("quant")), _
                                                         lLastOrd, _
                                                         "Y") = False Then
                                 Return False
@@ -789,12 +789,12 @@ Partial Public Class CLEDBEMRP
                             ' For components, packages and quantity enter the availability update
                             ' with reversed sign.
                             If oCldEmrp.UpdateQuantZZDispSca(strDittaCorrente, nRkProd1, _
-                                                             CLN__STD.NTSCDec(oQtaDisY.Rows(nTTIi).Item("COLLI")) * -1, _
-                                                             CLN__STD.NTSCDec(oQtaDisY.Rows(nTTIi).Item("quant")) * -1, "Y") = False Then
+                                                             CLN__STD.NTSCDec(oQtaDisY.Rows(j).Item("COLLI")) * -1, _
+                                                             CLN__STD.NTSCDec(oQtaDisY.Rows(j).Item("quant")) * -1, "Y") = False Then
                                 Return False
                             End If
 
-                        Next nTTIi
+                        Next j
 
                         oQtaDisY.Clear()
                         oQtaDisY.Dispose()
