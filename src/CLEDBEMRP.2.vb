@@ -29,12 +29,12 @@ Partial Public Class CLEDBEMRP
             ' effect here.
             bCompat70 = False
             bIncludiArtNoInventario = False 'HD 32245
-            nMaxLiv = NTSCInt(oCldEmrp.GetSettingBus("BSDBEMRP", "OPZIONI", ".", "MaxLiv", "50", " ", "50").ToString)
-            nMesiAggAntPost = NTSCInt(oCldEmrp.GetSettingBus("BSDBEMRP", "OPZIONI", ".", "MesiAggAntPost", "1", " ", "1").ToString)
-            nMesiAggAnnul = NTSCInt(oCldEmrp.GetSettingBus("BSDBEMRP", "OPZIONI", ".", "MesiAggAnnul", "3", " ", "3").ToString)
+            nMaxLiv = NTSCInt(oCldEmrp.GetSettingBus("BSDBEMRP", "OPZIONI", ".", "MaxLiv", "50", " ", "50"))
+            nMesiAggAntPost = NTSCInt(oCldEmrp.GetSettingBus("BSDBEMRP", "OPZIONI", ".", "MesiAggAntPost", "1", " ", "1"))
+            nMesiAggAnnul = NTSCInt(oCldEmrp.GetSettingBus("BSDBEMRP", "OPZIONI", ".", "MesiAggAnnul", "3", " ", "3"))
             ' The stored text goes through CBool, so "-1" gives True and "0" gives False. Text
             ' that is neither a number nor True/False throws and stops the load.
-            bTrattaZZAssDisp = CBool(oCldEmrp.GetSettingBus("BSDBEMRP", "OPZIONI", ".", "TrattaZZAssDisp", "-1", " ", "-1").ToString)
+            bTrattaZZAssDisp = CBool(oCldEmrp.GetSettingBus("BSDBEMRP", "OPZIONI", ".", "TrattaZZAssDisp", "-1", " ", "-1"))
 
             bCompattaPOP = CBool(oCldEmrp.GetSettingBus("Bsdbemrp", "Opzioni", ".", "CompattaPOP", "0", " ", "0"))
             ' This is checked only after both options are read. The conflict is resolved by
@@ -70,7 +70,7 @@ Partial Public Class CLEDBEMRP
 
             'A seconda delle impostazioni si deve usare un diverso tipo di listino abbinando gli listini 
             '(di prezzi) alle valorizzazioni delle bolle per ottenere il cst della materia.
-            strTipovalveboll = oCldEmrp.GetSettingBus("BSVEBOLL", "OPZIONI", ".", "Tipo_list_costi_mat_carichi", " ", " ", " ").ToString
+            strTipovalveboll = oCldEmrp.GetSettingBus("BSVEBOLL", "OPZIONI", ".", "Tipo_list_costi_mat_carichi", " ", " ", " ")
 
             ' The unset default is a single space, not an empty string. Only that case reads
             ' Listino_Default_POF. Every other case forces the POF list to equal the cost list.
@@ -93,12 +93,12 @@ Partial Public Class CLEDBEMRP
                     nListinoPOF = nListpersccomp
             End Select
 
-            bNoTempiSuTerzisti = CBool(oCldEmrp.GetSettingBus("Bsdbemrp", "OPZIONI", ".", "NoTempiSuTerzisti", "0", " ", "0").ToString)
-            bFabsecPerData = CBool(oCldEmrp.GetSettingBus("Bsdbemrp", "Opzioni", ".", "FabSecOrdinatiPerData", "0", " ", "0").ToString)
-            nMagazInternoTransitoSL = NTSCInt(oCldEmrp.GetSettingBus("Bsdbemrp", "Opzioni", ".", "MagazInternoTransito", IIf(bLowLevelCode, "1", "0").ToString, " ", IIf(bLowLevelCode, "1", "0").ToString).ToString)
-            bSC_RaggruppaOP = CBool(oCldEmrp.GetSettingBus("Bsdbemrp", "Opzioni", ".", "SC_RaggruppaOP", "0", " ", "0").ToString)
+            bNoTempiSuTerzisti = CBool(oCldEmrp.GetSettingBus("Bsdbemrp", "OPZIONI", ".", "NoTempiSuTerzisti", "0", " ", "0"))
+            bFabsecPerData = CBool(oCldEmrp.GetSettingBus("Bsdbemrp", "Opzioni", ".", "FabSecOrdinatiPerData", "0", " ", "0"))
+            nMagazInternoTransitoSL = NTSCInt(oCldEmrp.GetSettingBus("Bsdbemrp", "Opzioni", ".", "MagazInternoTransito", IIf(bLowLevelCode, "1", "0").ToString, " ", IIf(bLowLevelCode, "1", "0").ToString))
+            bSC_RaggruppaOP = CBool(oCldEmrp.GetSettingBus("Bsdbemrp", "Opzioni", ".", "SC_RaggruppaOP", "0", " ", "0"))
             ' When grouping is off, nSC_GGRagg is not read and keeps its previous value.
-            If bSC_RaggruppaOP Then nSC_GGRagg = NTSCInt(oCldEmrp.GetSettingBus("Bsdbemrp", "Opzioni", ".", "SC_GGRagg", "0", " ", "0").ToString)
+            If bSC_RaggruppaOP Then nSC_GGRagg = NTSCInt(oCldEmrp.GetSettingBus("Bsdbemrp", "Opzioni", ".", "SC_GGRagg", "0", " ", "0"))
             bUsaFiltroCommessa = CBool(oCldEmrp.GetSettingBus("Bsdbemrp", "Opzioni", ".", "UsaFiltroCommessa", "-1", " ", "-1"))
             bUsaFiltroPadre = CBool(oCldEmrp.GetSettingBus("Bsdbemrp", "Opzioni", ".", "UsaFiltroPadre", "-1", " ", "-1"))
 
@@ -127,7 +127,7 @@ Partial Public Class CLEDBEMRP
             bUsaMagTransitoSuMagInterni = CBool(oCldEmrp.GetSettingBus("Bsdbemrp", "Opzioni", ".", "UsaMagTransitoSuMagInterni", "0", " ", "0"))
 
             'Commessa predefinita(da db o da interfacciaIn) per FORNITURA e FORNITURA/LAVORAZIONE
-            lCommessaPredef = NTSCInt(oCldEmrp.GetSettingBus("Bsdbemrp", "Opzioni", ".", "CommessaPredefinita", "0", " ", "0").ToString)
+            lCommessaPredef = NTSCInt(oCldEmrp.GetSettingBus("Bsdbemrp", "Opzioni", ".", "CommessaPredefinita", "0", " ", "0"))
             bDatOrdICAElab = CBool(oCldEmrp.GetSettingBus("Bsdbemrp", "Opzioni", ".", "DatOrdICAElab", "0", " ", "0"))
 
             bConsideraCommessaPredef = CBool(oCldEmrp.GetSettingBus("Bsdbemrp", "Opzioni", ".", "ConsideraCommessaPredef", "0", " ", "0"))
@@ -170,21 +170,21 @@ Partial Public Class CLEDBEMRP
             bNoDataMinimaAnnullamenti = CBool(oCldEmrp.GetSettingBus("Bsdbemrp", "Opzioni", ".", "No_DataMinimaAnnullamenti", "0", " ", "0"))
             bNoDataMinimaPosticipi = CBool(oCldEmrp.GetSettingBus("Bsdbemrp", "Opzioni", ".", "No_DataMinimaPosticipi", "0", " ", "0"))
 
-            strMagAbilitatiStab1 = oCldEmrp.GetSettingBus("Bsdbemrp", "Opzioni", ".", "Magazzini_Abilitati_Stabilimento1", "", " ", "").ToString
-            strMagAbilitatiStab2 = oCldEmrp.GetSettingBus("Bsdbemrp", "Opzioni", ".", "Magazzini_Abilitati_Stabilimento2", "", " ", "").ToString
-            strMagAbilitatiStab3 = oCldEmrp.GetSettingBus("Bsdbemrp", "Opzioni", ".", "Magazzini_Abilitati_Stabilimento3", "", " ", "").ToString
-            strMagAbilitatiStab4 = oCldEmrp.GetSettingBus("Bsdbemrp", "Opzioni", ".", "Magazzini_Abilitati_Stabilimento4", "", " ", "").ToString
-            strMagAbilitatiStab5 = oCldEmrp.GetSettingBus("Bsdbemrp", "Opzioni", ".", "Magazzini_Abilitati_Stabilimento5", "", " ", "").ToString
+            strMagAbilitatiStab1 = oCldEmrp.GetSettingBus("Bsdbemrp", "Opzioni", ".", "Magazzini_Abilitati_Stabilimento1", "", " ", "")
+            strMagAbilitatiStab2 = oCldEmrp.GetSettingBus("Bsdbemrp", "Opzioni", ".", "Magazzini_Abilitati_Stabilimento2", "", " ", "")
+            strMagAbilitatiStab3 = oCldEmrp.GetSettingBus("Bsdbemrp", "Opzioni", ".", "Magazzini_Abilitati_Stabilimento3", "", " ", "")
+            strMagAbilitatiStab4 = oCldEmrp.GetSettingBus("Bsdbemrp", "Opzioni", ".", "Magazzini_Abilitati_Stabilimento4", "", " ", "")
+            strMagAbilitatiStab5 = oCldEmrp.GetSettingBus("Bsdbemrp", "Opzioni", ".", "Magazzini_Abilitati_Stabilimento5", "", " ", "")
 
-            nMagIntTransitoStab1 = NTSCInt(oCldEmrp.GetSettingBus("Bsdbemrp", "Opzioni", ".", "MagazInternoTransito_Stabilimento1", "0", " ", "0").ToString)
-            nMagIntTransitoStab2 = NTSCInt(oCldEmrp.GetSettingBus("Bsdbemrp", "Opzioni", ".", "MagazInternoTransito_Stabilimento2", "0", " ", "0").ToString)
-            nMagIntTransitoStab3 = NTSCInt(oCldEmrp.GetSettingBus("Bsdbemrp", "Opzioni", ".", "MagazInternoTransito_Stabilimento3", "0", " ", "0").ToString)
-            nMagIntTransitoStab4 = NTSCInt(oCldEmrp.GetSettingBus("Bsdbemrp", "Opzioni", ".", "MagazInternoTransito_Stabilimento4", "0", " ", "0").ToString)
-            nMagIntTransitoStab5 = NTSCInt(oCldEmrp.GetSettingBus("Bsdbemrp", "Opzioni", ".", "MagazInternoTransito_Stabilimento5", "0", " ", "0").ToString)
+            nMagIntTransitoStab1 = NTSCInt(oCldEmrp.GetSettingBus("Bsdbemrp", "Opzioni", ".", "MagazInternoTransito_Stabilimento1", "0", " ", "0"))
+            nMagIntTransitoStab2 = NTSCInt(oCldEmrp.GetSettingBus("Bsdbemrp", "Opzioni", ".", "MagazInternoTransito_Stabilimento2", "0", " ", "0"))
+            nMagIntTransitoStab3 = NTSCInt(oCldEmrp.GetSettingBus("Bsdbemrp", "Opzioni", ".", "MagazInternoTransito_Stabilimento3", "0", " ", "0"))
+            nMagIntTransitoStab4 = NTSCInt(oCldEmrp.GetSettingBus("Bsdbemrp", "Opzioni", ".", "MagazInternoTransito_Stabilimento4", "0", " ", "0"))
+            nMagIntTransitoStab5 = NTSCInt(oCldEmrp.GetSettingBus("Bsdbemrp", "Opzioni", ".", "MagazInternoTransito_Stabilimento5", "0", " ", "0"))
 
             ' This option is read from OPZIONIUT, a different section from the other planning
             ' options.
-            nCodStabilimento = NTSCInt(oCldEmrp.GetSettingBus("BSDBEMRP", "OPZIONIUT", ".", "CodStabilimentoPianificazione", "0", " ", "0").ToString)
+            nCodStabilimento = NTSCInt(oCldEmrp.GetSettingBus("BSDBEMRP", "OPZIONIUT", ".", "CodStabilimentoPianificazione", "0", " ", "0"))
 
             bNonPreassegnareArticoliCommOrdImp = CBool(oCldEmrp.GetSettingBus("Bsdbemrp", "Opzioni", ".", "NonPreassegnareArticoliCommOrdImp", "0", " ", "0"))
 
