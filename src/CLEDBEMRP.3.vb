@@ -30,7 +30,7 @@ Partial Public Class CLEDBEMRP
     Dim bRet As Boolean
     Dim strMessage As String
     Dim bRes As Boolean
-    Dim nLLC As Integer
+    Dim nMagIntTransito As Integer
     Dim oEventArgs As NTSEventArgs
 
     Try
@@ -88,17 +88,17 @@ Partial Public Class CLEDBEMRP
       If Not nCodStabilimento = 0 Then
         Select Case nCodStabilimento
           Case 1
-            nLLC = nMagIntTransitoStab1
+            nMagIntTransito = nMagIntTransitoStab1
           Case 2
-            nLLC = nMagIntTransitoStab2
+            nMagIntTransito = nMagIntTransitoStab2
           Case 3
-            nLLC = nMagIntTransitoStab3
+            nMagIntTransito = nMagIntTransitoStab3
           Case 4
-            nLLC = nMagIntTransitoStab4
+            nMagIntTransito = nMagIntTransitoStab4
           Case 5
-            nLLC = nMagIntTransitoStab5
+            nMagIntTransito = nMagIntTransitoStab5
         End Select
-        If Not nLLC = 0 Then nMagazInternoTransitoSL = nLLC
+        If Not nMagIntTransito = 0 Then nMagazInternoTransitoSL = nMagIntTransito
       End If
 
       ' cancellazione ORDLIST e temporanei
