@@ -74,7 +74,7 @@ Partial Public Class CLEDBEMRP
       'nuova gestione ROP temp attiva solo per tutti gli articoli AF/FA su magazzino interno e se non e' filtrata l'elaborazione
       If bNuovaGestROP = True Then
         '28/04/11 la dom azz x definire il rifor ha la precedenza sul calc
-        If nchkDomande(3) = 0 Then
+        If nchkDomande(FABBIMPL) = 0 Then
           ' This block can only switch the new ROP handling off, never on, so it must run before
           ' any step that reads bNuovaGestROP.
           bNuovaGestROP = False
@@ -277,8 +277,8 @@ Partial Public Class CLEDBEMRP
       bPropOrdineGen = False 'x la stampa
       bPropOrdineTemp = False 'x la stampa
       lPrimoRk = 0
-      If nchkGeneraOrdlist = 1 Or nchkStampa(3) = 1 Then
-        If nchkStampa(3) = 1 Then
+      If nchkGeneraOrdlist = 1 Or nchkStampa(PROPORDINE) = 1 Then
+        If nchkStampa(PROPORDINE) = 1 Then
           If nchkGeneraOrdlist = 1 Then
             'GENERA PROPOSTA ORD
             If CreaOrdListLLC8(" ", lPrimoRk) = False Then Return False
@@ -298,15 +298,15 @@ Partial Public Class CLEDBEMRP
       bDomind = False
       ' The report flags are recomputed on every run. The allocated-availability report is set
       ' only when ZZ handling is also active.
-      If nchkStampa(0) = 1 Then bDomind = True
+      If nchkStampa(DOMANDEIND) = 1 Then bDomind = True
       bDisp = False
-      If nchkStampa(7) = 1 Then bDisp = True
+      If nchkStampa(DISP) = 1 Then bDisp = True
       bPianoMRP = False
-      If nchkStampa(8) = 1 Then bPianoMRP = True 'RIATTIVATO ELABORA LA STAMPA
+      If nchkStampa(PIAMRP) = 1 Then bPianoMRP = True 'RIATTIVATO ELABORA LA STAMPA
       bSuggAz = False
-      If nchkStampa(4) = 1 Then bSuggAz = True
+      If nchkStampa(SUGGERAZIONE) = 1 Then bSuggAz = True
       bAssDisp = False
-      If nchkStampa(9) = 1 Then
+      If nchkStampa(ASSDISP) = 1 Then
         If bTrattaZZAssDisp = True Then bAssDisp = True
       End If
 
