@@ -189,7 +189,7 @@ Partial Public Class CLEDBEMRP
       If bNoMakeLLC = True And bFiltroArticoli = False Then
         '12/12/2005 Introdotto nuovo segmento che dovrebbe funzionare con ogno tipo di 
         'range di selezione e senza rallentamenti di processo (speriamo)
-        bRet = CreaLLCDaFasLiv8(IIf(boptLLCDaArtico = True, True, False))
+        bRet = CreaLLCDaFasLiv8(boptLLCDaArtico)
         If bRet = False Then
           Return False
         End If
