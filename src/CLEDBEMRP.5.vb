@@ -44,18 +44,18 @@ Partial Public Class CLEDBEMRP
 			vbCrLf & " - Raggruppa per data proposte d'ordine di produzione...................................: |" & Me.nckRaggOP & "|" & _
 			vbCrLf & " - Attiva le modalità di raggruppamento degli articoli..................................: |" & Me.nckRaggArtico & "|" & _
 			vbCrLf & " - Utilizza la data di elaborazione per gli ordini non fattibili........................: |" & Me.nckConvDatord & "|" & _
-			vbCrLf & " - Stampa le domande indipendenti.......................................................: |" & Me.nchkStampa(0) & "|" & _
-			vbCrLf & " - Stampa la disponibilità scadenziata..................................................: |" & Me.nchkStampa(7) & "|" & _
-			vbCrLf & " - Stampa i suggerimenti d'azione.......................................................: |" & Me.nchkStampa(4) & "|" & _
+			vbCrLf & " - Stampa le domande indipendenti.......................................................: |" & Me.nchkStampa(DOMANDEIND) & "|" & _
+			vbCrLf & " - Stampa la disponibilità scadenziata..................................................: |" & Me.nchkStampa(DISP) & "|" & _
+			vbCrLf & " - Stampa i suggerimenti d'azione.......................................................: |" & Me.nchkStampa(SUGGERAZIONE) & "|" & _
 			vbCrLf & " - Stampa gli anticipi..................................................................: |" & Me.nckSugType(0) & "|" & _
 			vbCrLf & " - Stampa i posticipi...................................................................: |" & Me.nckSugType(1) & "|" & _
 			vbCrLf & " - Stampa gli annullamenti..............................................................: |" & Me.nckSugType(2) & "|" & _
-			vbCrLf & " - Stampa il piano di elaborazione......................................................: |" & Me.nchkStampa(8) & "|" & _
+			vbCrLf & " - Stampa il piano di elaborazione......................................................: |" & Me.nchkStampa(PIAMRP) & "|" & _
 			vbCrLf & " - Stampa il piano di elaborazione solo degli articoli filtrati.........................: |" & Me.nckSoloArtFilt & "|" & _
-			vbCrLf & " - Stampa le proposte d'ordine..........................................................: |" & Me.nchkStampa(3) & "|" & _
+			vbCrLf & " - Stampa le proposte d'ordine..........................................................: |" & Me.nchkStampa(PROPORDINE) & "|" & _
 			vbCrLf & " - Stampa le proposte d'ordine per tipo,articolo,magazzino..............................: |" & Me.nckOLArMag & "|" & _
 			vbCrLf & " - Stampa le proposte d'ordine per tipo,fornitore,magazzino.............................: |" & Me.nckOLForn & "|" & _
-			vbCrLf & " - Stampa le proposte di assegnazione...................................................: |" & Me.nchkStampa(9) & "|" & _
+			vbCrLf & " - Stampa le proposte di assegnazione...................................................: |" & Me.nchkStampa(ASSDISP) & "|" & _
 			vbCrLf & " - Visualizza nel piano di elaborazione tutti gli articoli..............................: |" & Me.boptTutti & "|" & _
 			vbCrLf & " - Visualizza nel piano di elaborazione tutti gli articoli coinvolti ...................: |" & Me.boptTuttiCoinvolti & "|" & _
 			vbCrLf & " - Visualizza nel piano di elaborazione tutti gli articoli/magazzini coinvolti..........: |" & Me.boptMagazCoinv & "|" & _
@@ -63,18 +63,18 @@ Partial Public Class CLEDBEMRP
 			vbCrLf & " - Visualizza nel piano di elaborazione i soli articoli critici coinvolti...............: |" & Me.boptSoloCriticiCoinvolti & "|" & _
 			vbCrLf & " - Visualizza nel piano di elaborazione i soli articoli critici/magazzini coinvolti.....: |" & Me.boptSoloMagCoinv & "|" & _
 			vbCrLf & " TAB 'DOMANDE INDIPENDENTI'.............................................................: " & _
-			vbCrLf & " - Considera impegni cliente............................................................: |" & Me.nchkDomande(0) & "|" & _
-			vbCrLf & " - Nettifica impegni cliente............................................................: |" & Me.nchkNetfabpri(0) & "|" & _
+			vbCrLf & " - Considera impegni cliente............................................................: |" & Me.nchkDomande(IMPCLI) & "|" & _
+			vbCrLf & " - Nettifica impegni cliente............................................................: |" & Me.nchkNetfabpri(IMPCLI) & "|" & _
 			vbCrLf & " - Filtro impegni cliente...............................................................: |" & Me.strSQLWHERE & "|" & _
-			vbCrLf & " - Considera impegni cliente aperti.....................................................: |" & Me.nchkDomande(4) & "|" & _
-			vbCrLf & " - Nettifica impegni cliente aperti.....................................................: |" & Me.nchkNetfabpri(4) & "|" & _
+			vbCrLf & " - Considera impegni cliente aperti.....................................................: |" & Me.nchkDomande(IMPCLIAP) & "|" & _
+			vbCrLf & " - Nettifica impegni cliente aperti.....................................................: |" & Me.nchkNetfabpri(IMPCLIAP) & "|" & _
 			vbCrLf & " - Filtro impegni cliente aperti........................................................: |" & Me.strSQLWHEREICA & "|" & _
-			vbCrLf & " - Considera liste di produzione........................................................: |" & Me.nchkDomande(1) & "|" & _
-			vbCrLf & " - Nettifica liste di produzione........................................................: |" & Me.nchkNetfabpri(1) & "|" & _
+			vbCrLf & " - Considera liste di produzione........................................................: |" & Me.nchkDomande(LISTPROD) & "|" & _
+			vbCrLf & " - Nettifica liste di produzione........................................................: |" & Me.nchkNetfabpri(LISTPROD) & "|" & _
 			vbCrLf & " - Da codice lista di produzione........................................................: |" & Me.lDacodlpro & "|" & _
 			vbCrLf & " - A codice lista di produzione.........................................................: |" & Me.lAcodlpro & "|" & _
-			vbCrLf & " - Considera fabbisogni impliciti.......................................................: |" & Me.nchkDomande(3) & "|" & _
-			vbCrLf & " - Nettifica fabbisogni impliciti.......................................................: |" & Me.nchkNetfabpri(3) & "|" & _
+			vbCrLf & " - Considera fabbisogni impliciti.......................................................: |" & Me.nchkDomande(FABBIMPL) & "|" & _
+			vbCrLf & " - Nettifica fabbisogni impliciti.......................................................: |" & Me.nchkNetfabpri(FABBIMPL) & "|" & _
 			vbCrLf & " - Considera fabbisogni impliciti solo per articoli a punto di riordino.................: |" & Me.boptTipofabimp(0) & "|" & _
 			vbCrLf & " - Considera fabbisogni impliciti solo per articoli a fabbisogno........................: |" & Me.boptTipofabimp(1) & "|" & _
 			vbCrLf & " - Considera fabbisogni impliciti per tutti gli articoli................................: |" & Me.boptTipofabimp(2) & "|" & _
@@ -82,10 +82,10 @@ Partial Public Class CLEDBEMRP
 			vbCrLf & " - Considera proposte di impegni di produzione..........................................: |" & Me.ncheck4 & "|" & _
 			vbCrLf & " - Considera impegni di trasferimento (scarichi)........................................: |" & Me.ncheck5 & "|" & _
 			vbCrLf & " - Considera proposte di impegni di trasferimento (scarichi)............................: |" & Me.ncheck6 & "|" & _
-			vbCrLf & " - Considera impegni di commessa........................................................: |" & Me.nchkDomande(6) & "|" & _
-			vbCrLf & " - Nettifica impegni di commessa........................................................: |" & Me.nchkNetfabpri(6) & "|" & _
-			vbCrLf & " - Considera approvvigionamenti interni da Project Management...........................: |" & Me.nchkDomande(5) & "|" & _
-			vbCrLf & " - Nettifica approvvigionamenti interni da Project Management...........................: |" & Me.nchkNetfabpri(5) & "|" & _
+			vbCrLf & " - Considera impegni di commessa........................................................: |" & Me.nchkDomande(IMPCOMM) & "|" & _
+			vbCrLf & " - Nettifica impegni di commessa........................................................: |" & Me.nchkNetfabpri(IMPCOMM) & "|" & _
+			vbCrLf & " - Considera approvvigionamenti interni da Project Management...........................: |" & Me.nchkDomande(PMTASK) & "|" & _
+			vbCrLf & " - Nettifica approvvigionamenti interni da Project Management...........................: |" & Me.nchkNetfabpri(PMTASK) & "|" & _
 			vbCrLf & " - Considera approvvigionamenti interni da Project Management solo di task rilasciati...: |" & Me.nckSoloTaskRilasciati & "|" & _
 			vbCrLf & " - Considera da commessa................................................................: |" & Me.lCommecain & "|" & _
 			vbCrLf & " - Considera a commessa.................................................................: |" & Me.lCommecafi & "|" & _
@@ -98,35 +98,35 @@ Partial Public Class CLEDBEMRP
 			vbCrLf & " - Non considerare le date di consegna sugli impegni....................................: |" & Me.nchkNonconsDatImp & "|" & _
 			vbCrLf & " - Valuta la disponibilità ignorando le date (sugli SL).................................: |" & Me.nckValDisp & "|" & _
 			vbCrLf & " - Considera il prenotato come disponibile..............................................: |" & Me.nchkPrenotDisp & "|" & _
-			vbCrLf & " - Considera esistenza prodotti finiti..................................................: |" & Me.nchkConsidera(8) & "|" & _
-			vbCrLf & " - Considera esistenza semilavorati.....................................................: |" & Me.nchkConsidera(0) & "|" & _
-			vbCrLf & " - Considera esistenza materie prime....................................................: |" & Me.nchkConsidera(1) & "|" & _
-			vbCrLf & " - Considera ordini a fornitore.........................................................: |" & Me.nchkConsidera(3) & "|" & _
-			vbCrLf & " - Considera ordini a fornitore confermati..............................................: |" & Me.nchkOrdmp(0) & "|" & _
-			vbCrLf & " - Considera ordini a fornitore non confermati..........................................: |" & Me.nchkOrdmp(1) & "|" & _
-			vbCrLf & " - Considera ordini a fornitore aperti..................................................: |" & Me.nchkConsidera(9) & "|" & _
-			vbCrLf & " - Considera proposte d'ordine a fornitore..............................................: |" & Me.nchkConsidera(5) & "|" & _
-			vbCrLf & " - Considera proposte d'ordine a fornitore confermate...................................: |" & Me.nchkPropmp(0) & "|" & _
-			vbCrLf & " - Considera proposte d'ordine a fornitore generate.....................................: |" & Me.nchkPropmp(1) & "|" & _
-			vbCrLf & " - Considera impegni di trasferimento (carichi).........................................: |" & Me.nchkConsidera(6) & "|" & _
-			vbCrLf & " - Considera impegni di trasferimento (carichi) confermati..............................: |" & Me.nchkImptra(0) & "|" & _
-			vbCrLf & " - Considera impegni di trasferimento (carichi) non confermati..........................: |" & Me.nchkImptra(1) & "|" & _
-			vbCrLf & " - Considera proposte impegni di trasferimento (carichi)................................: |" & Me.nchkConsidera(7) & "|" & _
-			vbCrLf & " - Considera proposte impegni di trasferimento (carichi) confermate.....................: |" & Me.nchkProptra(0) & "|" & _
-			vbCrLf & " - Considera proposte impegni di trasferimento (carichi) generate.......................: |" & Me.nchkProptra(1) & "|" & _
-			vbCrLf & " - Considera ordini di produzione.......................................................: |" & Me.nchkConsidera(2) & "|" & _
+			vbCrLf & " - Considera esistenza prodotti finiti..................................................: |" & Me.nchkConsidera(ESPF) & "|" & _
+			vbCrLf & " - Considera esistenza semilavorati.....................................................: |" & Me.nchkConsidera(ESSL) & "|" & _
+			vbCrLf & " - Considera esistenza materie prime....................................................: |" & Me.nchkConsidera(ESMP) & "|" & _
+			vbCrLf & " - Considera ordini a fornitore.........................................................: |" & Me.nchkConsidera(OFMP) & "|" & _
+			vbCrLf & " - Considera ordini a fornitore confermati..............................................: |" & Me.nchkOrdmp(CONFERMATI) & "|" & _
+			vbCrLf & " - Considera ordini a fornitore non confermati..........................................: |" & Me.nchkOrdmp(PIANIFICATI) & "|" & _
+			vbCrLf & " - Considera ordini a fornitore aperti..................................................: |" & Me.nchkConsidera(OFMPAP) & "|" & _
+			vbCrLf & " - Considera proposte d'ordine a fornitore..............................................: |" & Me.nchkConsidera(POFMP) & "|" & _
+			vbCrLf & " - Considera proposte d'ordine a fornitore confermate...................................: |" & Me.nchkPropmp(CONFERMATI) & "|" & _
+			vbCrLf & " - Considera proposte d'ordine a fornitore generate.....................................: |" & Me.nchkPropmp(GENERATI) & "|" & _
+			vbCrLf & " - Considera impegni di trasferimento (carichi).........................................: |" & Me.nchkConsidera(OTRASF) & "|" & _
+			vbCrLf & " - Considera impegni di trasferimento (carichi) confermati..............................: |" & Me.nchkImptra(CONFERMATI) & "|" & _
+			vbCrLf & " - Considera impegni di trasferimento (carichi) non confermati..........................: |" & Me.nchkImptra(PIANIFICATI) & "|" & _
+			vbCrLf & " - Considera proposte impegni di trasferimento (carichi)................................: |" & Me.nchkConsidera(PTRASF) & "|" & _
+			vbCrLf & " - Considera proposte impegni di trasferimento (carichi) confermate.....................: |" & Me.nchkProptra(CONFERMATI) & "|" & _
+			vbCrLf & " - Considera proposte impegni di trasferimento (carichi) generate.......................: |" & Me.nchkProptra(GENERATI) & "|" & _
+			vbCrLf & " - Considera ordini di produzione.......................................................: |" & Me.nchkConsidera(OLSLPF) & "|" & _
 			vbCrLf & " - Filtro ordini di produzione..........................................................: |" & Me.strSQLWHEREOP & "|" & _
-			vbCrLf & " - Considera ordini di produzione confermati............................................: |" & Me.nchkOrdslpf(0) & "|" & _
-			vbCrLf & " - Considera ordini di produzione non confermati........................................: |" & Me.nchkOrdslpf(1) & "|" & _
-			vbCrLf & " - Considera proposte d'ordine di produzione............................................: |" & Me.nchkConsidera(4) & "|" & _
-			vbCrLf & " - Considera proposte d'ordine di produzione confermate.................................: |" & Me.nchkPropslpf(0) & "|" & _
-			vbCrLf & " - Considera proposte d'ordine di produzione generate...................................: |" & Me.nchkPropslpf(1) & "|" & _
+			vbCrLf & " - Considera ordini di produzione confermati............................................: |" & Me.nchkOrdslpf(CONFERMATI) & "|" & _
+			vbCrLf & " - Considera ordini di produzione non confermati........................................: |" & Me.nchkOrdslpf(PIANIFICATI) & "|" & _
+			vbCrLf & " - Considera proposte d'ordine di produzione............................................: |" & Me.nchkConsidera(POLSLPF) & "|" & _
+			vbCrLf & " - Considera proposte d'ordine di produzione confermate.................................: |" & Me.nchkPropslpf(CONFERMATI) & "|" & _
+			vbCrLf & " - Considera proposte d'ordine di produzione generate...................................: |" & Me.nchkPropslpf(GENERATI) & "|" & _
 			vbCrLf & " TAB 'ALTRI FILTRI'.....................................................................: " & _
 			vbCrLf & " - Considera tutti gli articoli delle domande indipendenti..............................: |" & Me.boptFILTTutti & "|" & _
 			vbCrLf & " - Considera solo gli articoli..........................................................: |" & Me.boptFILTAlcuni & "|" & _
-			vbCrLf & " - Considera solo gli articoli degli impegni cliente....................................: |" & Me.nckFiltcosa(0) & "|" & _
+			vbCrLf & " - Considera solo gli articoli degli impegni cliente....................................: |" & Me.nckFiltcosa(FILTIC) & "|" & _
 			vbCrLf & " - Filtro impegni cliente...............................................................: |" & Me.strSQLWHEREFiltIC & "|" & _
-			vbCrLf & " - Considera solo gli articoli delle liste di produzione................................: |" & Me.nckFiltcosa(1) & "|" & _
+			vbCrLf & " - Considera solo gli articoli delle liste di produzione................................: |" & Me.nckFiltcosa(FILTLP) & "|" & _
 			vbCrLf & " - Da codice lista di produzione........................................................: |" & Me.lFiltDaLista & "|" & _
 			vbCrLf & " - A codice lista di produzione.........................................................: |" & Me.lFiltALista & "|" & _
 			vbCrLf & " - Considera solo gli articoli a taglie e colori........................................: |" & Me.boptFiltTCP & "|" & _
