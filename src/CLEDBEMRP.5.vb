@@ -16,14 +16,14 @@ Partial Public Class CLEDBEMRP
 	''' the arrays, must be filled before this is called.
 	''' </summary>
 	Public Overridable Function ScriviActLog() As Boolean
-		Dim k As String
-		k = ""
+		Dim strTesto As String
+		strTesto = ""
 		Try
 			' Every value is wrapped in "|" so that an empty or blank-padded string still shows in
 			' the record. Booleans print as True/False and the check fields as their integer
 			' values. The values are joined into the text before oApp.Tr is called, so the text
 			' passed to it differs on every run while the numeric id stays fixed.
-			k = vbCrLf & oApp.Tr(Me, 130365905189757858, _
+			strTesto = vbCrLf & oApp.Tr(Me, 130365905189757858, _
 			" TAB 'GENERALE'.........................................................................: " & _
 			vbCrLf & " - Data di elaborazione.................................................................: |" & Me.strDatelab & "|" & _
 			vbCrLf & " - Data minima anticipi/posticipi.......................................................: |" & Me.strDatMinAntPost & "|" & _
@@ -138,7 +138,7 @@ Partial Public Class CLEDBEMRP
 			' The cast calls the CLD__BASE version of ScriviActLog, so oCldEmrp must already be
 			' assigned. If it is Nothing, the call throws and control goes to the Catch block. The
 			' full option text travels as one record.
-			Call CType(oCldEmrp, CLD__BASE).ScriviActLog(strDittaCorrente, "BSDBEMRP", "BSDBEMRP", "", "", "M", "E", k, False)
+			Call CType(oCldEmrp, CLD__BASE).ScriviActLog(strDittaCorrente, "BSDBEMRP", "BSDBEMRP", "", "", "M", "E", strTesto, False)
 			' True is set only after the record is written. On the event path of the Catch block
 			' the function ends without assigning a result, so it returns the Boolean default
 			' False.
