@@ -31,8 +31,8 @@ Partial Public Class CLEDBEMRP
             If Not oCldEmrp.CreaDispSca8_1(strDittaCorrente) Then Return False
             'INTRODUCE DISPONIBILITA DI PARTENZA (CON CONSIDERA='S','M',1)
             'INTRODUCE DISPONIBILITA CALCOLATE SULLA BASE DELL'ESISTENZA DA STATISTICO AL PER. RIFERIMENTO DISP.
-            If nchkConsidera(0) = 1 Or nchkConsidera(8) = 1 Or nchkConsidera(1) = 1 Then
-                ' Sub-steps 2 to 4 share the same test on indexes 0, 8 and 1, so the three of them
+            If nchkConsidera(ESSL) = 1 Or nchkConsidera(ESPF) = 1 Or nchkConsidera(ESMP) = 1 Then
+                ' Sub-steps 2 to 4 share the same test on indexes ESSL, ESPF and ESMP, so the three of them
                 ' run together or not at all.
                 ThrowRemoteEvent(New NTSEventArgs("AGGLABEL_:", oApp.Tr(Me, 130365909813634515, "Passo 3 di 12: creazione disponibilità scadenziata (2 di 19: riporto esistenza attuale)...")))
                 Me.LogWrite(DateTime.Now & oApp.Tr(Me, 130365909964102302, " Passo 3 di 12: creazione disponibilità scadenziata (2 di 19: riporto esistenza attuale)..."), False)
@@ -40,7 +40,7 @@ Partial Public Class CLEDBEMRP
                 If Not oCldEmrp.CreaDispSca8_2(strDittaCorrente, bTCP, strDatelab, nchkPrenotDisp, nchkConsidera) Then Return False
             End If
             ''INTRODUCE DISPONIBILITA CALCOLATE SULLA BASE DELL'ESISTENZA DA STATISTICO AL PER. RIFERIMENTO DISP.-ART. A COMM.
-            If nchkConsidera(0) = 1 Or nchkConsidera(8) = 1 Or nchkConsidera(1) = 1 Then
+            If nchkConsidera(ESSL) = 1 Or nchkConsidera(ESPF) = 1 Or nchkConsidera(ESMP) = 1 Then
                 ThrowRemoteEvent(New NTSEventArgs("AGGLABEL_:", oApp.Tr(Me, 130365910115507583, "Passo 3 di 12: creazione disponibilità scadenziata (3 di 19: riporto esistenza attuale, articoli a commessa)...")))
                 Me.LogWrite(DateTime.Now & oApp.Tr(Me, 130365910257381675, " Passo 3 di 12: creazione disponibilità scadenziata (3 di 19: riporto esistenza attuale, articoli a commessa)..."), False)
                 'CREA MESSAGGIO ANTE ESECUZIONE PASSO
@@ -49,7 +49,7 @@ Partial Public Class CLEDBEMRP
             ''INTRODUCE DISPONIBILITA CALCOLATE SULLA BASE DELL'ESISTENZA DA STATISTICO AL PER. RIFERIMENTO DISP.-ART A FASI
             'Se nella elaborazione è selezionata la riduzione delle case MRP per le disponibilità prenotate allora
             'in caso di inizializzazione da statistico al per. disponibilità tutta la disp.da statistico non viene riportata se pre-nota
-            If nchkConsidera(0) = 1 Or nchkConsidera(8) = 1 Or nchkConsidera(1) = 1 Then
+            If nchkConsidera(ESSL) = 1 Or nchkConsidera(ESPF) = 1 Or nchkConsidera(ESMP) = 1 Then
                 ThrowRemoteEvent(New NTSEventArgs("AGGLABEL_:", oApp.Tr(Me, 130365910398318273, "Passo 3 di 12: creazione disponibilità scadenziata (4 di 19: riporto esistenza attuale, articoli a fase)...")))
                 Me.LogWrite(DateTime.Now & oApp.Tr(Me, 130365910523942469, " Passo 3 di 12: creazione disponibilità scadenziata (4 di 19: riporto esistenza attuale, articoli a fase)..."), False)
                 'CREA MESSAGGIO ANTE ESECUZIONE PASSO
@@ -57,9 +57,9 @@ Partial Public Class CLEDBEMRP
             End If
 
             ''INTRODUCE DISPONIBILITA CALCOLATE SULLA BASE DEGLI ORDINI ODP E ODL NEGLI STATI A QUELLI SELEZIONATI IN ELAB.
-            If nchkConsidera(2) = 1 And (nchkOrdslpf(0) = 1 Or nchkOrdslpf(1) = 1) Then
+            If nchkConsidera(OLSLPF) = 1 And (nchkOrdslpf(CONFERMATI) = 1 Or nchkOrdslpf(PIANIFICATI) = 1) Then
                 ' VB And/Or do not short-circuit, so nchkOrdslpf is indexed even when
-                ' nchkConsidera(2) is 0. The same holds for the state arrays in sub-steps 6, 8, 9,
+                ' nchkConsidera(OLSLPF) is 0. The same holds for the state arrays in sub-steps 6, 8, 9,
                 ' 10 and 11, so each of them must exist whatever its flag is.
                 ThrowRemoteEvent(New NTSEventArgs("AGGLABEL_:", oApp.Tr(Me, 130365910662847830, "Passo 3 di 12: creazione disponibilità scadenziata (5 di 19: riporto ordini di produzione)...")))
                 Me.LogWrite(DateTime.Now & oApp.Tr(Me, 130365910795659480, " Passo 3 di 12: creazione disponibilità scadenziata (5 di 19: riporto ordini di produzione)..."), False)
@@ -69,7 +69,7 @@ Partial Public Class CLEDBEMRP
             End If
 
             ''INTRODUCE DISPONIBILITA CALCOLATE SULLA BASE DEGLI ORDINI ORDINI MP NEGLI STATI A QUELLI SELEZIONAT. 
-            If nchkConsidera(3) = 1 And (nchkOrdmp(0) = 1 Or nchkOrdmp(1) = 1) Then
+            If nchkConsidera(OFMP) = 1 And (nchkOrdmp(CONFERMATI) = 1 Or nchkOrdmp(PIANIFICATI) = 1) Then
                 ThrowRemoteEvent(New NTSEventArgs("AGGLABEL_:", oApp.Tr(Me, 130365910950970986, "Passo 3 di 12: creazione disponibilità scadenziata (6 di 19: riporto ordini a fornitore)...")))
                 Me.LogWrite(DateTime.Now & oApp.Tr(Me, 130365911081907648, " Passo 3 di 12: creazione disponibilità scadenziata (6 di 19: riporto ordini a fornitore)..."), False)
                 'CREA MESSAGGIO ANTE ESECUZIONE PASSO
@@ -77,8 +77,8 @@ Partial Public Class CLEDBEMRP
             End If
 
             ''INTRODUCE DISPONIBILITA CALCOLATE SU ORDINI MP TOTALMENTE APERTI (no evasi e no parzialmente evasi)
-            If nchkConsidera(9) = 1 Then
-                ' Sub-step 7 depends on index 9 alone and has no state array, unlike sub-steps 5
+            If nchkConsidera(OFMPAP) = 1 Then
+                ' Sub-step 7 depends on index OFMPAP alone and has no state array, unlike sub-steps 5
                 ' and 6.
                 ThrowRemoteEvent(New NTSEventArgs("AGGLABEL_:", oApp.Tr(Me, 130365911230656696, "Passo 3 di 12: creazione disponibilità scadenziata (7 di 19: riporto ordini a fornitore aperti)...")))
                 Me.LogWrite(DateTime.Now & oApp.Tr(Me, 130365911617997967, " Passo 3 di 12: creazione disponibilità scadenziata (7 di 19: riporto ordini a fornitore aperti)..."), False)
@@ -86,7 +86,7 @@ Partial Public Class CLEDBEMRP
                 If Not oCldEmrp.CreaDispSca8_7(strDittaCorrente, bTCP, nchkPrenotDisp) Then Return False
             End If
             ''INTRODUCE DISPONIBILITA CALCOLATE SULLA BASE DEGLI IMPEGNI DI TRASFERIMENTO
-            If nchkConsidera(6) = 1 And (nchkImptra(0) = 1 Or nchkImptra(1) = 1) Then
+            If nchkConsidera(OTRASF) = 1 And (nchkImptra(CONFERMATI) = 1 Or nchkImptra(PIANIFICATI) = 1) Then
                 ThrowRemoteEvent(New NTSEventArgs("AGGLABEL_:", oApp.Tr(Me, 130365911800028052, "Passo 3 di 12: creazione disponibilità scadenziata (8 di 19: riporto impegni di trasferimento - carichi)...")))
                 Me.LogWrite(DateTime.Now & oApp.Tr(Me, 130365911940027156, " Passo 3 di 12: creazione disponibilità scadenziata (8 di 19: riporto impegni di trasferimento - carichi)..."), False)
                 'CREA MESSAGGIO ANTE ESECUZIONE PASSO
@@ -94,7 +94,7 @@ Partial Public Class CLEDBEMRP
             End If
 
             ''INTRODUCE DISPONIBILITA CALCOLATE SULLA BASE DELLE PROP.ORDINE PRODUZIONE
-            If nchkConsidera(4) = 1 And (nchkPropslpf(0) = 1 Or nchkPropslpf(1) = 1) Then
+            If nchkConsidera(POLSLPF) = 1 And (nchkPropslpf(CONFERMATI) = 1 Or nchkPropslpf(GENERATI) = 1) Then
                 ThrowRemoteEvent(New NTSEventArgs("AGGLABEL_:", oApp.Tr(Me, 130365912085182477, "Passo 3 di 12: creazione disponibilità scadenziata (9 di 19: riporto proposte ordini di produzione)...")))
                 Me.LogWrite(DateTime.Now & oApp.Tr(Me, 130365912190338054, " Passo 3 di 12: creazione disponibilità scadenziata (9 di 19: riporto proposte ordini di produzione)..."), False)
                 'CREA MESSAGGIO ANTE ESECUZIONE PASSO
@@ -102,7 +102,7 @@ Partial Public Class CLEDBEMRP
             End If
 
             ''INTRODUCE DISPONIBILITA CALCOLATE SULLA BASE DELLE PROP.ORDINI MP NEGLI STATI A QUELLI SELEZIONAT. 
-            If nchkConsidera(5) = 1 And (nchkPropmp(0) = 1 Or nchkPropmp(1) = 1) Then
+            If nchkConsidera(POFMP) = 1 And (nchkPropmp(CONFERMATI) = 1 Or nchkPropmp(GENERATI) = 1) Then
                 ThrowRemoteEvent(New NTSEventArgs("AGGLABEL_:", oApp.Tr(Me, 130365912328930917, "Passo 3 di 12: creazione disponibilità scadenziata (10 di 19: riporto proposte ordini a fornitore)...")))
                 Me.LogWrite(DateTime.Now & oApp.Tr(Me, 130365912425961546, " Passo 3 di 12: creazione disponibilità scadenziata (10 di 19: riporto proposte ordini a fornitore)..."), False)
                 'CREA MESSAGGIO ANTE ESECUZIONE PASSO
@@ -110,7 +110,7 @@ Partial Public Class CLEDBEMRP
             End If
 
             ''INTRODUCE DISPONIBILITA CALCOLATE SULLA BASE DELLE PROP.IMP.TRASF.
-            If nchkConsidera(7) = 1 And (nchkProptra(0) = 1 Or nchkProptra(1) = 1) Then
+            If nchkConsidera(PTRASF) = 1 And (nchkProptra(CONFERMATI) = 1 Or nchkProptra(GENERATI) = 1) Then
                 ThrowRemoteEvent(New NTSEventArgs("AGGLABEL_:", oApp.Tr(Me, 130365912532210866, "Passo 3 di 12: creazione disponibilità scadenziata (11 di 19: riporto proposte impegni di trasferimento - carichi)...")))
                 Me.LogWrite(DateTime.Now & oApp.Tr(Me, 130365912634866459, " Passo 3 di 12: creazione disponibilità scadenziata (11 di 19: riporto proposte impegni di trasferimento - carichi)..."), False)
                 'CREA MESSAGGIO ANTE ESECUZIONE PASSO
