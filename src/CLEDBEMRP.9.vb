@@ -12,7 +12,7 @@ Partial Public Class CLEDBEMRP
 
         'Crea i fabbisogni primari
         Dim dtFabPri As New DataTable
-        Dim iRet As Integer
+        Dim i As Integer
 
         Try
             'Passo 5 di 12: creazione fabbisogni primari
@@ -47,8 +47,8 @@ Partial Public Class CLEDBEMRP
             ' With no phantom rows, nothing is sent to stock handling and the step still succeeds.
             If dtFabPri.Rows.Count > 0 Then
                 Dim dRow As DataRow
-                For iRet = 0 To dtFabPri.Rows.Count - 1
-                    dRow = dtFabPri.Rows(iRet)
+                For i = 0 To dtFabPri.Rows.Count - 1
+                    dRow = dtFabPri.Rows(i)
 
                     ' Item code and warehouse are passed as both the start and end of the range,
                     ' so each call covers a single item in a single warehouse. A zero tti_riga
