@@ -248,12 +248,12 @@ Partial Public Class CLEDBEMRP
         ByVal strSubc As String) As Boolean
         Try
             ' deve inserire anche consegna, commessa ordine anche se subcomm
-            Dim lNumord As Integer = lRifRiga
-            Dim lRiga As Integer = 0
+            Dim lRiga As Integer = lRifRiga
+            Dim lRiga2 As Integer = 0
 
             If lRifNumord = 0 And Not lRifRiga = 0 Then
-                lNumord = 0
-                lRiga = lRifRiga
+                lRiga = 0
+                lRiga2 = lRifRiga
             End If
 
             Dim dtDataConsValutaz As Date = dtDataCons
@@ -268,9 +268,9 @@ Partial Public Class CLEDBEMRP
 
             If Not oCldEmrp.InsertZZFabPri(strDittaCorrente, strCodpadre, nCodmaga, _
                 dtDataConsValutaz, _
-                strRifTiprk, nRifAnno, strRifSerie, lRifNumord, lNumord, lRifProgrLP, lRifProgrPV, strUnmis, strUMP, _
+                strRifTiprk, nRifAnno, strRifSerie, lRifNumord, lRiga, lRifProgrLP, lRifProgrPV, strUnmis, strUMP, _
                 dQuant, dQuantump, lCommeca, strSubc, lLotto, lCodclie, dtDatVal, _
-                dMisura1, dMisura2, dMisura3, lRiga) Then
+                dMisura1, dMisura2, dMisura3, lRiga2) Then
 
                 Return False
             End If
