@@ -73,9 +73,9 @@ Partial Public Class CLEDBEMRP
 
                 ' The order commessa counts only for rows with no commessa of their own, so a row
                 ' with tta_commeca above 0 never takes the first assignment pass.
-                Dim NewCommecaOrd As Integer = NTSCInt(tb.Rows(i).Item("tta_commecaord"))
+                Dim lCommecaOrd As Integer = NTSCInt(tb.Rows(i).Item("tta_commecaord"))
                 If CLN__STD.NTSCInt(tb.Rows(i).Item("tta_commeca")) > 0 Then
-                    NewCommecaOrd = 0
+                    lCommecaOrd = 0
                 End If
 
                 ' modifica 2006-10-25: lato domanda deve tener conto del parametro di raggruppamento
@@ -114,7 +114,7 @@ Partial Public Class CLEDBEMRP
                 dQuantResogg = dQuant
 
                 ' aggiunto 2007-10-04
-                If NewCommecaOrd > 0 And NTSCInt(tb.Rows(i).Item("tta_commeca")) = 0 Then
+                If lCommecaOrd > 0 And NTSCInt(tb.Rows(i).Item("tta_commeca")) = 0 Then
                     If Not oCldEmrp.AssegnaDisponibilitaCollega(strDittaCorrente, True, _
                         strCodart, _
                         nFase, _
