@@ -532,7 +532,7 @@ Partial Public Class CLEDBEMRP
       End Select
 
       ' Policy branches reach here to round both outputs to 3 decimals. The pure-requirement path
-      ' leaves at 531, and its quantity is already rounded at 521.
+      ' leaves by its own Exit Function, and its quantity is already rounded there.
       GoTo FineCalcolo
 
 ApplicaPolStandard:
