@@ -50,8 +50,7 @@ Partial Public Class CLEDBEMRP
         Try
             ' valutazione 1: lato domanda (modif. 22/8/07)
             ' -------------------------------------------------------------------------------------------------------
-            Dim aParams() As Object = New Object() {strCodart, nFase, nGGant, nIndiceTaglia, strDescrTaglia, strPerRagg, nGgRagg}
-            Dim aParamsList As New ArrayList(aParams)
+            Dim aParamsList As New ArrayList(New Object() {strCodart, nFase, nGGant, nIndiceTaglia, strDescrTaglia, strPerRagg, nGgRagg})
             Dim objRet As Object = Nothing
             ' A custom redefinition, if present, replaces this whole method and its result is
             ' returned as is.
