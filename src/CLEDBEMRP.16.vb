@@ -315,7 +315,7 @@ Partial Public Class CLEDBEMRP
                             ' lContaOrList.
                             If Not oCldEmrp.InsertZZAssDisp(strDittaCorrente, 0, strCodpadre, _
                                                 nCodmaga, nCommeca, nFase, dQuantumpInUp, " ", 0, " ", 0, 0, 0, 0, 0, 0, _
-                                                CDate(#1/1/1900#), "O", 0, " ", 0, 0, 0, lContaOrList, _
+                                                #1/1/1900#, "O", 0, " ", 0, 0, 0, lContaOrList, _
                                                 dtDataCons, 0, "N", "N", lProgrPadre, 0, "N", strDescrTaglia, nIndiceTaglia) Then
                                 Return False
                             End If
@@ -358,7 +358,7 @@ Partial Public Class CLEDBEMRP
                         If bTrattaZZAssDisp Then
                             If Not oCldEmrp.InsertZZAssDisp(strDittaCorrente, 0, strCodpadre, _
                                                 nCodmaga, nCommeca, nFase, dQuantumpInUp, " ", 0, " ", 0, 0, 0, 0, 0, 0, _
-                                                CDate(#1/1/1900#), "O", 0, " ", 0, 0, 0, nProgrOLMP, _
+                                                #1/1/1900#, "O", 0, " ", 0, 0, 0, nProgrOLMP, _
                                                 dtDataCons, 0, "N", "N", lProgrPadre, 0, "N", strDescrTaglia, nIndiceTaglia) Then
                                 Return False
                             End If
@@ -434,7 +434,7 @@ AGGIORNAMENTO:
                     If bTrattaZZAssDisp Then
                         If Not oCldEmrp.InsertZZAssDisp(strDittaCorrente, 0, strCodpadre, _
                                             nCodmaga, nCommeca, nFase, dQuantump, " ", 0, " ", 0, 0, 0, 0, 0, 0, _
-                                            CDate(#1/1/1900#), "O", 0, " ", 0, 0, 0, lContaOrList, _
+                                            #1/1/1900#, "O", 0, " ", 0, 0, 0, lContaOrList, _
                                             dtDataCons, 0, "N", "N", lProgrPadre, 0, "N", strDescrTaglia, nIndiceTaglia) Then
                             Return False
                         End If
@@ -480,7 +480,7 @@ AGGIORNAMENTO:
                         ' new number.
                         If Not oCldEmrp.InsertZZAssDisp(strDittaCorrente, 0, strCodpadre, _
                                             nCodmaga, nCommeca, nFase, dQuantump, " ", 0, " ", 0, 0, 0, 0, 0, 0, _
-                                            CDate(#1/1/1900#), "O", 0, " ", 0, 0, 0, nProgrOLMP, _
+                                            #1/1/1900#, "O", 0, " ", 0, 0, 0, nProgrOLMP, _
                                             dtDataCons, 0, "N", "N", lProgrPadre, 0, "N", strDescrTaglia, nIndiceTaglia) Then
                             Return False
                         End If
