@@ -30,23 +30,23 @@ Partial Public Class CLEDBEMRP
                                         ByVal nLiv As Integer, ByVal lProgrFS As Integer, ByRef dtMaxOrd As Date, ByRef lTaskId As Integer, ByVal nFase As Integer, Optional ByVal bFrazionato As Boolean = False, Optional ByVal nIndiceTaglia As Integer = 0, Optional ByVal strDescrTaglia As String = " ", Optional ByVal strColore As String = "") As Boolean
         Dim nFence As Integer
         Dim dDurappr As Decimal
-        Dim nRecAR As Integer
+        Dim lConto As Integer
         Dim dt As New DataTable
         Dim dtFasi As New DataTable
-        Dim nRifOrd As Integer
+        Dim nRigaCatFor As Integer
         Dim dQuantumpInUp As Decimal
         Dim dTotQuantumpInUp As Decimal
         Dim dQuantInUm As Decimal
         Dim dTotQuantInUm As Decimal
-        Dim dtOrd As New DataTable
+        Dim dtTask As New DataTable
         Dim dtCatFor As New DataTable
         Dim dtOrdMP As New DataTable
-        Dim dtScaCaricoLavoro As New DataTable
+        Dim dtZZDispsca As New DataTable
         Dim dPercRip As Decimal
         Dim dTotPercRip As Decimal
-        Dim lProgrPadre As Integer
+        Dim lCommecaPiuArticolo As Integer
         Dim nMinOrd As Decimal
-        Dim strTipoCommRif As String
+        Dim strConsmrp As String
         Dim strGescomm As String
         Dim strGesfasi As String
         Dim strRipriord As String
@@ -78,10 +78,10 @@ Partial Public Class CLEDBEMRP
             nFence = NTSCInt(dt.Rows(0).Item("ar_rrfence"))
             dDurappr = NTSCDec(dt.Rows(0).Item("ar_fcorrlt"))
             strGescomm = NTSCStr(dt.Rows(0).Item("ar_gescomm"))
-            strTipoCommRif = NTSCStr(dt.Rows(0).Item("ar_consmrp"))
+            strConsmrp = NTSCStr(dt.Rows(0).Item("ar_consmrp"))
             ' The first supplier is used when it is set (> 0), otherwise the second. Supplier rows
             ' below can replace it.
-            nRecAR = NTSCInt(IIf(NTSCInt(dt.Rows(0).Item("ar_forn")) > 0, dt.Rows(0).Item("ar_forn"), dt.Rows(0).Item("ar_forn2")))
+            lConto = NTSCInt(IIf(NTSCInt(dt.Rows(0).Item("ar_forn")) > 0, dt.Rows(0).Item("ar_forn"), dt.Rows(0).Item("ar_forn2")))
             strGesfasi = NTSCStr(dt.Rows(0).Item("ar_gesfasi"))
             strRipriord = NTSCStr(dt.Rows(0).Item("ar_ripriord"))
             nMinOrd = NTSCDec(dt.Rows(0).Item("ar_minord"))
@@ -118,7 +118,7 @@ Partial Public Class CLEDBEMRP
             End If
 
             ' Articles excluded from planning end here with the delivery date as the date.
-            If strTipoCommRif = "N" Then
+            If strConsmrp = "N" Then
                 dtMaxOrd = dtDataCons
 
                 Return True
@@ -129,12 +129,12 @@ Partial Public Class CLEDBEMRP
                 nCommeca = 0
             End If
 
-            ' The parent progressive follows the commessa for "S" and "O", while nCommeca is kept
+            ' lCommecaPiuArticolo follows the commessa for "S" and "O", while nCommeca is kept
             ' only for "S".
             If strGescomm = "S" Or strGescomm = "O" Then
-                lProgrPadre = lCommeca
+                lCommecaPiuArticolo = lCommeca
             Else
-                lProgrPadre = 0
+                lCommecaPiuArticolo = 0
             End If
 
             ' At level 0 with a task: tasks of type B or C clear lTaskId for the caller. Any other
@@ -143,22 +143,22 @@ Partial Public Class CLEDBEMRP
                 'lettura conto lavoro da utilizzare
                 'NB qui bisogna rileggere il conto lavoro dalla lista (ID e CODICE), xchè deve essere uguale al conto lavoro della distinta in entrata
                 'sulla lista, perchè occorre mettere lo stesso 
-                If Not oCldEmrp.TrattaMP5_SL5_1(strDittaCorrente, lCommeca, lTaskId, dtOrd) Then
+                If Not oCldEmrp.TrattaMP5_SL5_1(strDittaCorrente, lCommeca, lTaskId, dtTask) Then
                     Return False
                 End If
 
-                If dtOrd.Rows.Count <> 0 Then
-                    If NTSCStr(dtOrd.Rows(0).Item("tsk_tipotask")) = "B" Or NTSCStr(dtOrd.Rows(0).Item("tsk_tipotask")) = "C" Then
+                If dtTask.Rows.Count <> 0 Then
+                    If NTSCStr(dtTask.Rows(0).Item("tsk_tipotask")) = "B" Or NTSCStr(dtTask.Rows(0).Item("tsk_tipotask")) = "C" Then
                         lTaskId = 0
                     Else
-                        lProgrPadre = lCommeca
+                        lCommecaPiuArticolo = lCommeca
                     End If
                 Else
-                    lProgrPadre = lCommeca
+                    lCommecaPiuArticolo = lCommeca
                 End If
 
-                dtOrd.Clear()
-                dtOrd.Dispose()
+                dtTask.Clear()
+                dtTask.Dispose()
             End If
 
             ' The order unit starts from the primary unit and is replaced by the second, pack or
@@ -204,12 +204,12 @@ Partial Public Class CLEDBEMRP
                 End If
 
                 'calcolo aggiornamento dq dm
-                nRifOrd = 0
+                nRigaCatFor = 0
                 ' Runs until every supplier row is used or until the running total is 100.
-                Do While Not nRifOrd = dtCatFor.Rows.Count And dTotPercRip < 100
+                Do While Not nRigaCatFor = dtCatFor.Rows.Count And dTotPercRip < 100
 
                     ' Shares are rounded to 2 decimals before any comparison with 100.
-                    dPercRip = ArrDbl(NTSCDec(dtCatFor.Rows(nRifOrd).Item("caf_percrip")), 2)
+                    dPercRip = ArrDbl(NTSCDec(dtCatFor.Rows(nRigaCatFor).Item("caf_percrip")), 2)
 
                     ' Shares are capped so the total never goes past 100. For example, with 60
                     ' already assigned and a row of 50, this row gets 40 and the total becomes
@@ -222,16 +222,16 @@ Partial Public Class CLEDBEMRP
                         dTotPercRip = ArrDbl(dTotPercRip + dPercRip, 2)
                     End If
 
-                    nRecAR = NTSCInt(dtCatFor.Rows(nRifOrd).Item("caf_conto"))
+                    lConto = NTSCInt(dtCatFor.Rows(nRigaCatFor).Item("caf_conto"))
 
-                    nRifOrd = nRifOrd + 1
+                    nRigaCatFor = nRigaCatFor + 1
 
                     ' On the last row, any share left unassigned goes to that supplier. For
                     ' example, with rows of 30 and 50, the last row gets 50 + 20 = 70.
-                    If nRifOrd = dtCatFor.Rows.Count And dTotPercRip < 100 Then
+                    If nRigaCatFor = dtCatFor.Rows.Count And dTotPercRip < 100 Then
                         LogWrite(oApp.Tr(Me, 130366017389517012, "Ripartizione approvvigionamenti materiali su più fornitori " & _
                                                 "per l'articolo |" & UCase(strCodpadre) & "|: non è stato ripartito il 100%, la " & _
-                                                "proposta d'ordine a fornitore viene emessa sul fornitore |" & nRecAR & "|"))
+                                                "proposta d'ordine a fornitore viene emessa sul fornitore |" & lConto & "|"))
                         dPercRip = ArrDbl(dPercRip + (100 - dTotPercRip), 2)
                         dTotPercRip = 100
                     End If
@@ -284,7 +284,7 @@ Partial Public Class CLEDBEMRP
                                                     lRiga, lContaOrList + 1, lProgrLP, lProgrPV, lLotto, nCommeca, _
                                                     strUnmis, strUMP, dQuantInUm, dQuantumpInUp, strSubc, lCodclie, _
                                                     lProgrFS, lProgrFS, NTSCStr(IIf(nLiv = 0, "H", "J")), "", "", _
-                                                    dMisura1, dMisura2, dMisura3, NTSCStr(dtMaxOrd), lCommeca, 0, nRecAR, lTaskId, nFase, strDescrTaglia, nIndiceTaglia) Then
+                                                    dMisura1, dMisura2, dMisura3, NTSCStr(dtMaxOrd), lCommeca, 0, lConto, lTaskId, nFase, strDescrTaglia, nIndiceTaglia) Then
                             Return False
                         End If
 
@@ -293,11 +293,11 @@ Partial Public Class CLEDBEMRP
                         lContaOrList = lContaOrList + 1
                         'inserimento ordine
                         If Not oCldEmrp.InsertTTOrlist(strDittaCorrente, _
-                                            lIIOrlist, lContaOrList, "O", nRecAR, _
+                                            lIIOrlist, lContaOrList, "O", lConto, _
                                             strCodpadre, nCodmaga, 0, 0, _
                                             ConvDataOrdlist(dtDataCons), ConvDataOrdlist(dtMaxOrd), _
                                             strUnmis, strUMP, dQuantInUm, dQuantumpInUp, _
-                                            lProgrPadre, NTSCStr(IIf(lProgrPadre = 0, " ", strSubc)), _
+                                            lCommecaPiuArticolo, NTSCStr(IIf(lCommecaPiuArticolo = 0, " ", strSubc)), _
                                             lCodclie, lProgrFS, 0, _
                                             dMisura1, dMisura2, dMisura3, nFase, NTSCInt(IIf(nLiv = 0, lTaskId, 0)), "N", "", " ", 0) Then
                             Return False
@@ -316,36 +316,36 @@ Partial Public Class CLEDBEMRP
                             If Not oCldEmrp.InsertZZAssDisp(strDittaCorrente, 0, strCodpadre, _
                                                 nCodmaga, nCommeca, nFase, dQuantumpInUp, " ", 0, " ", 0, 0, 0, 0, 0, 0, _
                                                 #1/1/1900#, "O", 0, " ", 0, 0, 0, lContaOrList, _
-                                                dtDataCons, 0, "N", "N", lProgrPadre, 0, "N", strDescrTaglia, nIndiceTaglia) Then
+                                                dtDataCons, 0, "N", "N", lCommecaPiuArticolo, 0, "N", strDescrTaglia, nIndiceTaglia) Then
                                 Return False
                             End If
                         End If
                     Else
                         'Leggo record su ZZDispSca se ne esiste uno x lo stesso ordine e 
                         'con lo stesso codice articolo
-                        If Not oCldEmrp.LeggiProgrZZDispsca(strDittaCorrente, "('H','J')", nProgrOLMP, nIndiceTaglia, dtScaCaricoLavoro) Then
+                        If Not oCldEmrp.LeggiProgrZZDispsca(strDittaCorrente, "('H','J')", nProgrOLMP, nIndiceTaglia, dtZZDispsca) Then
                             Return False
                         End If
 
-                        If dtScaCaricoLavoro.Rows.Count = 0 Then
+                        If dtZZDispsca.Rows.Count = 0 Then
                             If Not oCldEmrp.InsertZZDispSca(strDittaCorrente, 0, strCodpadre, _
                                                     nCodmaga, dtDataCons, strTipork, nAnno, strSerie, lNumord, _
                                                     lRiga, nProgrOLMP, lProgrLP, lProgrPV, lLotto, nCommeca, _
                                                     strUnmis, strUMP, dQuantInUm, dQuantumpInUp, strSubc, lCodclie, _
                                                     lProgrFS, lProgrFS, NTSCStr(IIf(nLiv = 0, "H", "J")), "", "", _
-                                                    dMisura1, dMisura2, dMisura3, NTSCStr(dtMaxOrd), lCommeca, 0, nRecAR, lTaskId, nFase, strDescrTaglia, nIndiceTaglia) Then
+                                                    dMisura1, dMisura2, dMisura3, NTSCStr(dtMaxOrd), lCommeca, 0, lConto, lTaskId, nFase, strDescrTaglia, nIndiceTaglia) Then
                                 Return False
                             End If
                         Else
                             'Se presente aggiorna solo la quantità
-                            If Not oCldEmrp.AddQuantZZDispSca(strDittaCorrente, NTSCInt(dtScaCaricoLavoro.Rows(0).Item("ttd_progr")), _
+                            If Not oCldEmrp.AddQuantZZDispSca(strDittaCorrente, NTSCInt(dtZZDispsca.Rows(0).Item("ttd_progr")), _
                                                                           dQuantInUm, dQuantumpInUp) Then
                                 Return False
                             End If
                         End If
 
-                        dtScaCaricoLavoro.Clear()
-                        dtScaCaricoLavoro.Dispose()
+                        dtZZDispsca.Clear()
+                        dtZZDispsca.Dispose()
 
                         'sposta qta in un ordine già esistente
                         If Not oCldEmrp.AddQuantTTOrlist(strDittaCorrente, lIIOrlist, nProgrOLMP, dQuantInUm, dQuantumpInUp) Then
@@ -359,7 +359,7 @@ Partial Public Class CLEDBEMRP
                             If Not oCldEmrp.InsertZZAssDisp(strDittaCorrente, 0, strCodpadre, _
                                                 nCodmaga, nCommeca, nFase, dQuantumpInUp, " ", 0, " ", 0, 0, 0, 0, 0, 0, _
                                                 #1/1/1900#, "O", 0, " ", 0, 0, 0, nProgrOLMP, _
-                                                dtDataCons, 0, "N", "N", lProgrPadre, 0, "N", strDescrTaglia, nIndiceTaglia) Then
+                                                dtDataCons, 0, "N", "N", lCommecaPiuArticolo, 0, "N", strDescrTaglia, nIndiceTaglia) Then
                                 Return False
                             End If
                         End If
@@ -386,8 +386,8 @@ AGGIORNAMENTO:
                 If Not nIndiceTaglia = 0 And Not bFrazionato Then
                     If Not oCldEmrp.TrattaMP5_SL5_2(strDittaCorrente, lIIOrlist, "O", strCodpadre, nFase, _
                                                     ConvDataOrdlist(dtDataCons), nCodmaga, _
-                                                    lProgrPadre, strUnmis, strUMP, NTSCInt(IIf(nLiv = 0, lTaskId, 0)), _
-                                                    dMisura1, dMisura2, dMisura3, NTSCStr(IIf(lProgrPadre = 0, " ", strSubc)), _
+                                                    lCommecaPiuArticolo, strUnmis, strUMP, NTSCInt(IIf(nLiv = 0, lTaskId, 0)), _
+                                                    dMisura1, dMisura2, dMisura3, NTSCStr(IIf(lCommecaPiuArticolo = 0, " ", strSubc)), _
                                                     bConsideraMisureNeiRaggrupp, _
                                                     bNonRaggSeSubCommDiv, dtOrdMP) Then
                         Return False
@@ -409,18 +409,18 @@ AGGIORNAMENTO:
                                                 lRiga, lContaOrList + 1, lProgrLP, lProgrPV, lLotto, nCommeca, _
                                                 strUnmis, strUMP, dQuant, dQuantump, _
                                                 strSubc, lCodclie, lProgrFS, lProgrFS, NTSCStr(IIf(nLiv = 0, "H", "J")), "", "", _
-                                                dMisura1, dMisura2, dMisura3, NTSCStr(dtMaxOrd), lCommeca, 0, nRecAR, lTaskId, nFase, strDescrTaglia, nIndiceTaglia) Then
+                                                dMisura1, dMisura2, dMisura3, NTSCStr(dtMaxOrd), lCommeca, 0, lConto, lTaskId, nFase, strDescrTaglia, nIndiceTaglia) Then
                         Return False
                     End If
 
                     lContaOrList = lContaOrList + 1
                     'inserimento ordine 
                     If Not oCldEmrp.InsertTTOrlist(strDittaCorrente, _
-                                        lIIOrlist, lContaOrList, "O", nRecAR, _
+                                        lIIOrlist, lContaOrList, "O", lConto, _
                                         strCodpadre, nCodmaga, 0, 0, _
                                         ConvDataOrdlist(dtDataCons), ConvDataOrdlist(dtMaxOrd), _
                                         strUnmis, strUMP, dQuant, dQuantump, _
-                                        lProgrPadre, NTSCStr(IIf(lProgrPadre = 0, " ", strSubc)), _
+                                        lCommecaPiuArticolo, NTSCStr(IIf(lCommecaPiuArticolo = 0, " ", strSubc)), _
                                         lCodclie, lProgrFS, 0, _
                                         dMisura1, dMisura2, dMisura3, nFase, NTSCInt(IIf(nLiv = 0, lTaskId, 0)), NTSCStr(IIf(bFrazionato = True, "N", "S")), "", " ", 0) Then
                         Return False
@@ -435,36 +435,36 @@ AGGIORNAMENTO:
                         If Not oCldEmrp.InsertZZAssDisp(strDittaCorrente, 0, strCodpadre, _
                                             nCodmaga, nCommeca, nFase, dQuantump, " ", 0, " ", 0, 0, 0, 0, 0, 0, _
                                             #1/1/1900#, "O", 0, " ", 0, 0, 0, lContaOrList, _
-                                            dtDataCons, 0, "N", "N", lProgrPadre, 0, "N", strDescrTaglia, nIndiceTaglia) Then
+                                            dtDataCons, 0, "N", "N", lCommecaPiuArticolo, 0, "N", strDescrTaglia, nIndiceTaglia) Then
                             Return False
                         End If
                     End If
                 Else
                     'Leggo record su ZZDispSca se ne esiste uno x lo stesso ordine e 
                     'con lo stesso codice articolo
-                    If Not oCldEmrp.LeggiProgrZZDispsca(strDittaCorrente, "('H','J')", nProgrOLMP, nIndiceTaglia, dtScaCaricoLavoro) Then
+                    If Not oCldEmrp.LeggiProgrZZDispsca(strDittaCorrente, "('H','J')", nProgrOLMP, nIndiceTaglia, dtZZDispsca) Then
                         Return False
                     End If
 
-                    If dtScaCaricoLavoro.Rows.Count = 0 Then
+                    If dtZZDispsca.Rows.Count = 0 Then
                         If Not oCldEmrp.InsertZZDispSca(strDittaCorrente, 0, strCodpadre, _
                                                 nCodmaga, dtDataCons, strTipork, nAnno, strSerie, lNumord, _
                                                 lRiga, nProgrOLMP, lProgrLP, lProgrPV, lLotto, nCommeca, _
                                                 strUnmis, strUMP, dQuant, dQuantump, _
                                                 strSubc, lCodclie, lProgrFS, lProgrFS, NTSCStr(IIf(nLiv = 0, "H", "J")), "", "", _
-                                                dMisura1, dMisura2, dMisura3, NTSCStr(dtMaxOrd), lCommeca, 0, nRecAR, lTaskId, nFase, strDescrTaglia, nIndiceTaglia) Then
+                                                dMisura1, dMisura2, dMisura3, NTSCStr(dtMaxOrd), lCommeca, 0, lConto, lTaskId, nFase, strDescrTaglia, nIndiceTaglia) Then
                             Return False
                         End If
                     Else
                         'Se presente aggiorna solo la quantità
-                        If Not oCldEmrp.AddQuantZZDispSca(strDittaCorrente, NTSCInt(dtScaCaricoLavoro.Rows(0).Item("ttd_progr")), _
+                        If Not oCldEmrp.AddQuantZZDispSca(strDittaCorrente, NTSCInt(dtZZDispsca.Rows(0).Item("ttd_progr")), _
                                                                       dQuant, dQuantump) Then
                             Return False
                         End If
                     End If
 
-                    dtScaCaricoLavoro.Clear()
-                    dtScaCaricoLavoro.Dispose()
+                    dtZZDispsca.Clear()
+                    dtZZDispsca.Dispose()
                     'sposta qta in un ordine già esistente
                     If Not oCldEmrp.AddQuantTTOrlist(strDittaCorrente, lIIOrlist, nProgrOLMP, dQuant, dQuantump) Then
                         Return False
@@ -481,7 +481,7 @@ AGGIORNAMENTO:
                         If Not oCldEmrp.InsertZZAssDisp(strDittaCorrente, 0, strCodpadre, _
                                             nCodmaga, nCommeca, nFase, dQuantump, " ", 0, " ", 0, 0, 0, 0, 0, 0, _
                                             #1/1/1900#, "O", 0, " ", 0, 0, 0, nProgrOLMP, _
-                                            dtDataCons, 0, "N", "N", lProgrPadre, 0, "N", strDescrTaglia, nIndiceTaglia) Then
+                                            dtDataCons, 0, "N", "N", lCommecaPiuArticolo, 0, "N", strDescrTaglia, nIndiceTaglia) Then
                             Return False
                         End If
                     End If
