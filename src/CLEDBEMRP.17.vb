@@ -17,7 +17,7 @@ Partial Public Class CLEDBEMRP
 		Dim lCommecaDivers As Integer, lCommecaPiuArticolo As Integer
 		Dim dttTskLavss As New DataTable
 		Dim dttProgrDS As New DataTable
-		Dim dttZZTempi As New DataTable
+		Dim dttOrdRagg As New DataTable
 		Dim dttZZDispsca As DataTable
 
 		dttZZDispsca = New DataTable
@@ -104,23 +104,23 @@ Partial Public Class CLEDBEMRP
 			'problema: in FAB_SEC ne servono anche senza considerare l'ODL e il Cliente
 			'oppure viene ereditata la commessa del padre
 
-			Dim lIIOrlistCerca As Integer = 0
+			Dim lProgrOLCerca As Integer = 0
 
 			' Grouping onto an existing order is tried only for sized, non-fractioned lines. In
-			' every other case lIIOrlistCerca stays 0 and a new order is always created.
+			' every other case lProgrOLCerca stays 0 and a new order is always created.
 			If (nIndiceTaglia <> 0) And (bFrazionato = False) Then
-				If Not oCldEmrp.TrattaMP5_SL5_2(strDittaCorrente, lIIOrlist, "H", strCodpadre, nFaseTerz, ConvDataOrdlist(dtDataCons), nCodmaga, lCommecaPiuArticolo, strUnmis, strUMP, NTSCInt(IIf(nLiv = 1, lTaskId, 0)), dMisura1, dMisura2, dMisura3, NTSCStr(IIf(lCommecaPiuArticolo = 0, " ", strSubc)), bConsideraMisureNeiRaggrupp, bNonRaggSeSubCommDiv, dttZZTempi) Then
+				If Not oCldEmrp.TrattaMP5_SL5_2(strDittaCorrente, lIIOrlist, "H", strCodpadre, nFaseTerz, ConvDataOrdlist(dtDataCons), nCodmaga, lCommecaPiuArticolo, strUnmis, strUMP, NTSCInt(IIf(nLiv = 1, lTaskId, 0)), dMisura1, dMisura2, dMisura3, NTSCStr(IIf(lCommecaPiuArticolo = 0, " ", strSubc)), bConsideraMisureNeiRaggrupp, bNonRaggSeSubCommDiv, dttOrdRagg) Then
 					Return False
 				End If
-				If dttZZTempi.Rows.Count <> 0 Then
-					lIIOrlistCerca = NTSCInt(dttZZTempi.Rows(0).Item("ol_progr"))
+				If dttOrdRagg.Rows.Count <> 0 Then
+					lProgrOLCerca = NTSCInt(dttOrdRagg.Rows(0).Item("ol_progr"))
 				End If
-				dttZZTempi.Clear()
-				dttZZTempi.Dispose()
+				dttOrdRagg.Clear()
+				dttOrdRagg.Dispose()
 			End If
 
 			'aggiorno ZZDispsca e ORLIST e scrivo anche ZZAssDisp sia su ordine raggruppato che non raggruppato
-			If lIIOrlistCerca = 0 Then
+			If lProgrOLCerca = 0 Then
 
 				bRaggruppaTaglie = False
                 ' The progressive passed here is lContaOrList + 1, the same number the order row
@@ -175,11 +175,11 @@ Partial Public Class CLEDBEMRP
                 ' A grouped order may have no demand row yet for this size index. If so, one is
                 ' inserted pointing at the existing order; otherwise only its quantities are
                 ' increased.
-                If Not oCldEmrp.LeggiProgrZZDispsca(strDittaCorrente, "('I','K')", lIIOrlistCerca, nIndiceTaglia, dttZZDispsca) Then
+                If Not oCldEmrp.LeggiProgrZZDispsca(strDittaCorrente, "('I','K')", lProgrOLCerca, nIndiceTaglia, dttZZDispsca) Then
                     Return False
                 End If
                 If dttZZDispsca.Rows.Count = 0 Then
-                    If Not oCldEmrp.InsertZZDispSca(strDittaCorrente, 0, strCodpadre, nCodmaga, dtDataCons, strTipork, nAnno, strSerie, lNumord, lRiga, lIIOrlistCerca, lProgrLP, lProgrPV, lLotto, lCommecaDivers, strUnmis, strUMP, dQuant, dQuantump, strSubc, lCodclie, lProgrFS, lProgrFS, NTSCStr(IIf(nLiv = 1, "I", "K")), "", "", dMisura1, dMisura2, dMisura3, NTSCStr(dtMaxOrd), lCommeca, 0, lConto, lTaskId, nFaseTerz, strDescrTaglia, nIndiceTaglia) Then
+                    If Not oCldEmrp.InsertZZDispSca(strDittaCorrente, 0, strCodpadre, nCodmaga, dtDataCons, strTipork, nAnno, strSerie, lNumord, lRiga, lProgrOLCerca, lProgrLP, lProgrPV, lLotto, lCommecaDivers, strUnmis, strUMP, dQuant, dQuantump, strSubc, lCodclie, lProgrFS, lProgrFS, NTSCStr(IIf(nLiv = 1, "I", "K")), "", "", dMisura1, dMisura2, dMisura3, NTSCStr(dtMaxOrd), lCommeca, 0, lConto, lTaskId, nFaseTerz, strDescrTaglia, nIndiceTaglia) Then
                         Return False
                     End If
                     If Not oCldEmrp.TrattaSL5A_1(strDittaCorrente, dttProgrDS) Then
@@ -201,25 +201,25 @@ Partial Public Class CLEDBEMRP
                 dttZZDispsca.Clear()
                 dttZZDispsca.Dispose()
 
-                If Not oCldEmrp.AddQuantTTOrlist(strDittaCorrente, lIIOrlist, lIIOrlistCerca, dQuant, dQuantump) Then
+                If Not oCldEmrp.AddQuantTTOrlist(strDittaCorrente, lIIOrlist, lProgrOLCerca, dQuant, dQuantump) Then
                     Return False
                 End If
 
                 'lo ricopio sempre nelle dimensioni della linea size
-                If Not oCldEmrp.AddQuantTTOrlistTC(nIndiceTaglia, strDittaCorrente, lIIOrlisttc, lIIOrlistCerca, dQuantump) Then
+                If Not oCldEmrp.AddQuantTTOrlistTC(nIndiceTaglia, strDittaCorrente, lIIOrlisttc, lProgrOLCerca, dQuantump) Then
                     Return False
                 End If
 
                 'scrivo ZZAssDisp 'vedere se ha senso farlo anche per articoli raggruppati e quindi quantita accumulata
                 If bTrattaZZAssDisp Then
-                    If Not oCldEmrp.InsertZZAssDisp(strDittaCorrente, 0, strCodpadre, nCodmaga, lCommecaDivers, nFaseTerz, dQuantump, " ", 0, " ", 0, 0, 0, 0, 0, 0, #1/1/1900#, "H", 0, " ", 0, 0, 0, lIIOrlistCerca, dtDataCons, 0, "N", "N", lCommecaPiuArticolo, 0, "N", strDescrTaglia, nIndiceTaglia) Then
+                    If Not oCldEmrp.InsertZZAssDisp(strDittaCorrente, 0, strCodpadre, nCodmaga, lCommecaDivers, nFaseTerz, dQuantump, " ", 0, " ", 0, 0, 0, 0, 0, 0, #1/1/1900#, "H", 0, " ", 0, 0, 0, lProgrOLCerca, dtDataCons, 0, "N", "N", lCommecaPiuArticolo, 0, "N", strDescrTaglia, nIndiceTaglia) Then
                         Return False
                     End If
                 End If
 
                 ' In the grouped case the existing order row is reported back instead of a new
                 ' one.
-                lRigaScrittaOL = lIIOrlistCerca
+                lRigaScrittaOL = lProgrOLCerca
 
             End If
 
