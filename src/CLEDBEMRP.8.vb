@@ -36,9 +36,9 @@ Partial Public Class CLEDBEMRP
                 Return False
             End If
 
-            ' nChkDomande(0) and nChkDomande(4) are tested separately, so both customer order
+            ' nChkDomande(IMPCLI) and nChkDomande(IMPCLIAP) are tested separately, so both customer order
             ' steps can run in the same call.
-            If nChkDomande(0) = 1 Then
+            If nChkDomande(IMPCLI) = 1 Then
                 ThrowRemoteEvent(New NTSEventArgs("AGGLABEL_:", Me.oApp.Tr(Me, 130365916314686658, "Passo 4 di 12: creazione domanda indipendente (2 di 27: riporto impegni clienti)...")))
                 Me.LogWrite(Now & Me.oApp.Tr(Me, 130365916412029785, " Passo 4 di 12: creazione domanda indipendente (2 di 27: riporto impegni clienti)..."), False)
                 '
@@ -49,7 +49,7 @@ Partial Public Class CLEDBEMRP
                 End If
             End If
 
-            If nChkDomande(4) = 1 Then
+            If nChkDomande(IMPCLIAP) = 1 Then
                 ThrowRemoteEvent(New NTSEventArgs("AGGLABEL_:", Me.oApp.Tr(Me, 130365916547341419, "Passo 4 di 12: creazione domanda indipendente (3 di 27: riporto impegni clienti aperti)...")))
                 Me.LogWrite(Now & Me.oApp.Tr(Me, 130365916682809302, " Passo 4 di 12: creazione domanda indipendente (3 di 27: riporto impegni clienti aperti)..."), False)
                 '
@@ -60,7 +60,7 @@ Partial Public Class CLEDBEMRP
                 End If
             End If
 
-            If nChkDomande(1) = 1 Then
+            If nChkDomande(LISTPROD) = 1 Then
                 ThrowRemoteEvent(New NTSEventArgs("AGGLABEL_:", Me.oApp.Tr(Me, 130365916823120904, "Passo 4 di 12: creazione domanda indipendente (4 di 27: riporto liste di produzione)...")))
                 Me.LogWrite(Now & Me.oApp.Tr(Me, 130365916943745132, " Passo 4 di 12: creazione domanda indipendente (4 di 27: riporto liste di produzione)..."), False)
                 '
@@ -71,7 +71,7 @@ Partial Public Class CLEDBEMRP
                 End If
             End If
 
-            If nChkDomande(5) = 1 Then
+            If nChkDomande(PMTASK) = 1 Then
                 ThrowRemoteEvent(New NTSEventArgs("AGGLABEL_:", Me.oApp.Tr(Me, 130365917233899525, "Passo 4 di 12: creazione domanda indipendente (5 di 27: riporto approvvig. interni Project M. fase 1 di 3)...")))
                 Me.LogWrite(Now & Me.oApp.Tr(Me, 130365917358898725, " Passo 4 di 12: creazione domanda indipendente (5 di 27: riporto approvvig. interni Project M. 1)..."), False)
                 '
@@ -96,10 +96,10 @@ Partial Public Class CLEDBEMRP
                 End If
             End If
 
-            If nChkDomande(2) = 1 Then
+            If nChkDomande(PREVVEND) = 1 Then
             End If
 
-            If nChkDomande(6) = 1 Then
+            If nChkDomande(IMPCOMM) = 1 Then
                 ThrowRemoteEvent(New NTSEventArgs("AGGLABEL_:", Me.oApp.Tr(Me, 130365918463266657, "Passo 4 di 12: creazione domanda indipendente (8 di 27: riporto impegni di commessa)...")))
                 Me.LogWrite(Now & Me.oApp.Tr(Me, 130365918591859584, " Passo 4 di 12: creazione domanda indipendente (8 di 27: riporto impegni di commessa)..."), False)
                 'riporto impegni di commessa
@@ -110,7 +110,7 @@ Partial Public Class CLEDBEMRP
 
             ' The source must be enabled in nChkConsidera, and at least one of the two nChkOrdslpf
             ' flags must be set. The whole flag array is then passed on.
-            If nChkConsidera(2) = 1 And (nChkOrdslpf(0) = 1 Or nChkOrdslpf(1) = 1) Then
+            If nChkConsidera(OLSLPF) = 1 And (nChkOrdslpf(CONFERMATI) = 1 Or nChkOrdslpf(PIANIFICATI) = 1) Then
                 ThrowRemoteEvent(New NTSEventArgs("AGGLABEL_:", Me.oApp.Tr(Me, 130365918728108712, "Passo 4 di 12: creazione domanda indipendente (9 di 27: riporto impegni di produzione)...")))
                 Me.LogWrite(Now & Me.oApp.Tr(Me, 130365918840451743, " Passo 4 di 12: creazione domanda indipendente (9 di 27: riporto impegni di produzione)..."), False)
                 'riporto impegni di produzione
@@ -128,9 +128,9 @@ Partial Public Class CLEDBEMRP
                 End If
             End If
 
-            ' Same pattern as the production commitments: nChkConsidera(6) must be set, plus at
+            ' Same pattern as the production commitments: nChkConsidera(OTRASF) must be set, plus at
             ' least one nChkImptra flag.
-            If nChkConsidera(6) = 1 And (nChkImptra(0) = 1 Or nChkImptra(1) = 1) Then
+            If nChkConsidera(OTRASF) = 1 And (nChkImptra(CONFERMATI) = 1 Or nChkImptra(PIANIFICATI) = 1) Then
                 ThrowRemoteEvent(New NTSEventArgs("AGGLABEL_:", Me.oApp.Tr(Me, 130365919303105032, "Passo 4 di 12: creazione domanda indipendente (11 di 27: riporto impegni di trasferimento - scarichi)...")))
                 Me.LogWrite(Now & Me.oApp.Tr(Me, 130365919397635677, " Passo 4 di 12: creazione domanda indipendente (11 di 27: riporto impegni di trasferimento - scarichi)..."), False)
                 'riporto impegni di trasferimento (scarichi)
@@ -139,9 +139,9 @@ Partial Public Class CLEDBEMRP
                 End If
             End If
 
-            ' Same pattern: nChkConsidera(4) must be set, plus at least one nChkPropslpf flag.
+            ' Same pattern: nChkConsidera(POLSLPF) must be set, plus at least one nChkPropslpf flag.
             ' Step 13 runs only together with step 12.
-            If nChkConsidera(4) = 1 And (nChkPropslpf(0) = 1 Or nChkPropslpf(1) = 1) Then
+            If nChkConsidera(POLSLPF) = 1 And (nChkPropslpf(CONFERMATI) = 1 Or nChkPropslpf(GENERATI) = 1) Then
                 ThrowRemoteEvent(New NTSEventArgs("AGGLABEL_:", Me.oApp.Tr(Me, 130365919535447295, "Passo 4 di 12: creazione domanda indipendente (12 di 27: riporto proposte impegni di produzione) ...")))
                 Me.LogWrite(Now & Me.oApp.Tr(Me, 130365919649977812, " Passo 4 di 12: creazione domanda indipendente (12 di 27: riporto proposte impegni di produzione) ..."), False)
                 'riporto proposte impegni di produzione
@@ -156,8 +156,8 @@ Partial Public Class CLEDBEMRP
                 End If
             End If
 
-            ' Same pattern: nChkConsidera(7) must be set, plus at least one nChkProptra flag.
-            If nChkConsidera(7) = 1 And (nChkProptra(0) = 1 Or nChkProptra(1) = 1) Then
+            ' Same pattern: nChkConsidera(PTRASF) must be set, plus at least one nChkProptra flag.
+            If nChkConsidera(PTRASF) = 1 And (nChkProptra(CONFERMATI) = 1 Or nChkProptra(GENERATI) = 1) Then
                 ThrowRemoteEvent(New NTSEventArgs("AGGLABEL_:", Me.oApp.Tr(Me, 130365920121068547, "Passo 4 di 12: creazione domanda indipendente (14 di 27: riporto proposte impegni di trasferimento - scarichi)...")))
                 Me.LogWrite(Now & Me.oApp.Tr(Me, 130365920208099240, " Passo 4 di 12: creazione domanda indipendente (14 di 27: riporto proposte impegni di trasferimento - scarichi)..."), False)
                 'riporto proposte impegni di trasferimento (scarichi)
@@ -166,7 +166,7 @@ Partial Public Class CLEDBEMRP
                 End If
             End If
 
-            If nChkDomande(3) = 1 Then
+            If nChkDomande(FABBIMPL) = 1 Then
                 'riporto fabbisogni impliciti
                 'bIncludiArtNoInventario e bEscludiArtMaga sono variabili globali proprietà di questa class
                 Dim strMagaz As String = ""
