@@ -68,12 +68,13 @@ Partial Public Class CLEDBEMRP
                     nCodartpadr = 0
                 End If
 
-                ' Existence is forced to zero in these cases: flag 0, 4 or 6 is zero for order
-                ' type "R", "V" or "#"; flag 1 is zero for a row with ttn_progrlp; flag 5 is zero
-                ' for a row with ttn_taskid; or flag 3 is zero for a row with no order, progr or
-                ' task reference. nchkNetfabpri must therefore hold at least seven entries. With
-                ' zero existence a row counts as covered only if its quantity is zero or less.
-                If (nchkNetfabpri(0) = 0 And NTSCStr(dta_padrRow("ttn_tipork")) = "R") Or (nchkNetfabpri(4) = 0 And NTSCStr(dta_padrRow("ttn_tipork")) = "V") Or (nchkNetfabpri(6) = 0 And NTSCStr(dta_padrRow("ttn_tipork")) = "#") Or (nchkNetfabpri(1) = 0 And NTSCInt(dta_padrRow("ttn_progrlp")) <> 0) Or (nchkNetfabpri(5) = 0 And NTSCInt(dta_padrRow("ttn_taskid")) <> 0) Or (nchkNetfabpri(3) = 0 And NTSCInt(dta_padrRow("ttn_numord")) = 0 And NTSCInt(dta_padrRow("ttn_progrlp")) = 0 And NTSCInt(dta_padrRow("ttn_progrpv")) = 0 And NTSCInt(dta_padrRow("ttn_progrol")) = 0 And NTSCInt(dta_padrRow("ttn_taskid")) = 0) Then
+                ' Existence is forced to zero in these cases: flag IMPCLI, IMPCLIAP or IMPCOMM is
+                ' zero for order type "R", "V" or "#"; flag LISTPROD is zero for a row with
+                ' ttn_progrlp; flag PMTASK is zero for a row with ttn_taskid; or flag FABBIMPL is
+                ' zero for a row with no order, progr or task reference. nchkNetfabpri must
+                ' therefore hold at least seven entries. With zero existence a row counts as
+                ' covered only if its quantity is zero or less.
+                If (nchkNetfabpri(IMPCLI) = 0 And NTSCStr(dta_padrRow("ttn_tipork")) = "R") Or (nchkNetfabpri(IMPCLIAP) = 0 And NTSCStr(dta_padrRow("ttn_tipork")) = "V") Or (nchkNetfabpri(IMPCOMM) = 0 And NTSCStr(dta_padrRow("ttn_tipork")) = "#") Or (nchkNetfabpri(LISTPROD) = 0 And NTSCInt(dta_padrRow("ttn_progrlp")) <> 0) Or (nchkNetfabpri(PMTASK) = 0 And NTSCInt(dta_padrRow("ttn_taskid")) <> 0) Or (nchkNetfabpri(FABBIMPL) = 0 And NTSCInt(dta_padrRow("ttn_numord")) = 0 And NTSCInt(dta_padrRow("ttn_progrlp")) = 0 And NTSCInt(dta_padrRow("ttn_progrpv")) = 0 And NTSCInt(dta_padrRow("ttn_progrol")) = 0 And NTSCInt(dta_padrRow("ttn_taskid")) = 0) Then
                     nEsistenza = 0
                 Else
 
