@@ -19,7 +19,7 @@ Partial Public Class CLEDBEMRP
 
         Dim nNumDom As Integer = 0           'numero domande
         Dim n As Integer
-        Dim tmpTbDieproofNC As New DataTable
+        Dim dttDom As New DataTable
         Dim strErr As String = ""
 
         Try
@@ -326,13 +326,13 @@ Partial Public Class CLEDBEMRP
                 Me.LogWrite(Now & Me.oApp.Tr(Me, 130365995227775361, " Passo 4 di 12: creazione domanda indipendente (25 di 27: anticipo date di consegna I.C. di FpFence)..."), False)
                 'Anticipo delle consegne sui fabbisogni I.C. di articoli fittizi FpFence
                 '
-                If oCldEmrp.CreaDomind8_25(strDittaCorrente, tmpTbDieproofNC) = False Then Return False
-                If tmpTbDieproofNC.Rows.Count > 0 Then
+                If oCldEmrp.CreaDomind8_25(strDittaCorrente, dttDom) = False Then Return False
+                If dttDom.Rows.Count > 0 Then
                     Dim Row As DataRow
                     Dim nRow As Integer
                     'Ciclo sui fabbisogni I.C. di articoli fittizi FpFence da anticipare
-                    For nRow = 0 To tmpTbDieproofNC.Rows.Count - 1
-                        Row = tmpTbDieproofNC.Rows.Item(nRow)
+                    For nRow = 0 To dttDom.Rows.Count - 1
+                        Row = dttDom.Rows.Item(nRow)
                         ' Passes ar_fpfence negated as the "d" amount to DateAddEx. A fence of 3
                         ' gives -3, applied to tti_datcons. The row is then updated through
                         ' tti_progr.
@@ -345,8 +345,8 @@ Partial Public Class CLEDBEMRP
                     Next nRow
                 End If
                 ' Empties the shared table before the grouping steps below fill it again.
-                tmpTbDieproofNC.Clear()
-                tmpTbDieproofNC.Dispose()
+                dttDom.Clear()
+                dttDom.Dispose()
             End If
             'Raggruppamento articolo
             If bRaggArtico Then
@@ -357,11 +357,11 @@ Partial Public Class CLEDBEMRP
                 ThrowRemoteEvent(New NTSEventArgs("AGGLABEL_:", Me.oApp.Tr(Me, 130365995347774593, "Passo 4 di 12: creazione domanda indipendente (26 di 27: normalizzazione date di consegna per raggruppamenti)...")))
                 Me.LogWrite(Now & Me.oApp.Tr(Me, 130365995429805318, " Passo 4 di 12: creazione domanda indipendente (26 di 27: normalizzazione date di consegna per raggruppamenti)..."), False)
                 'Ciclo sulle domande indipendenti
-                If oCldEmrp.CreaDomind8_26(strDittaCorrente, tmpTbDieproofNC) = False Then Return False
+                If oCldEmrp.CreaDomind8_26(strDittaCorrente, dttDom) = False Then Return False
 
-                If tmpTbDieproofNC.Rows.Count > 0 Then
-                    For nRow = 0 To tmpTbDieproofNC.Rows.Count - 1
-                        row = tmpTbDieproofNC.Rows.Item(nRow)
+                If dttDom.Rows.Count > 0 Then
+                    For nRow = 0 To dttDom.Rows.Count - 1
+                        row = dttDom.Rows.Item(nRow)
                         ' The warehouse-level grouping values (am_perragg, am_ggragg) win whenever
                         ' they are not empty. Otherwise the article-level values (ar_) are used.
                         ' Phase 0 is passed here, while step 27 passes tti_faseterz.
@@ -382,18 +382,18 @@ Partial Public Class CLEDBEMRP
                 End If
 
                 ' Clears the rows from step 26 before step 27 fills the same table.
-                tmpTbDieproofNC.Clear()
-                tmpTbDieproofNC.Dispose()
+                dttDom.Clear()
+                dttDom.Dispose()
 
 
                 ThrowRemoteEvent(New NTSEventArgs("AGGLABEL_:", Me.oApp.Tr(Me, 130365995579491860, "Passo 4 di 12: creazione domanda indipendente (27 di 27: normalizzazione date di consegna per raggruppamenti: articoli a fasi)...")))
                 Me.LogWrite(Now & Me.oApp.Tr(Me, 130365995709803526, " Passo 4 di 12: creazione domanda indipendente (27 di 27: normalizzazione date di consegna per raggruppamenti: articoli a fasi)..."), False)
                 'Ciclo sulle domande indipendenti articoli a fasi 
-                If oCldEmrp.CreaDomind8_27(strDittaCorrente, tmpTbDieproofNC) = False Then Return False
+                If oCldEmrp.CreaDomind8_27(strDittaCorrente, dttDom) = False Then Return False
 
-                If tmpTbDieproofNC.Rows.Count > 0 Then
-                    For nRow = 0 To tmpTbDieproofNC.Rows.Count - 1
-                        row = tmpTbDieproofNC.Rows.Item(nRow)
+                If dttDom.Rows.Count > 0 Then
+                    For nRow = 0 To dttDom.Rows.Count - 1
+                        row = dttDom.Rows.Item(nRow)
                         ' Same rule as step 26 for choosing between am_ and ar_ values, but with
                         ' the row's tti_faseterz as the phase.
                         stNewDatcon = CLN__STD.NTSCStr(RaggDate(bRaggShift, _
@@ -411,8 +411,8 @@ Partial Public Class CLEDBEMRP
                 End If
 
 
-                tmpTbDieproofNC.Clear()
-                tmpTbDieproofNC.Dispose()
+                dttDom.Clear()
+                dttDom.Dispose()
             End If
 
             Return True
