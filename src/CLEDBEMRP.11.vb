@@ -24,7 +24,7 @@ Partial Public Class CLEDBEMRP
         Dim dtDataElabRagg, dtDataConsVal As Date
         Dim dta_padr As New DataTable
         Dim nrigapadr As Integer
-        Dim nCodmaga, nCodmagaPadr, nCodartpadr As Integer
+        Dim nCodmaga, nCodmagaPadr, nCodmagaRiga As Integer
         Dim strfiltro As String
         Dim nEsistenza As Decimal
         Dim Index As Integer
@@ -60,12 +60,12 @@ Partial Public Class CLEDBEMRP
                 ' ttn_CodMagaPadr. All reads, assignments and inserts below use it.
                 nCodmagaPadr = NTSCInt(IIf(NTSCInt(dta_padrRow("ttn_UltMagaPadr")) < 1, dta_padrRow("ttn_CodMagaPadr"), dta_padrRow("ttn_UltMagaPadr")))
                 If nCodmaga = 0 Then
-                    nCodartpadr = 0
+                    nCodmagaRiga = 0
                 Else
-                    nCodartpadr = NTSCInt(dta_padrRow("ttn_codmaga"))
+                    nCodmagaRiga = NTSCInt(dta_padrRow("ttn_codmaga"))
                 End If
-                If nCodmagaPadr = nCodartpadr Then
-                    nCodartpadr = 0
+                If nCodmagaPadr = nCodmagaRiga Then
+                    nCodmagaRiga = 0
                 End If
 
                 ' Existence is forced to zero in these cases: flag IMPCLI, IMPCLIAP or IMPCOMM is
