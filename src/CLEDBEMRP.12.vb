@@ -28,16 +28,16 @@ Partial Public Class CLEDBEMRP
         Dim oDt As New DataTable
         Dim i As Integer
         Dim arrParam As ArrayList
-        Dim oObject As Object
+        Dim oRis As Object
 
         Try
-            oObject = Nothing
+            oRis = Nothing
             arrParam = New ArrayList(New Object() {strCodart, nFase, nIndiceTaglia, nCodmaga, dtDataCons, lCommeca _
                                                   , nGGant, dQuant, strPerRagg, nGgRagg})
             ' A custom override, when present, replaces the whole method, and its result is taken
-            ' from oObject.
-            If CheckInvokeCustomFunction(CustomClass, Me, MethodInfo.GetCurrentMethod, arrParam, oObject) Then
-                Return CBool(oObject)
+            ' from oRis.
+            If CheckInvokeCustomFunction(CustomClass, Me, MethodInfo.GetCurrentMethod, arrParam, oRis) Then
+                Return CBool(oRis)
             End If
 
             Dim dQuantAssegn As Decimal
@@ -162,18 +162,18 @@ Partial Public Class CLEDBEMRP
         Dim dEsistCommPredef As Decimal
         Dim dGacAnteGComPredef As Decimal
         Dim arrParam As ArrayList
-        Dim oObject As Object
+        Dim oRis As Object
 
         Try
-            oObject = Nothing
+            oRis = Nothing
             arrParam = New ArrayList(New Object() {strCodart, nFase, nCodmaga, dtDataCons, lCommeca, nGGant, dSumCommPredef _
                                                    , nIndiceTaglia, dEsistenza, strPerRagg, nGgRagg})
-            If CheckInvokeCustomFunction(CustomClass, Me, MethodInfo.GetCurrentMethod, arrParam, oObject) Then
+            If CheckInvokeCustomFunction(CustomClass, Me, MethodInfo.GetCurrentMethod, arrParam, oRis) Then
                 ' Indexes 6 and 8 are the positions of dSumCommPredef and dEsistenza in arrParam.
                 ' Reordering that array breaks the values handed back.
                 dSumCommPredef = NTSCDec(arrParam(6))
                 dEsistenza = NTSCDec(arrParam(8))
-                Return CBool(oObject)
+                Return CBool(oRis)
             End If
 
             ' Outputs are set only at the end. On any early False return they stay zero.
@@ -330,19 +330,19 @@ Partial Public Class CLEDBEMRP
     ) As Boolean
 
         Dim arrParam As ArrayList
-        Dim oObject As Object
+        Dim oRis As Object
 
         Try
-            oObject = Nothing
+            oRis = Nothing
             arrParam = New ArrayList(New Object() { _
                 strCodart, nFase, nCodmaga, dtDataCons, lCommeca, lCommecaOrd, dQuant, nGGant, strFATipork _
                 , nFAAnno, strFASerie, lFANumord, lFARiga, lFAListProd, lFAPrevVend, lFAProgrOL, lFAProgrOLTMP _
                 , lFATaskid, lFaCommessaTask, strFAImpl, dQuantNonAss, nIndiceTaglia, strDescrTaglia, bSaltaLoop})
-            If CheckInvokeCustomFunction(CustomClass, Me, MethodInfo.GetCurrentMethod, arrParam, oObject) Then
+            If CheckInvokeCustomFunction(CustomClass, Me, MethodInfo.GetCurrentMethod, arrParam, oRis) Then
                 ' Index 20 is dQuantNonAss in arrParam and must follow any change to the parameter
                 ' list.
                 dQuantNonAss = NTSCDec(arrParam(20))
-                Return CBool(oObject)
+                Return CBool(oRis)
             End If
             ' Uses "G" and 1 as the grouping period and grouping days.
             Return AssegnaDisponibilita(strCodart, nFase _
