@@ -276,7 +276,7 @@ Partial Public Class CLEDBEMRP
                 "|, taglia '|" & UCase(NTSCStr(.Item("taglia"))) & _
                 "|', magazzino |" & NTSCInt(.Item("ttd_codmaga")) & _
                 "|, commessa |" & NTSCInt(.Item("ttd_commeca")) & "|: non trovati ordini da anticipare al |" & _
-                NTSCDate(.Item("datcons")) & "| nel periodo successivo fino al |" & NTSCDate(dtDatAntic) & _
+                NTSCDate(.Item("datcons")) & "| nel periodo successivo fino al |" & dtDatAntic & _
                 "| per |" & Format(dQtaAntic, oApp.FormatQta) & "| quantità."), True)
               End If
             End If
