@@ -37,7 +37,6 @@ Partial Public Class CLEDBEMRP
     Dim nTcIndTagl As Integer
     Dim dtToday As Date
     Dim sTtd_RifCharP As String
-    Dim sTtd_TipoR As String
     Dim dQtaAnticLoc As Decimal
     Dim dMinOrd As Decimal
     Dim dDataSugg As Date
@@ -152,8 +151,7 @@ Partial Public Class CLEDBEMRP
                 ' later rows of the same key start from the improved balance.
                 Do While j <> tb_ord.Rows.Count And dQtaAntic > 0
 
-                  sTtd_TipoR = NTSCStr(tb_ord.Rows(j).Item("ttd_tipo"))
-                  Select Case sTtd_TipoR
+                  Select Case NTSCStr(tb_ord.Rows(j).Item("ttd_tipo"))
                     ' Real orders are identified by document type, year, series, number and line.
                     ' Proposals are identified only by their progressive number.
                     Case "$", "B", "C", "D"
