@@ -36,7 +36,7 @@ Partial Public Class CLEDBEMRP
     Dim dSommaQtaOrd As Decimal
     Dim nTcIndTagl As Integer
     Dim dtToday As Date
-    Dim sTtd_RifCharP As String
+    Dim sTtd_Tipo As String
     Dim dQtaAnticLoc As Decimal
     Dim dMinOrd As Decimal
     Dim dDataSugg As Date
@@ -201,36 +201,36 @@ Partial Public Class CLEDBEMRP
                     Dim sHintRiga As String = ""
 
                     'Cerco ordine anticipato (di tipo ordine) nella tabella tts
-                    sTtd_RifCharP = NTSCStr(tb_ord.Rows(j).Item("ttd_tipo"))
+                    sTtd_Tipo = NTSCStr(tb_ord.Rows(j).Item("ttd_tipo"))
 
-                    If sTtd_RifCharP = "$" Then
+                    If sTtd_Tipo = "$" Then
                       ' A series of a single blank is left out. Any other series is appended after
                       ' a backslash. Pipes mark the values that the translation keeps as they are.
                       sHintRiga = oApp.Tr(Me, 130366022403877902, "Ordine a fornitore aperto (anno |" & NTSCInt(tb_ord.Rows(j).Item("ttd_anno")) & _
                       "|) n. |" & NTSCInt(tb_ord.Rows(j).Item("ttd_numord")) & NTSCStr(IIf(NTSCStr(tb_ord.Rows(j).Item("ttd_serie")) = " ", "", "\" & NTSCStr(tb_ord.Rows(j).Item("ttd_serie")))) & _
                       "| riga |" & NTSCInt(tb_ord.Rows(j).Item("ttd_riga")) & "|")
-                    ElseIf sTtd_RifCharP = "B" Then
+                    ElseIf sTtd_Tipo = "B" Then
                       sHintRiga = oApp.Tr(Me, 130366039052990097, "Ordine a fornitore (anno |" & NTSCInt(tb_ord.Rows(j).Item("ttd_anno")) & _
                       "|) n. |" & NTSCInt(tb_ord.Rows(j).Item("ttd_numord")) & NTSCStr(IIf(NTSCStr(tb_ord.Rows(j).Item("ttd_serie")) = " ", "", "\" & NTSCStr(tb_ord.Rows(j).Item("ttd_serie")))) & _
                       "| riga |" & NTSCInt(tb_ord.Rows(j).Item("ttd_riga")) & "|")
 
-                    ElseIf sTtd_RifCharP = "C" Then
+                    ElseIf sTtd_Tipo = "C" Then
                       sHintRiga = oApp.Tr(Me, 130366040297044635, "Ordine di produzione (anno |" & NTSCInt(tb_ord.Rows(j).Item("ttd_anno")) & _
                       "|) n. |" & NTSCInt(tb_ord.Rows(j).Item("ttd_numord")) & NTSCStr(IIf(NTSCStr(tb_ord.Rows(j).Item("ttd_serie")) = " ", "", "\" & NTSCStr(tb_ord.Rows(j).Item("ttd_serie")))) & _
                       "| riga |" & NTSCInt(tb_ord.Rows(j).Item("ttd_riga")) & "|")
 
-                    ElseIf sTtd_RifCharP = "D" Then
+                    ElseIf sTtd_Tipo = "D" Then
                       sHintRiga = oApp.Tr(Me, 130366040780635290, "Impegno di trasferimento (anno |" & NTSCInt(tb_ord.Rows(j).Item("ttd_anno")) & _
                       "|) n. |" & NTSCInt(tb_ord.Rows(j).Item("ttd_numord")) & NTSCStr(IIf(NTSCStr(tb_ord.Rows(j).Item("ttd_serie")) = " ", "", "\" & NTSCStr(tb_ord.Rows(j).Item("ttd_serie")))) & _
                       "| riga |" & NTSCInt(tb_ord.Rows(j).Item("ttd_riga")) & "|")
 
-                    ElseIf sTtd_RifCharP = "E" Then
+                    ElseIf sTtd_Tipo = "E" Then
                       sHintRiga = oApp.Tr(Me, 130366041250476033, "Proposta ordine a fornitore n. |" & NTSCInt(tb_ord.Rows(j).Item("ttd_progrol")) & "|")
 
-                    ElseIf sTtd_RifCharP = "F" Then
+                    ElseIf sTtd_Tipo = "F" Then
                       sHintRiga = oApp.Tr(Me, 130366041498443196, "Proposta ordine di produzione n. |" & NTSCInt(tb_ord.Rows(j).Item("ttd_progrol")) & "|")
 
-                    ElseIf sTtd_RifCharP = "G" Then
+                    ElseIf sTtd_Tipo = "G" Then
                       sHintRiga = oApp.Tr(Me, 130366041723754254, "Proposta impegno di trasferimento n. |" & NTSCInt(tb_ord.Rows(j).Item("ttd_progrol")) & "|")
                     End If
 
