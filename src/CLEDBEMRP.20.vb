@@ -69,40 +69,40 @@ Partial Public Class CLEDBEMRP
                 If dDataIniz < NTSCDate(cRiga("tta_fadatcons")) Then
                     ' Suggerimento azione 
                     Dim strSuggerimento As String = ""
-                    Dim objIncosistente As Boolean = False
+                    Dim bOrdinato As Boolean = False
 
                     ' For any tta_dstipork other than O, H or X, the text stays empty and
-                    ' objIncosistente stays False, but the row is still inserted.
+                    ' bOrdinato stays False, but the row is still inserted.
                     Select Case NTSCStr(cRiga("tta_dstipork"))
                         Case "O"
                             ' A positive order number marks a real order, described by year,
                             ' number, series and line. Zero marks a proposal, identified only by
-                            ' tta_dsprogrol. Only real orders set objIncosistente. A series of a
+                            ' tta_dsprogrol. Only real orders set bOrdinato. A series of a
                             ' single space is left out of the text; any other series is added
                             ' after a backslash.
                             If NTSCInt(cRiga("tta_dsnumord")) > 0 Then
-                                objIncosistente = True
+                                bOrdinato = True
                                 strSuggerimento = oApp.Tr(Me, 130366043181401175, "Ordine a fornitore (anno |" & NTSCInt(cRiga("tta_dsanno")) & "|) n. |" & NTSCInt(cRiga("tta_dsnumord")) & NTSCStr(IIf(NTSCStr(cRiga("tta_dsserie")) = " ", "", "\" & NTSCStr(cRiga("tta_dsserie")))) & "| riga |" & NTSCInt(cRiga("tta_dsriga")) & "|")
                             Else
                                 strSuggerimento = oApp.Tr(Me, 130366043867178036, "Proposta ordine a fornitore n. |" & NTSCInt(cRiga("tta_dsprogrol")) & "|")
                             End If
                         Case "H"
                             If NTSCInt(cRiga("tta_dsnumord")) > 0 Then
-                                objIncosistente = True
+                                bOrdinato = True
                                 strSuggerimento = oApp.Tr(Me, 130366044106864002, "Ordine di produzione (anno |" & NTSCInt(cRiga("tta_dsanno")) & "|) n. |" & NTSCInt(cRiga("tta_dsnumord")) & NTSCStr(IIf(NTSCStr(cRiga("tta_dsserie")) = " ", "", "\" & NTSCStr(cRiga("tta_dsserie")))) & "| riga |" & NTSCInt(cRiga("tta_dsriga")) & "|")
                             Else
                                 strSuggerimento = oApp.Tr(Me, 130366044506236446, "Proposta ordine di produzione n. |" & NTSCInt(cRiga("tta_dsprogrol")) & "|")
                             End If
                         Case "X"
                             If NTSCInt(cRiga("tta_dsnumord")) > 0 Then
-                                objIncosistente = True
+                                bOrdinato = True
                                 strSuggerimento = oApp.Tr(Me, 130366044800140815, "Impegno di trasferimento (anno |" & NTSCInt(cRiga("tta_dsanno")) & "|) n. |" & NTSCInt(cRiga("tta_dsnumord")) & NTSCStr(IIf(NTSCStr(cRiga("tta_dsserie")) = " ", "", "\" & NTSCStr(cRiga("tta_dsserie")))) & "| riga |" & NTSCInt(cRiga("tta_dsriga")) & "|")
                             Else
                                 strSuggerimento = oApp.Tr(Me, 130366045376074629, "Proposta impegno di trasferimento n. |" & NTSCInt(cRiga("tta_dsprogrol")) & "|")
                             End If
                     End Select
 
-                    If Not oCldEmrp.SegnalaPosticipi_Annullamenti_1(strDittaCorrente, objIncosistente, _
+                    If Not oCldEmrp.SegnalaPosticipi_Annullamenti_1(strDittaCorrente, bOrdinato, _
                     NTSCStr(cRiga("tta_dstipork")), NTSCInt(cRiga("tta_dsanno")), NTSCStr(cRiga("tta_dsserie")), _
                     NTSCInt(cRiga("tta_dsnumord")), NTSCInt(cRiga("tta_dsriga")), NTSCInt(cRiga("tta_dsprogrol")), dtSegn) Then
                         Return False
