@@ -21,7 +21,7 @@ Partial Public Class CLEDBEMRP
         Dim cRiga As DataRow
         Dim lCnt As Integer, lConta As Integer, lIndice As Integer
         Dim cUmp As String, cSubcomm As String
-        Dim dDataIniz As Date, dDataFine As Date
+        Dim dDataIniz As Date, dDataMin As Date
         Dim dQuant As Decimal, dMinord As Decimal
 
         Try
@@ -32,14 +32,14 @@ Partial Public Class CLEDBEMRP
             ' With bNoDataMinimaPosticipi set, the fixed date 01/01/1900 is passed to the query
             ' instead of dtMinAntPost.
             If bNoDataMinimaPosticipi Then
-                dDataFine = NTSCDate("01/01/1900")
+                dDataMin = NTSCDate("01/01/1900")
             Else
-                dDataFine = dtMinAntPost
+                dDataMin = dtMinAntPost
             End If
 
             ' A False from the data layer ends the step with False. Suggestions already inserted
             ' for earlier rows are not removed here.
-            If Not oCldEmrp.SegnalaPosticipiNew_1(strDittaCorrente, dDataFine, bFiltroArticoli, lIITTstlocs, dtRis) Then
+            If Not oCldEmrp.SegnalaPosticipiNew_1(strDittaCorrente, dDataMin, bFiltroArticoli, lIITTstlocs, dtRis) Then
                 Return False
             End If
 
