@@ -27,7 +27,7 @@ Partial Public Class CLEDBEMRP
         Dim nRow As Integer
         Dim nOrd As Integer
         Dim dblSugQuant As Decimal
-        Dim dblQuant As Decimal
+        Dim dblQtaMinOrd As Decimal
         Dim dblMinOrd As Decimal
 
         Try
@@ -51,7 +51,7 @@ Partial Public Class CLEDBEMRP
 
                 ' The minimum order quantity is kept for every policy and passed as the last
                 ' argument of each inserted suggestion, whatever the policy.
-                dblQuant = NTSCDec(r("minord"))
+                dblQtaMinOrd = NTSCDec(r("minord"))
                 ' A policy not listed leaves the suggested quantity at 0, so the item is skipped.
                 Select Case NTSCStr(r("polriord"))
                     Case "G" 'Minimo/massimo giacenza
@@ -155,7 +155,7 @@ Partial Public Class CLEDBEMRP
                                                                        NTSCDate(dttCons.Rows(nRow)("ttd_datcons")), NTSCDate(""), NTSCInt(dttOrd.Rows(nOrd)("ttd_codmaga")),
                                                                        NTSCInt(dttOrd.Rows(nOrd)("ttd_commeca")), NTSCStr(dttOrd.Rows(nOrd)("ttd_subcommeca")), "CO", strDescrRiga, NTSCStr(dttOrd.Rows(nOrd)("ttd_tipork")), NTSCInt(dttOrd.Rows(nOrd)("ttd_anno")),
                                                                        NTSCStr(dttOrd.Rows(nOrd)("ttd_serie")), NTSCInt(dttOrd.Rows(nOrd)("ttd_numord")), NTSCInt(dttOrd.Rows(nOrd)("ttd_riga")), NTSCInt(dttOrd.Rows(nOrd)("ttd_progrol")),
-                                                                       NTSCStr(dttOrd.Rows(nOrd)("ttd_tctaglia")), NTSCInt(dttOrd.Rows(nOrd)("ttd_tcindtagl")), NTSCInt(dttOrd.Rows(nOrd)("ttd_faseterz")), dblQuant) Then Return False
+                                                                       NTSCStr(dttOrd.Rows(nOrd)("ttd_tctaglia")), NTSCInt(dttOrd.Rows(nOrd)("ttd_tcindtagl")), NTSCInt(dttOrd.Rows(nOrd)("ttd_faseterz")), dblQtaMinOrd) Then Return False
 
                                         'key violation? concatenare più record nella stessa causale
                                     Else
@@ -195,7 +195,7 @@ Partial Public Class CLEDBEMRP
                                                                        NTSCDate(dttCons.Rows(nRow)("ttd_datcons")), NTSCDate(""), NTSCInt(dttOrd.Rows(nOrd)("ttd_codmaga")),
                                                                        NTSCInt(dttOrd.Rows(nOrd)("ttd_commeca")), NTSCStr(dttOrd.Rows(nOrd)("ttd_subcommeca")), "CO", strDescrRiga, NTSCStr(dttOrd.Rows(nOrd)("ttd_tipork")), NTSCInt(dttOrd.Rows(nOrd)("ttd_anno")),
                                                                        NTSCStr(dttOrd.Rows(nOrd)("ttd_serie")), NTSCInt(dttOrd.Rows(nOrd)("ttd_numord")), NTSCInt(dttOrd.Rows(nOrd)("ttd_riga")), NTSCInt(dttOrd.Rows(nOrd)("ttd_progrol")),
-                                                                       NTSCStr(dttOrd.Rows(nOrd)("ttd_tctaglia")), NTSCInt(dttOrd.Rows(nOrd)("ttd_tcindtagl")), NTSCInt(dttOrd.Rows(nOrd)("ttd_faseterz")), dblQuant) Then Return False
+                                                                       NTSCStr(dttOrd.Rows(nOrd)("ttd_tctaglia")), NTSCInt(dttOrd.Rows(nOrd)("ttd_tcindtagl")), NTSCInt(dttOrd.Rows(nOrd)("ttd_faseterz")), dblQtaMinOrd) Then Return False
 
                                         ' Zeroing the excess stops both the document loop and the
                                         ' date loop.
