@@ -18,13 +18,13 @@ Partial Public Class CLEDBEMRP
         Dim iCont As Integer
         Dim iConta As Integer
         Dim iScdRecno As Integer
-        Dim iNTBCK As Integer
+        Dim iRiga As Integer
         Dim bordinato As Boolean
 
         Dim lngQuantita As Decimal
         Dim decBuffer As Decimal
         Dim lngQuantitaMinOrd As Decimal
-        Dim decQtaPropOrdineFIOCpol As Decimal
+        Dim decQtaPropOrdine As Decimal
         Dim strUnimis As String
         Dim strCodComm As String
 
@@ -96,7 +96,7 @@ Partial Public Class CLEDBEMRP
 
                 'Trovate le proposte da annullare scandisco le proposte da annullare
                 ' Varato messaggio al posto dell'annullamento automatico delle proposte relative ad ordini e lanci impegnati
-                For iNTBCK = 0 To dts.Rows.Count - 1
+                For iRiga = 0 To dts.Rows.Count - 1
 
                     '-------------------------------------------------------------------------------------------
                     'posticipa sugg. magaz terzista e tutte quelle collegate per commessa (FASE E MAGAZZINO)
@@ -105,34 +105,34 @@ Partial Public Class CLEDBEMRP
                     ' blank description and counts as not ordered. It never inherits the previous
                     ' row's values.
                     bordinato = False
-                    Select Case NTSCStr(dts.Rows(iNTBCK).Item("tta_dstipork"))
+                    Select Case NTSCStr(dts.Rows(iRiga).Item("tta_dstipork"))
                         Case "O"
                             ' A positive order number means the proposal has already become a real
                             ' document. Otherwise only the proposal number is shown.
-                            If NTSCInt(dts.Rows(iNTBCK).Item("tta_dsnumord")) > 0 Then
+                            If NTSCInt(dts.Rows(iRiga).Item("tta_dsnumord")) > 0 Then
                                 bordinato = True
                                 ' A series stored as a single blank is left out of the text. Any
                                 ' other series is appended after a backslash.
-                                strtipodoc = oApp.Tr(Me, 130366049130738099, "Ordine a fornitore (anno |" & NTSCInt(dts.Rows(iNTBCK).Item("tta_dsanno")) & "|) n. |" & NTSCInt(dts.Rows(iNTBCK).Item("tta_dsnumord")) & NTSCStr(IIf(NTSCStr(dts.Rows(iNTBCK).Item("tta_dsserie")) = " ", "", "\" & NTSCStr(dts.Rows(iNTBCK).Item("tta_dsserie")))) & "| riga |" & NTSCInt(dts.Rows(iNTBCK).Item("tta_dsriga")) & "|")
+                                strtipodoc = oApp.Tr(Me, 130366049130738099, "Ordine a fornitore (anno |" & NTSCInt(dts.Rows(iRiga).Item("tta_dsanno")) & "|) n. |" & NTSCInt(dts.Rows(iRiga).Item("tta_dsnumord")) & NTSCStr(IIf(NTSCStr(dts.Rows(iRiga).Item("tta_dsserie")) = " ", "", "\" & NTSCStr(dts.Rows(iRiga).Item("tta_dsserie")))) & "| riga |" & NTSCInt(dts.Rows(iRiga).Item("tta_dsriga")) & "|")
                             Else
-                                strtipodoc = oApp.Tr(Me, 130366049836046085, "Proposta ordine a fornitore n. |" & NTSCInt(dts.Rows(iNTBCK).Item("tta_dsprogrol")) & "|")
+                                strtipodoc = oApp.Tr(Me, 130366049836046085, "Proposta ordine a fornitore n. |" & NTSCInt(dts.Rows(iRiga).Item("tta_dsprogrol")) & "|")
                             End If
                         Case "H"
-                            If NTSCInt(dts.Rows(iNTBCK).Item("tta_dsnumord")) > 0 Then
+                            If NTSCInt(dts.Rows(iRiga).Item("tta_dsnumord")) > 0 Then
                                 bordinato = True
-                                strtipodoc = oApp.Tr(Me, 130366050030107343, "Ordine di produzione (anno |" & NTSCInt(dts.Rows(iNTBCK).Item("tta_dsanno")) & "|) n. |" & NTSCInt(dts.Rows(iNTBCK).Item("tta_dsnumord")) & NTSCStr(IIf(NTSCStr(dts.Rows(iNTBCK).Item("tta_dsserie")) = " ", "", "\" & NTSCStr(dts.Rows(iNTBCK).Item("tta_dsserie")))) & "| riga |" & NTSCInt(dts.Rows(iNTBCK).Item("tta_dsriga")) & "|")
+                                strtipodoc = oApp.Tr(Me, 130366050030107343, "Ordine di produzione (anno |" & NTSCInt(dts.Rows(iRiga).Item("tta_dsanno")) & "|) n. |" & NTSCInt(dts.Rows(iRiga).Item("tta_dsnumord")) & NTSCStr(IIf(NTSCStr(dts.Rows(iRiga).Item("tta_dsserie")) = " ", "", "\" & NTSCStr(dts.Rows(iRiga).Item("tta_dsserie")))) & "| riga |" & NTSCInt(dts.Rows(iRiga).Item("tta_dsriga")) & "|")
                             Else
-                                strtipodoc = oApp.Tr(Me, 130366050501979323, "Proposta ordine di produzione n. |" & NTSCInt(dts.Rows(iNTBCK).Item("tta_dsprogrol")) & "|")
+                                strtipodoc = oApp.Tr(Me, 130366050501979323, "Proposta ordine di produzione n. |" & NTSCInt(dts.Rows(iRiga).Item("tta_dsprogrol")) & "|")
                             End If
                         Case "X"
-                            If NTSCInt(dts.Rows(iNTBCK).Item("tta_dsnumord")) > 0 Then
+                            If NTSCInt(dts.Rows(iRiga).Item("tta_dsnumord")) > 0 Then
                                 bordinato = True
-                                strtipodoc = oApp.Tr(Me, 130366050772915089, "Impegno di trasferimento (anno |" & NTSCInt(dts.Rows(iNTBCK).Item("tta_dsanno")) & "|) n. |" & NTSCInt(dts.Rows(iNTBCK).Item("tta_dsnumord")) & NTSCStr(IIf(NTSCStr(dts.Rows(iNTBCK).Item("tta_dsserie")) = " ", "", "\" & NTSCStr(dts.Rows(iNTBCK).Item("tta_dsserie")))) & "| riga |" & NTSCInt(dts.Rows(iNTBCK).Item("tta_dsriga")) & "|")
+                                strtipodoc = oApp.Tr(Me, 130366050772915089, "Impegno di trasferimento (anno |" & NTSCInt(dts.Rows(iRiga).Item("tta_dsanno")) & "|) n. |" & NTSCInt(dts.Rows(iRiga).Item("tta_dsnumord")) & NTSCStr(IIf(NTSCStr(dts.Rows(iRiga).Item("tta_dsserie")) = " ", "", "\" & NTSCStr(dts.Rows(iRiga).Item("tta_dsserie")))) & "| riga |" & NTSCInt(dts.Rows(iRiga).Item("tta_dsriga")) & "|")
                             Else
-                                strtipodoc = oApp.Tr(Me, 130366051186037445, "Proposta impegno di trasferimento n. |" & NTSCInt(dts.Rows(iNTBCK).Item("tta_dsprogrol")) & "|")
+                                strtipodoc = oApp.Tr(Me, 130366051186037445, "Proposta impegno di trasferimento n. |" & NTSCInt(dts.Rows(iRiga).Item("tta_dsprogrol")) & "|")
                             End If
                     End Select
-                    If Not oCldEmrp.SegnalaPosticipi_Annullamenti_1(strDittaCorrente, bordinato, NTSCStr(dts.Rows(iNTBCK).Item("tta_dstipork")), NTSCInt(dts.Rows(iNTBCK).Item("tta_dsanno")), NTSCStr(dts.Rows(iNTBCK).Item("tta_dsserie")), NTSCInt(dts.Rows(iNTBCK).Item("tta_dsnumord")), NTSCInt(dts.Rows(iNTBCK).Item("tta_dsriga")), NTSCInt(dts.Rows(iNTBCK).Item("tta_dsprogrol")), dtsdettord) Then
+                    If Not oCldEmrp.SegnalaPosticipi_Annullamenti_1(strDittaCorrente, bordinato, NTSCStr(dts.Rows(iRiga).Item("tta_dstipork")), NTSCInt(dts.Rows(iRiga).Item("tta_dsanno")), NTSCStr(dts.Rows(iRiga).Item("tta_dsserie")), NTSCInt(dts.Rows(iRiga).Item("tta_dsnumord")), NTSCInt(dts.Rows(iRiga).Item("tta_dsriga")), NTSCInt(dts.Rows(iRiga).Item("tta_dsprogrol")), dtsdettord) Then
                         SegnalaAnnullamentiNew = False
                         Exit Function
                     End If
@@ -143,13 +143,13 @@ Partial Public Class CLEDBEMRP
                     If Not dtsdettord.Rows.Count = 0 Then
                         ' Only the first detail row is used.
                         strUnimis = NTSCStr(dtsdettord.Rows(0).Item("Ump"))
-                        decQtaPropOrdineFIOCpol = NTSCDec(dtsdettord.Rows(0).Item("quant"))
+                        decQtaPropOrdine = NTSCDec(dtsdettord.Rows(0).Item("quant"))
                         strCodComm = NTSCStr(dtsdettord.Rows(0).Item("subcommeca"))
                     Else
                         ' When there is no linked detail, a blank unit, zero quantity and blank
                         ' job code are passed to the suggestion.
                         strUnimis = " "
-                        decQtaPropOrdineFIOCpol = 0
+                        decQtaPropOrdine = 0
                         strCodComm = " "
                     End If
                     ' The same table is reused for the article lookup below, so it is emptied
@@ -157,7 +157,7 @@ Partial Public Class CLEDBEMRP
                     dtsdettord.Clear()
                     dtsdettord.Dispose()
 
-                    If Not oCldEmrp.SegnalaPosticipi_Annullamenti_2(strDittaCorrente, NTSCStr(dts.Rows(iNTBCK).Item("tta_codart")), NTSCInt(dts.Rows(iNTBCK).Item("tta_fase")), NTSCInt(dts.Rows(iNTBCK).Item("tta_tcindtagl")), NTSCInt(dts.Rows(iNTBCK).Item("tta_commeca")), NTSCInt(dts.Rows(iNTBCK).Item("tta_codmaga")), dtsdettord) Then
+                    If Not oCldEmrp.SegnalaPosticipi_Annullamenti_2(strDittaCorrente, NTSCStr(dts.Rows(iRiga).Item("tta_codart")), NTSCInt(dts.Rows(iRiga).Item("tta_fase")), NTSCInt(dts.Rows(iRiga).Item("tta_tcindtagl")), NTSCInt(dts.Rows(iRiga).Item("tta_commeca")), NTSCInt(dts.Rows(iRiga).Item("tta_codmaga")), dtsdettord) Then
                         SegnalaAnnullamentiNew = False
                         Exit Function
                     End If
@@ -177,25 +177,25 @@ Partial Public Class CLEDBEMRP
                         ' proposal the remaining buffer fully covers gets no suggestion. Example:
                         ' buffer 10 and proposals of 4 then 8 give buffer 6 after the first, then
                         ' a suggestion of 2 for the second.
-                        If decBuffer >= NTSCDec(dts.Rows(iNTBCK).Item("tta_quant")) Then
-                            decBuffer = ArrDbl(decBuffer - NTSCDec(dts.Rows(iNTBCK).Item("tta_quant")), 3)
+                        If decBuffer >= NTSCDec(dts.Rows(iRiga).Item("tta_quant")) Then
+                            decBuffer = ArrDbl(decBuffer - NTSCDec(dts.Rows(iRiga).Item("tta_quant")), 3)
                             GoTo NextTdtaliaNEW
                         Else
                             ' Only the part above the remaining buffer is suggested for
                             ' cancellation, and the buffer is then exhausted. Example: buffer 3
                             ' and quantity 7.5 give 4.5.
-                            lngQuantita = ArrDbl(NTSCDec(dts.Rows(iNTBCK).Item("tta_quant")) - decBuffer, 3)
+                            lngQuantita = ArrDbl(NTSCDec(dts.Rows(iRiga).Item("tta_quant")) - decBuffer, 3)
                             decBuffer = 0
                         End If
                     Else
                         ' With no buffer the whole proposal quantity is suggested, rounded to 3
                         ' decimals.
-                        lngQuantita = ArrDbl(NTSCDec(dts.Rows(iNTBCK).Item("tta_quant")), 3)
+                        lngQuantita = ArrDbl(NTSCDec(dts.Rows(iRiga).Item("tta_quant")), 3)
                     End If
                     'Fine Blocco qta suggerita
 
                     'inserimento suggerimento di anomalia di tipo CO
-                    If Not oCldEmrp.InsertZZSuggaz(strDittaCorrente, NTSCStr(dts.Rows(iNTBCK).Item("tta_codart")), strUnimis, decQtaPropOrdineFIOCpol, lngQuantita, NTSCDate(dts.Rows(iNTBCK).Item("tta_dsdatcons")), NTSCDate(""), NTSCInt(dts.Rows(iNTBCK).Item("tta_codmaga")), NTSCInt(dts.Rows(iNTBCK).Item("tta_commeca")), strCodComm, "CO", strtipodoc, NTSCStr(dts.Rows(iNTBCK).Item("tta_dstipork")), NTSCInt(dts.Rows(iNTBCK).Item("tta_dsanno")), NTSCStr(dts.Rows(iNTBCK).Item("tta_dsserie")), NTSCInt(dts.Rows(iNTBCK).Item("tta_dsnumord")), NTSCInt(dts.Rows(iNTBCK).Item("tta_dsriga")), NTSCInt(dts.Rows(iNTBCK).Item("tta_dsprogrol")), NTSCStr(dts.Rows(iNTBCK).Item("tta_tctaglia")), NTSCInt(dts.Rows(iNTBCK).Item("tta_tcindtagl")), NTSCInt(dts.Rows(iNTBCK).Item("tta_fase")), lngQuantitaMinOrd) Then
+                    If Not oCldEmrp.InsertZZSuggaz(strDittaCorrente, NTSCStr(dts.Rows(iRiga).Item("tta_codart")), strUnimis, decQtaPropOrdine, lngQuantita, NTSCDate(dts.Rows(iRiga).Item("tta_dsdatcons")), NTSCDate(""), NTSCInt(dts.Rows(iRiga).Item("tta_codmaga")), NTSCInt(dts.Rows(iRiga).Item("tta_commeca")), strCodComm, "CO", strtipodoc, NTSCStr(dts.Rows(iRiga).Item("tta_dstipork")), NTSCInt(dts.Rows(iRiga).Item("tta_dsanno")), NTSCStr(dts.Rows(iRiga).Item("tta_dsserie")), NTSCInt(dts.Rows(iRiga).Item("tta_dsnumord")), NTSCInt(dts.Rows(iRiga).Item("tta_dsriga")), NTSCInt(dts.Rows(iRiga).Item("tta_dsprogrol")), NTSCStr(dts.Rows(iRiga).Item("tta_tctaglia")), NTSCInt(dts.Rows(iRiga).Item("tta_tcindtagl")), NTSCInt(dts.Rows(iRiga).Item("tta_fase")), lngQuantitaMinOrd) Then
                         SegnalaAnnullamentiNew = False
                         Exit Function
                     End If
