@@ -135,10 +135,9 @@ Partial Public Class CLEDBEMRP
 			vbCrLf & " - Codice variante 1 articolo...........................................................: |" & Me.strCodvar1 & "|" & _
 			vbCrLf & " - Valore variante 1 articolo...........................................................: |" & Me.strValvar1 & "|" & _
 			vbCrLf)
-			' The cast calls the CLD__BASE version of ScriviActLog, so oCldEmrp must already be
-			' assigned. If it is Nothing, the call throws and control goes to the Catch block. The
-			' full option text travels as one record.
-			Call CType(oCldEmrp, CLD__BASE).ScriviActLog(strDittaCorrente, "BSDBEMRP", "BSDBEMRP", "", "", "M", "E", strTesto, False)
+			' oCldEmrp must already be assigned. If it is Nothing, the call throws and control goes
+			' to the Catch block. The full option text travels as one record.
+			Call oCldEmrp.ScriviActLog(strDittaCorrente, "BSDBEMRP", "BSDBEMRP", "", "", "M", "E", strTesto, False)
 			' True is set only after the record is written. On the event path of the Catch block
 			' the function ends without assigning a result, so it returns the Boolean default
 			' False.
