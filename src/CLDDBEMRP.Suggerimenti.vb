@@ -96,11 +96,11 @@ Partial Public Class CLDDBEMRP
     '---------------------------------------------------------------------------------------
 
     ''' <summary>
-    ''' The existing supplies due from dDataFine on that are assigned to a demand, one row per
+    ''' The existing supplies due from dDataMin on that are assigned to a demand, one row per
     ''' supply: the assigned quantity and the date of the earliest demand it covers, with the
     ''' article's days of postponement.
     ''' </summary>
-    Public Overridable Function SegnalaPosticipiNew_1(ByVal strDitta As String, ByVal dDataFine As Date, ByVal bFiltroArticoli As Boolean,
+    Public Overridable Function SegnalaPosticipiNew_1(ByVal strDitta As String, ByVal dDataMin As Date, ByVal bFiltroArticoli As Boolean,
                                                       ByVal lIITTstlocs As Integer, ByRef dtRis As DataTable) As Boolean
         Riempi(dtRis, "SELECT a.tta_codart, a.tta_fase, a.tta_codmaga, a.tta_commeca, a.tta_tcindtagl, MAX(a.tta_tctaglia) AS tta_tctaglia, " &
                "a.tta_dstipork, a.tta_dsanno, a.tta_dsserie, a.tta_dsnumord, a.tta_dsriga, a.tta_dsprogrol, a.tta_dsdatcons, " &
@@ -111,7 +111,7 @@ Partial Public Class CLDDBEMRP
                " GROUP BY a.tta_codart, a.tta_fase, a.tta_codmaga, a.tta_commeca, a.tta_tcindtagl, a.tta_dstipork, a.tta_dsanno, " &
                "a.tta_dsserie, a.tta_dsnumord, a.tta_dsriga, a.tta_dsprogrol, a.tta_dsdatcons " &
                "ORDER BY a.tta_codart, a.tta_fase, a.tta_codmaga, a.tta_commeca, a.tta_dsdatcons",
-               "@ditta", strDitta, "@datmin", dDataFine, "@instid", lIITTstlocs)
+               "@ditta", strDitta, "@datmin", dDataMin, "@instid", lIITTstlocs)
         Return True
     End Function
 

@@ -19,8 +19,8 @@ Partial Public Class CLDDBEMRP
     ''' <summary>The ZZASSDISP supply rows of the same key (Somma1); no row when there is none.</summary>
     Public Overridable Function AssegnaDisponibilitaTestFinale_1_1(ByVal strDitta As String, ByVal strCodart As String, ByVal nCodmaga As Integer,
                                                                    ByVal lCommeca As Integer, ByVal nFase As Integer, ByVal nIndiceTaglia As Integer,
-                                                                   ByRef dtSumDispSca As DataTable) As Boolean
-        Riempi(dtSumDispSca, "SELECT SUM(tta_quant) AS Somma1 FROM ZZASSDISP WHERE codditt = @ditta AND tta_codart = @codart " &
+                                                                   ByRef dtSumAssDisp As DataTable) As Boolean
+        Riempi(dtSumAssDisp, "SELECT SUM(tta_quant) AS Somma1 FROM ZZASSDISP WHERE codditt = @ditta AND tta_codart = @codart " &
                "AND COALESCE(tta_codmaga, 0) = @maga AND COALESCE(tta_commeca, 0) = @comm AND COALESCE(tta_fase, 0) = @fase " &
                "AND COALESCE(tta_tcindtagl, 0) = @tagl AND COALESCE(tta_tiporiga, 0) = 0 GROUP BY tta_codart",
                "@ditta", strDitta, "@codart", strCodart, "@maga", nCodmaga, "@comm", lCommeca, "@fase", nFase, "@tagl", nIndiceTaglia)
@@ -46,8 +46,8 @@ Partial Public Class CLDDBEMRP
 
     ''' <summary>ZZASSDISP on the demand side of one proposal (Somma1); no row when there is none.</summary>
     Public Overridable Function AssegnaDisponibilitaTestFinale_3_1(ByVal strDitta As String, ByVal strTipork As String, ByVal lProgr As Integer,
-                                                                   ByRef dtSumDispSca As DataTable) As Boolean
-        Riempi(dtSumDispSca, "SELECT SUM(tta_quant) AS Somma1 FROM ZZASSDISP WHERE codditt = @ditta AND tta_fatipork = @tipork AND tta_faprogrol = @progr " &
+                                                                   ByRef dtSumAssDisp As DataTable) As Boolean
+        Riempi(dtSumAssDisp, "SELECT SUM(tta_quant) AS Somma1 FROM ZZASSDISP WHERE codditt = @ditta AND tta_fatipork = @tipork AND tta_faprogrol = @progr " &
                "GROUP BY tta_fatipork", "@ditta", strDitta, "@tipork", strTipork, "@progr", lProgr)
         Return True
     End Function
@@ -61,8 +61,8 @@ Partial Public Class CLDDBEMRP
 
     ''' <summary>ZZASSDISP on the supply side of one proposal (Somma1); no row when there is none.</summary>
     Public Overridable Function AssegnaDisponibilitaTestFinale_4_1(ByVal strDitta As String, ByVal strTipork As String, ByVal lProgr As Integer,
-                                                                   ByRef dtSumDispSca As DataTable) As Boolean
-        Riempi(dtSumDispSca, "SELECT SUM(tta_quant) AS Somma1 FROM ZZASSDISP WHERE codditt = @ditta AND tta_dstipork = @tipork AND tta_dsprogrol = @progr " &
+                                                                   ByRef dtSumAssDisp As DataTable) As Boolean
+        Riempi(dtSumAssDisp, "SELECT SUM(tta_quant) AS Somma1 FROM ZZASSDISP WHERE codditt = @ditta AND tta_dstipork = @tipork AND tta_dsprogrol = @progr " &
                "GROUP BY tta_dstipork", "@ditta", strDitta, "@tipork", strTipork, "@progr", lProgr)
         Return True
     End Function
