@@ -1,5 +1,6 @@
 ''' <summary>
-''' Step 8 of the run (CLEDBEMRP.10.vb to .13.vb): the secondary requirements by low-level code
+''' Step 8 of the run (CLEDBEMRP.Netto.vb, .NettoOrdImp.vb, .LeggiEsistenza.vb and .AssegnaDisponibilita.vb):
+''' the secondary requirements by low-level code
 ''' (ZZFABSEC, ttn_), the availability they are netted against (ZZDISPSCA, ttd_: the sum of the
 ''' signed quantities less what is already assigned, ttd_quantass) and the pending requirements of
 ''' the availability assignment (ZZASSDISP, tta_).

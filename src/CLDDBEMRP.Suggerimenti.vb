@@ -32,7 +32,7 @@ Partial Public Class CLDDBEMRP
         "AND p.pmaga = d.ttd_codmaga AND p.pcomm = d.ttd_commeca "
 
     '---------------------------------------------------------------------------------------
-    ' Bring forward (CLEDBEMRP.19.vb)
+    ' Bring forward (CLEDBEMRP.Anticipi.vb)
     '---------------------------------------------------------------------------------------
 
     ''' <summary>
@@ -92,7 +92,7 @@ Partial Public Class CLDDBEMRP
     End Function
 
     '---------------------------------------------------------------------------------------
-    ' Postpone with the assignment table (CLEDBEMRP.20.vb)
+    ' Postpone with the assignment table (CLEDBEMRP.PosticipiNew.vb)
     '---------------------------------------------------------------------------------------
 
     ''' <summary>
@@ -144,7 +144,7 @@ Partial Public Class CLDDBEMRP
     End Function
 
     '---------------------------------------------------------------------------------------
-    ' Postpone without the assignment table (CLEDBEMRP.21.vb)
+    ' Postpone without the assignment table (CLEDBEMRP.Posticipi.vb)
     '---------------------------------------------------------------------------------------
 
     ''' <summary>Removes the postponements of an earlier run of the company.</summary>
@@ -213,7 +213,7 @@ Partial Public Class CLDDBEMRP
     End Function
 
     '---------------------------------------------------------------------------------------
-    ' Cancel (CLEDBEMRP.22.vb and .23.vb)
+    ' Cancel (CLEDBEMRP.AnnullamentiNew.vb and .Annullamenti.vb)
     '---------------------------------------------------------------------------------------
 
     ''' <summary>
