@@ -204,17 +204,17 @@ Partial Public Class CLDDBEMRP
     End Function
 
     ''' <summary>
-    ''' Stock rows (A) on the processing date: the articles of the classes chosen (nchkConsidera 8
-    ''' finished P, 0 semi-finished S, 1 raw material M) that meet strCond, summed per warehouse and
+    ''' Stock rows (A) on the processing date: the articles of the classes chosen (nchkConsidera ESPF
+    ''' finished P, ESSL semi-finished S, ESMP raw material M) that meet strCond, summed per warehouse and
     ''' the given job and phase; the reserved quantity is left out unless it counts as available.
     ''' </summary>
     Private Function InserisciEsistenze(ByVal strDitta As String, ByVal strDatelab As String, ByVal nchkPrenotDisp As Integer,
                                         ByVal nchkConsidera() As Integer, ByVal strCommessa As String, ByVal strFase As String,
                                         ByVal strCond As String) As Boolean
         Dim lClassi As New List(Of String)
-        If nchkConsidera(8) = 1 Then lClassi.Add("'P'")
-        If nchkConsidera(0) = 1 Then lClassi.Add("'S'")
-        If nchkConsidera(1) = 1 Then lClassi.Add("'M'")
+        If nchkConsidera(CLEDBEMRP.ESPF) = 1 Then lClassi.Add("'P'")
+        If nchkConsidera(CLEDBEMRP.ESSL) = 1 Then lClassi.Add("'S'")
+        If nchkConsidera(CLEDBEMRP.ESMP) = 1 Then lClassi.Add("'M'")
         If lClassi.Count = 0 Then Return True
         ' A constant 0 is left out of GROUP BY, where SQLite would read it as a column number.
         Return InserisciDispSca(strDitta, "A",
